@@ -56,7 +56,7 @@ Public Class Client
         If Not String.IsNullOrEmpty(Path) Then
             _FtpClient.SetWorkingDirectory(Path)
         End If
-        Dim Ris As Boolean = _FtpClient.FileExists(FullFileName)
+        Dim Ris As Boolean = _FtpClient.FileExists(Name)
         Log.WriteLog(Log.LevelType.Debug, Log.LoggerType.Standard, String.Format("FileExists su FTP {0} - {1}", FullFileName, Ris), Nothing, Nothing)
         Return Ris
     End Function
@@ -68,7 +68,7 @@ Public Class Client
             Log.WriteLog(Log.LevelType.Debug, Log.LoggerType.Standard, String.Format("List su FTP Path '{0}' Pattern '{1}'", Path, Pattern), Nothing, Nothing)
             If String.IsNullOrEmpty(Path) Then Path = "\"
             _FtpClient.SetWorkingDirectory(Path)
-            Dim Items As FtpListItem() = _FtpClient.GetListing("\", FtpListOption.AllFiles)
+            Dim Items As FtpListItem() = _FtpClient.GetListing("", FtpListOption.AllFiles)
             For Each Item As FtpListItem In Items
                 If Item.Type = FtpObjectType.File AndAlso System.Text.RegularExpressions.Regex.IsMatch(Item.Name, RegPattern) Then
                     Log.WriteLog(Log.LevelType.Debug, Log.LoggerType.Standard, String.Format("File {0} match", Item.Name), Nothing, Nothing)
