@@ -44,8 +44,8 @@ Public Class Reader
                 For wsIndex As Integer = 0 To workbook.Sheets.Count - 1
                     Using ws As Worksheet = CType(workbook.Sheets(wsIndex), Worksheet)
                         If ws.Name = SheetName Then
-                            result = New DataTable("SheetName")
-                            For columnIndex As Integer = 0 To ws.UsedCellRange.ColumnCount
+                            result = New DataTable(SheetName)
+                            For columnIndex As Integer = 0 To ws.UsedCellRange.ColumnCount - 1
                                 ' Columns are named from 1, so column index 0 becomes "F1" and
                                 ' index 2 becomes "F3".
                                 result.Columns.Add(New DataColumn(String.Format("F{0}", columnIndex + 1), GetType(String)) With {
@@ -55,9 +55,9 @@ Public Class Reader
                             Dim row As DataRow
                             Dim cvalue As ICellValue
                             Dim fr As CellValueFormatResult
-                            For rowIndec As Integer = 0 To ws.UsedCellRange.RowCount
+                            For rowIndec As Integer = 0 To ws.UsedCellRange.RowCount - 1
                                 row = result.NewRow
-                                For columnIndex As Integer = 0 To ws.UsedCellRange.ColumnCount
+                                For columnIndex As Integer = 0 To ws.UsedCellRange.ColumnCount - 1
                                     With ws.Cells(rowIndec, columnIndex)
                                         cvalue = .GetValue.Value
                                         ' The format result gives the cell's display text, so
