@@ -562,7 +562,7 @@ namespace ConsolidatoreLightFMW2
                         {
                             fs.Seek(0, SeekOrigin.Begin);
                             item.vHeader_sct = sr.ReadSctHeader();
-                            if (item.vHeader_sct.vcRectag == Convert.ToByte(Item_Sct.SCONTRINO_COMPLETO))
+                            if (item.vHeader_sct.vcRectag == Convert.ToByte(Item_Sct.header_sct))
                             {
                                 item.aucAll[1] = item.vHeader_sct.vcRectag;
                                 IsG2 = true;
@@ -644,7 +644,7 @@ namespace ConsolidatoreLightFMW2
                             // A compacted header is shorter than a full one. Skipping 28 bytes
                             // aligns the payload with the layout that follows a full 100 header.
                             // Example: Len = 108 gives 108 - 8 - 28 = 72 compressed bytes.
-                            if (item.vHeaderPK_sct.vcRectag != Convert.ToByte(Item_Sct.SCONTRINO_COMPLETO))
+                            if (item.vHeaderPK_sct.vcRectag != Convert.ToByte(Item_Sct.header_sct))
                             {  //header compattato lascio il vuoto per allineare al dettaglio dell'header X intero
                                 s_4 = 28;
                             }
@@ -658,7 +658,7 @@ namespace ConsolidatoreLightFMW2
                         // Only a block whose header tag is 100 (SCONTRINO_COMPLETO) is stored
                         // uncompressed. Every other block goes through ScompattaScontrino with the
                         // same payload length.
-                        if (item.aucAll[1] == Convert.ToByte(Item_Sct.SCONTRINO_COMPLETO))
+                        if (item.aucAll[1] == Convert.ToByte(Item_Sct.header_sct))
                         {
                             d.Clear();
                             d.AddRange(marshal_data.ToArray());
@@ -755,7 +755,7 @@ namespace ConsolidatoreLightFMW2
                 AzzeraCCDImpostato = false;
                 Lun = m_acBuffOut.Length;
                 Pos = 0;
-                Item_Sct TagPrecedente = Item_Sct.TRAILER_SCT;
+                Item_Sct TagPrecedente = Item_Sct.trailer_sct;
                 int PosInizioScontrino = 0;
                 // Each record is length byte, tag byte, validity byte, then the body. The length
                 // byte is read and the stream rewound, so ReadBytes below gets the whole record.
@@ -805,7 +805,7 @@ namespace ConsolidatoreLightFMW2
                     {
                         #region CASO 100: Testa dello scontrino
 
-                        case Item_Sct.SCONTRINO_COMPLETO:
+                        case Item_Sct.header_sct:
                             {
                                 // From here until the trailer, records are attached to the receipt
                                 // just added. GiraScontrino set to true means there is no open
@@ -815,7 +815,7 @@ namespace ConsolidatoreLightFMW2
                                 // Every header should follow a trailer. Otherwise the previous
                                 // receipt is left without a trailer, and only a log line records
                                 // it.
-                                if (TagPrecedente != Item_Sct.TRAILER_SCT)
+                                if (TagPrecedente != Item_Sct.trailer_sct)
                                 {
                                     //viene rilevata la mancanza del trailer di scontrino
                                     LogFile("Manca il trailer per lo scontrino " + Scontrino.ToString(), 0, Int32.Parse(strMatricolaCassa), Scontrino);
@@ -932,7 +932,7 @@ namespace ConsolidatoreLightFMW2
                         #region CASO 59: Linked Doc
 
                         // Linked Doc                                                   
-                        case Item_Sct.RT_LINKED_DOC_SCT:
+                        case Item_Sct.rt_linked_doc_sct:
                             {
                                 if (!DocCollegatoLetto)
                                 {
@@ -955,7 +955,7 @@ namespace ConsolidatoreLightFMW2
                         #region CASO 102: Telemetria
 
                         // Telematic info
-                        case Item_Sct.RT_TELEMATIC_INFO_SCT:
+                        case Item_Sct.rt_telematic_info_sct:
                             {
                                 if (!bTrovatoScontrino && ElencoItemAggiunti.Count > 0 && !GiraScontrino)
                                 {
@@ -969,7 +969,7 @@ namespace ConsolidatoreLightFMW2
                         #region CASO 70: Contatori scontrino
 
                         // buffered data
-                        case Item_Sct.RT_DAILY_COUNTERS_SCT:
+                        case Item_Sct.rt_daily_counters_sct:
                             {
                                 if (!bTrovatoScontrino && ElencoItemAggiunti.Count > 0 && !GiraScontrino)
                                 {
@@ -983,7 +983,7 @@ namespace ConsolidatoreLightFMW2
                         #region CASO 71: Stato Stampante
 
                         // Stato Stampante
-                        case Item_Sct.RT_FILE_STATUS_SCT:
+                        case Item_Sct.rt_file_status_sct:
                             {
                                 if (!bTrovatoScontrino && ElencoItemAggiunti.Count > 0 && !GiraScontrino)
                                 {
@@ -997,7 +997,7 @@ namespace ConsolidatoreLightFMW2
                         #region CASO 72: Elenco aliquote interne
 
                         // vat status
-                        case Item_Sct.RT_VAT_STATUS_SCT:
+                        case Item_Sct.rt_vat_status_sct:
                             {
                                 if (!bTrovatoScontrino && ElencoItemAggiunti.Count > 0 && !GiraScontrino)
                                 {
@@ -1011,7 +1011,7 @@ namespace ConsolidatoreLightFMW2
                         #region CASO 44: Fidelity Card
 
                         // Fidelity
-                        case Item_Sct.FIDELITYCARD_SCT:
+                        case Item_Sct.fidelity_sct:
                             {
                                 if (!bTrovatoScontrino && ElencoItemAggiunti.Count > 0 && !GiraScontrino)
                                 {
@@ -1025,7 +1025,7 @@ namespace ConsolidatoreLightFMW2
                         #region CASO 47: Reboot
 
                         // Reboot
-                        case Item_Sct.SHUTDOWN_SCT:
+                        case Item_Sct.dati_boot_rev_sct:
                             {
                                 if (!bTrovatoScontrino && ElencoItemAggiunti.Count > 0 && !GiraScontrino)
                                 {
@@ -1039,8 +1039,8 @@ namespace ConsolidatoreLightFMW2
                         #region CASO 38 e 4: Resi
 
                         // Resi
-                        case Item_Sct.PRESELECTED_REFUND_SCT:
-                        case Item_Sct.UNPRESELECTED_REFUND_SCT:
+                        case Item_Sct.returnnonfisc_sct:
+                        case Item_Sct.return_sct:
                             {
                                 if (!bTrovatoScontrino && ElencoItemAggiunti.Count > 0 && !GiraScontrino)
                                 {
@@ -1066,7 +1066,7 @@ namespace ConsolidatoreLightFMW2
                                                 itemCollegato.LeggiItem();
                                                 switch ((Item_Sct)itemCollegato.aucAll[1])
                                                 {
-                                                    case Item_Sct.MODIFIER_SCT:
+                                                    case Item_Sct.modifier_sct:
                                                         //Modificatore dell'articolo
                                                         if (itemCollegato.vModifier_sct.fcValid == Convert.ToByte('V')) //verificando di non caricare modificatori di tipo contenitori vuoti
                                                         {
@@ -1102,7 +1102,7 @@ namespace ConsolidatoreLightFMW2
                                                             UscitoDalLoop = true;
                                                         }
                                                         break;
-                                                    case Item_Sct.VUOTO_SCT1:
+                                                    case Item_Sct.vuoti_sct:
                                                         //Vuoto associato all'articolo
                                                         itemCollegato.vVuoti_sct.vulPrevItemPointer = (uint)ProgressivoPrecedente;
                                                         mmstoredata.Seek(Posizione, SeekOrigin.Begin);
@@ -1163,7 +1163,7 @@ namespace ConsolidatoreLightFMW2
 
                         #region CASO 40: prenotazione premi
 
-                        case Item_Sct.REDEEM_RETURN_SCT:
+                        case Item_Sct.preno_sct:
                             {
                                 if (!bTrovatoScontrino && ElencoItemAggiunti.Count > 0 && !GiraScontrino)
                                 {
@@ -1176,7 +1176,7 @@ namespace ConsolidatoreLightFMW2
 
                         #region CASO 41: consegna premi
 
-                        case Item_Sct.REDEEM_DELIVERY_SCT:
+                        case Item_Sct.ritiro_sct:
                             {
                                 if (!bTrovatoScontrino && ElencoItemAggiunti.Count > 0 && !GiraScontrino)
                                 {
@@ -1189,12 +1189,12 @@ namespace ConsolidatoreLightFMW2
 
                         #region CASO 0: Articoli
                         // Tipo struttura DBM = DBM_PLU (PLU)
-                        case Item_Sct.PLU_SCT:
+                        case Item_Sct.plu_sct:
                             {
                                 if (!bTrovatoScontrino && ElencoItemAggiunti.Count > 0 && !GiraScontrino)
                                 {
-                                    if (item.aucAll[1] != Convert.ToByte(Item_Sct.PRESELECTED_REFUND_SCT)
-                                        && item.aucAll[1] != Convert.ToByte(Item_Sct.UNPRESELECTED_REFUND_SCT))
+                                    if (item.aucAll[1] != Convert.ToByte(Item_Sct.returnnonfisc_sct)
+                                        && item.aucAll[1] != Convert.ToByte(Item_Sct.return_sct))
                                     {
                                         ProgressivoItem++;
                                         ElencoItemAggiunti[ElencoItemAggiunti.Count - 1].ElencoArticoli.Add(new Articolo(item.vPlu_sct, ProgressivoItem));
@@ -1235,7 +1235,7 @@ namespace ConsolidatoreLightFMW2
                                                 itemCollegato.LeggiItem();
                                                 switch ((Item_Sct)itemCollegato.aucAll[1])
                                                 {
-                                                    case Item_Sct.MODIFIER_SCT:
+                                                    case Item_Sct.modifier_sct:
                                                         //Modificatore dell'articolo
                                                         if (itemCollegato.vModifier_sct.fcValid == Convert.ToByte('V')) //verificando di non caricare modificatori di tipo contenitori vuoti
                                                         {
@@ -1277,7 +1277,7 @@ namespace ConsolidatoreLightFMW2
                                                             { Posizione = Convert.ToUInt32(itemCollegato.vModifier_sct.vulItemPointer + PosInizioScontrino); }
                                                         }
                                                         break;
-                                                    case Item_Sct.STRING_SCT:
+                                                    case Item_Sct.string_sct:
                                                         //Campo stringa associato all'articolo
                                                         ProgressivoItem++;
                                                         vcBuf2[0] = itemCollegato.aucAll[2];
@@ -1295,7 +1295,7 @@ namespace ConsolidatoreLightFMW2
                                                             else Posizione = itemCollegato.vString_sct.vulItemPointer;
                                                         }
                                                         break;
-                                                    case Item_Sct.VUOTO_SCT1:
+                                                    case Item_Sct.vuoti_sct:
                                                         //Vuoto associato all'articolo
                                                         itemCollegato.vVuoti_sct.vulPrevItemPointer = (uint)ProgressivoPrecedente;
                                                         mmstoredata.Seek(Posizione, SeekOrigin.Begin);
@@ -1368,7 +1368,7 @@ namespace ConsolidatoreLightFMW2
 
                         #region CASO 1: Tender
 
-                        case Item_Sct.TENDER_SCT:
+                        case Item_Sct.tender_sct:
                             {
                                 if (!bTrovatoScontrino && ElencoItemAggiunti.Count > 0 && !GiraScontrino)
                                 {
@@ -1421,7 +1421,7 @@ namespace ConsolidatoreLightFMW2
 
                         #region CASO 34: Subtotale
 
-                        case Item_Sct.SUBTOTAL_SCT:
+                        case Item_Sct.subtotal_sct:
                             {
                                 if (!bTrovatoScontrino && ElencoItemAggiunti.Count > 0 && !GiraScontrino)
                                 {//Controlla la validità della della Data
@@ -1448,7 +1448,7 @@ namespace ConsolidatoreLightFMW2
 
                         #region CASO 2: Modificatori
 
-                        case Item_Sct.MODIFIER_SCT:
+                        case Item_Sct.modifier_sct:
                             {
                                 if (!bTrovatoScontrino && ElencoItemAggiunti.Count > 0 && !GiraScontrino)
                                 {
@@ -1521,8 +1521,8 @@ namespace ConsolidatoreLightFMW2
 
                         #region CASO 14 - Tessere cliente
 
-                        case Item_Sct.CUSTOMER_SCT:
-                        case Item_Sct.NON_SO_CISTOMER_SCT:
+                        case Item_Sct.customer_sct:
+                        case Item_Sct.customercont_sct:
                             {
                                 if (!bTrovatoScontrino && ElencoItemAggiunti.Count > 0 && !GiraScontrino)
                                 {
@@ -1535,7 +1535,7 @@ namespace ConsolidatoreLightFMW2
 
                         #region CASO 5: Offerte
 
-                        case Item_Sct.PROMOTION_SCT:
+                        case Item_Sct.offerta_sct:
                             {
                                 if (!bTrovatoScontrino && ElencoItemAggiunti.Count > 0 && !GiraScontrino)
                                 {
@@ -1568,7 +1568,7 @@ namespace ConsolidatoreLightFMW2
                                             if (contieneCodicePromo)
                                             {
                                                 item.vEvoPromo_sct.acCodice = item.vOfferta_sct.vsCodice.ToString().ToCharArray();
-                                                item.vEvoPromo_sct.vcRectag = Convert.ToByte(Item_Sct.EVOPROMO_SCT);
+                                                item.vEvoPromo_sct.vcRectag = Convert.ToByte(Item_Sct.evopromo_sct);
                                                 item.vEvoPromo_sct.fcValid = item.vOfferta_sct.fcValid;
                                                 item.vEvoPromo_sct.indexPacchetto = 1;
                                                 item.vEvoPromo_sct.UltimoPacchetto = 1;
@@ -1816,7 +1816,7 @@ namespace ConsolidatoreLightFMW2
 
                         #region CASO 21: Vuoti
 
-                        case Item_Sct.VUOTO_SCT1:
+                        case Item_Sct.vuoti_sct:
                             {
                                 if (!bTrovatoScontrino && ElencoItemAggiunti.Count > 0 && !GiraScontrino)
                                 {//Accesso alla struttura DBM_VUOTO per le occorrenze di tipo 1 (DBM_PLU)
@@ -1868,7 +1868,7 @@ namespace ConsolidatoreLightFMW2
 
                         #region CASO 22: Coupons (DBM_COUPON)
 
-                        case Item_Sct.DBM_COUPON:
+                        case Item_Sct.coupon_sct:
                             {
                                 if (!bTrovatoScontrino && ElencoItemAggiunti.Count > 0 && !GiraScontrino)
                                 {
@@ -1892,7 +1892,7 @@ namespace ConsolidatoreLightFMW2
 
                         #region CASO 24: Aliquote
 
-                        case Item_Sct.RIEPILOGO_IVA_SCT:
+                        case Item_Sct.aliquota_sct:
                             {
                                 if (!bTrovatoScontrino && ElencoItemAggiunti.Count > 0 && !GiraScontrino)
                                 {
@@ -1905,7 +1905,7 @@ namespace ConsolidatoreLightFMW2
 
                         #region CASO 8: SignON - Carica solo i signon e signoff detti operazionali
 
-                        case Item_Sct.SIGNON_SCT:
+                        case Item_Sct.operator_sct:
                             {
                                 if (!bTrovatoScontrino && ElencoItemAggiunti.Count > 0 && !GiraScontrino)
                                 {
@@ -1925,7 +1925,7 @@ namespace ConsolidatoreLightFMW2
 
                         #region Caso 9: Prestiti Diritti
 
-                        case Item_Sct.Item_Sct_Customer_Debt_Sct:
+                        case Item_Sct.rightslend_sct:
                             {
                                 if (!bTrovatoScontrino && ElencoItemAggiunti.Count > 0 && !GiraScontrino)
                                 {
@@ -1938,7 +1938,7 @@ namespace ConsolidatoreLightFMW2
 
                         #region Caso 10: Ritiri Diritti
 
-                        case Item_Sct.Item_Sct_Customer_Credit_Sct:
+                        case Item_Sct.rightsretir_sct:
                             {
                                 if (!bTrovatoScontrino && ElencoItemAggiunti.Count > 0 && !GiraScontrino)
                                 {
@@ -1951,7 +1951,7 @@ namespace ConsolidatoreLightFMW2
 
                         #region Caso 48 BAP
 
-                        case Item_Sct.BAP_DATA1:
+                        case Item_Sct.dati_bap_sct:
                             {
                                 if (!bTrovatoScontrino && ElencoItemAggiunti.Count > 0 && !GiraScontrino)
                                 {
@@ -1964,7 +1964,7 @@ namespace ConsolidatoreLightFMW2
 
                         #region Caso 50 BAP
 
-                        case Item_Sct.BAP_DATA2:
+                        case Item_Sct.dati_bap2_sct:
                             {
                                 if (!bTrovatoScontrino && ElencoItemAggiunti.Count > 0 && !GiraScontrino)
                                 {
@@ -1977,7 +1977,7 @@ namespace ConsolidatoreLightFMW2
 
                         #region Caso 51 AUTOCERT
 
-                        case Item_Sct.AUTOCERTIFICAZIONE_SCT:
+                        case Item_Sct.autocertificazione_sct:
                             {
                                 if (!bTrovatoScontrino && ElencoItemAggiunti.Count > 0 && !GiraScontrino)
                                 {
@@ -1990,15 +1990,15 @@ namespace ConsolidatoreLightFMW2
 
                         #region Caso 28/29: Prelievi e Versamenti Bvd
 
-                        case Item_Sct.TENDER_PICKUPLOAN_SCT:
-                        case Item_Sct.TENDER_LOAN_SCT:
+                        case Item_Sct.tenderpickup_sct:
+                        case Item_Sct.tenderloan_sct:
                             {
                                 if (!bTrovatoScontrino && ElencoItemAggiunti.Count > 0 && !GiraScontrino)
                                 {
                                     if (item.aucAll[2] == Convert.ToByte('V'))
                                     {
                                         ProgressivoItem++;
-                                        if (item.aucAll[1] == Convert.ToByte(Item_Sct.TENDER_LOAN_SCT))
+                                        if (item.aucAll[1] == Convert.ToByte(Item_Sct.tenderloan_sct))
                                         {
                                             infoTag.TagCassetto[0] = 'L';
                                             ElencoItemAggiunti[ElencoItemAggiunti.Count - 1].ElencoVersamenti.Add(new InfoPrelievoVersamento(item.vTenderPickupLoan_sct, ProgressivoItem));
@@ -2024,10 +2024,10 @@ namespace ConsolidatoreLightFMW2
 
                         #region Caso 30/31/32/33: Coupons e bollini
 
-                        case Item_Sct.DBM_COUP_PICKUPLOAN:
-                        case Item_Sct.DBM_COUP_LOAN:
-                        case Item_Sct.DBM_COUP_TAKENOUT:
-                        case Item_Sct.DBM_COUP_PUTIN:
+                        case Item_Sct.couponpickup_sct:
+                        case Item_Sct.couponloan_sct:
+                        case Item_Sct.bollinipickup_sct:
+                        case Item_Sct.bolliniloan_sct:
                             {
                                 // Coupon and voucher movements, reset records and strings are
                                 // taken even between trailer and header. They lack the
@@ -2035,7 +2035,7 @@ namespace ConsolidatoreLightFMW2
                                 if (!bTrovatoScontrino && ElencoItemAggiunti.Count > 0)
                                 {
                                     ProgressivoItem++;
-                                    if (item.aucAll[1] == Convert.ToByte(Item_Sct.DBM_COUP_LOAN) || item.aucAll[1] == Convert.ToByte(Item_Sct.DBM_COUP_PICKUPLOAN))
+                                    if (item.aucAll[1] == Convert.ToByte(Item_Sct.couponloan_sct) || item.aucAll[1] == Convert.ToByte(Item_Sct.couponpickup_sct))
                                     {
                                         infoTag.TagCassetto[0] = 'C';
                                         infoTag.NumVersamentoCassetto = (int)item.vBolcoupPickupLoan_sct.vdQty;
@@ -2055,13 +2055,13 @@ namespace ConsolidatoreLightFMW2
                         #endregion
 
                         #region Caso 36/37: AzzeraCCD bollini/coupons
-                        case Item_Sct.DBM_AZCOUPBOLL_PICKUP:
-                        case Item_Sct.DBM_AZCOUPBOLL_LOAN:
+                        case Item_Sct.couponccd_sct:
+                        case Item_Sct.bolliniccd_sct:
                             {
                                 if (!bTrovatoScontrino && ElencoItemAggiunti.Count > 0)
                                 {
                                     ProgressivoItem++;
-                                    if (item.aucAll[1] == Convert.ToByte(Item_Sct.DBM_AZCOUPBOLL_PICKUP))
+                                    if (item.aucAll[1] == Convert.ToByte(Item_Sct.couponccd_sct))
                                     {
                                         infoTag.TagCassetto[0] = 'C';
                                     }
@@ -2087,7 +2087,7 @@ namespace ConsolidatoreLightFMW2
                         #endregion
 
                         #region Caso 35: Dichiarato Tender AzzeraCCD
-                        case Item_Sct.TenderPickupLoan:
+                        case Item_Sct.tenderccd_sct:
                             {
                                 if (!bTrovatoScontrino && ElencoItemAggiunti.Count > 0)
                                 {
@@ -2112,7 +2112,7 @@ namespace ConsolidatoreLightFMW2
 
                         #region Caso 20: Stringhe di scontrino
 
-                        case Item_Sct.STRING_SCT:
+                        case Item_Sct.string_sct:
                             {
                                 if (!bTrovatoScontrino && ElencoItemAggiunti.Count > 0)
                                 {
@@ -2130,7 +2130,7 @@ namespace ConsolidatoreLightFMW2
 
                         #region Caso 46: Chiusura fiscale
 
-                        case Item_Sct.SRE_SCT:
+                        case Item_Sct.dati_chius_fiscale_sct:
                             {
                                 if (!bTrovatoScontrino && ElencoItemAggiunti.Count > 0 && !GiraScontrino)
                                 {
@@ -2144,7 +2144,7 @@ namespace ConsolidatoreLightFMW2
                         #region Caso 52: Evo Promo
 
                         // Evo Promo
-                        case Item_Sct.EVOPROMO_SCT:
+                        case Item_Sct.evopromo_sct:
                             {
                                 if (!bTrovatoScontrino && ElencoItemAggiunti.Count > 0 && !GiraScontrino)
                                 {
@@ -2169,7 +2169,7 @@ namespace ConsolidatoreLightFMW2
 
                         #region Caso 12: Rapporto Cassiere
                         // Tipo struttura DBM = Rapporto cassiere
-                        case Item_Sct.CASSRAPP_SCT:
+                        case Item_Sct.cassrapp_sct:
                             {
                                 if (!bTrovatoScontrino && ElencoItemAggiunti.Count > 0 && !GiraScontrino)
                                 {
@@ -2182,7 +2182,7 @@ namespace ConsolidatoreLightFMW2
 
                         #region CASO 200: Trailer di scontrino
 
-                        case Item_Sct.TRAILER_SCT:
+                        case Item_Sct.trailer_sct:
                             {
                                 if (!bTrovatoScontrino && ElencoItemAggiunti.Count > 0 && !GiraScontrino)
                                 {

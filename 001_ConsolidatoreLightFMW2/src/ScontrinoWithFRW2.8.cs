@@ -20,7 +20,7 @@ namespace ConsolidatoreLightFMW2
                 // Only line and subtotal discounts and surcharges that are valid and point to an
                 // item are spread here; the same filter is repeated below to compute the expected
                 // total.
-                if (_ElencoModificatori[i].vsType == (short)Tipi_modificatore.RigSconto || _ElencoModificatori[i].vsType == (short)Tipi_modificatore.Subtotale_SCONTO || _ElencoModificatori[i].vsType == (short)Tipi_modificatore.Subtotale_MAGGIORAZIONE || _ElencoModificatori[i].vsType == (short)Tipi_modificatore.RigMaggiorazione)
+                if (_ElencoModificatori[i].vsType == (short)Tipi_modificatore.ScontoAmmontareArticolo || _ElencoModificatori[i].vsType == (short)Tipi_modificatore.ScontoPercentualeArticolo || _ElencoModificatori[i].vsType == (short)Tipi_modificatore.MaggiorazionePercentualeArticolo || _ElencoModificatori[i].vsType == (short)Tipi_modificatore.MaggiorazioneAmmontareArticolo)
                 {
                     if (_ElencoModificatori[i].fcValid == 'V' && _ElencoModificatori[i].vulItemPointer > 0)
                     {
@@ -32,7 +32,7 @@ namespace ConsolidatoreLightFMW2
             decimal totaleModificatori = 0;
             for (int i = 0; i < _ElencoModificatori.Count; i++)
             {
-                if (_ElencoModificatori[i].vsType == (short)Tipi_modificatore.RigSconto || _ElencoModificatori[i].vsType == (short)Tipi_modificatore.Subtotale_SCONTO || _ElencoModificatori[i].vsType == (short)Tipi_modificatore.Subtotale_MAGGIORAZIONE || _ElencoModificatori[i].vsType == (short)Tipi_modificatore.RigMaggiorazione)
+                if (_ElencoModificatori[i].vsType == (short)Tipi_modificatore.ScontoAmmontareArticolo || _ElencoModificatori[i].vsType == (short)Tipi_modificatore.ScontoPercentualeArticolo || _ElencoModificatori[i].vsType == (short)Tipi_modificatore.MaggiorazionePercentualeArticolo || _ElencoModificatori[i].vsType == (short)Tipi_modificatore.MaggiorazioneAmmontareArticolo)
                 {
                     if (_ElencoModificatori[i].fcValid == 'V' && _ElencoModificatori[i].vulItemPointer > 0)
                     {
@@ -79,8 +79,8 @@ namespace ConsolidatoreLightFMW2
                         //sistemo valore sconti al plu
                         switch ((Tipi_modificatore)Rig.vsType)
                         {
-                            case Tipi_modificatore.RigMaggiorazione:
-                            case Tipi_modificatore.Subtotale_MAGGIORAZIONE:
+                            case Tipi_modificatore.MaggiorazioneAmmontareArticolo:
+                            case Tipi_modificatore.MaggiorazionePercentualeArticolo:
                                 // Surcharge value is based on ValoreScontiMauali, not on the
                                 // current surcharge value, so the previous surcharge is not
                                 // accumulated.
@@ -131,8 +131,8 @@ namespace ConsolidatoreLightFMW2
                             //sistemo valore sconti al plu
                             switch ((Tipi_modificatore)Rig.vsType)
                             {
-                                case Tipi_modificatore.RigMaggiorazione:
-                                case Tipi_modificatore.Subtotale_MAGGIORAZIONE:
+                                case Tipi_modificatore.MaggiorazioneAmmontareArticolo:
+                                case Tipi_modificatore.MaggiorazionePercentualeArticolo:
                                     resoSct.ValoreMaggiorazioniManuali = (double)((decimal)Math.Round(resoSct.ValoreScontiMauali, 2) + -1 * sctRig);
                                     resoSct.NumeroMaggiorazioniManualiApplicate += Convert.ToInt32(Rig.vdQty);
                                     break;
@@ -165,8 +165,8 @@ namespace ConsolidatoreLightFMW2
                                 //sistemo valore sconti al plu
                                 switch ((Tipi_modificatore)Rig.vsType)
                                 {
-                                    case Tipi_modificatore.RigMaggiorazione:
-                                    case Tipi_modificatore.Subtotale_MAGGIORAZIONE:
+                                    case Tipi_modificatore.MaggiorazioneAmmontareArticolo:
+                                    case Tipi_modificatore.MaggiorazionePercentualeArticolo:
                                         resoSct.ValoreMaggiorazioniManuali = (double)((decimal)Math.Round(resoSct.ValoreScontiMauali, 2) + sctRig);
                                         resoSct.NumeroMaggiorazioniManualiApplicate += Convert.ToInt32(Rig.vdQty);
                                         break;
@@ -206,14 +206,14 @@ namespace ConsolidatoreLightFMW2
             int CurrentProgr = 0;
             for (int i = 0; i < _ElencoModificatori.Count; i++)
             {
-                if (_ElencoModificatori[i].vsType == (short)Tipi_modificatore.SubtotaleManuale && _ElencoModificatori[i].fcValid == 'V')
+                if (_ElencoModificatori[i].vsType == (short)Tipi_modificatore.ScontoPercentualeSubtotale && _ElencoModificatori[i].fcValid == 'V')
                 {
                     for (int j = 0; j < _ElencoBAPDATA2.Count; j++)
                     {
                         if (_ElencoBAPDATA2[j].vusTipo == COMMENTO_SCONTO_COUPON)
                         {
                             InfoBAPDATA2 adata = _ElencoBAPDATA2[j];
-                            if (adata.ProgressivoNelloScontrino == (_ElencoModificatori[i].ProgressivoNelloScontrino + 1) && _ElencoModificatori[i].vsType == (short)Tipi_modificatore.SubtotaleManuale && adata.vusTipo == COMMENTO_SCONTO_COUPON && _ElencoModificatori[i].fcValid == 'V')
+                            if (adata.ProgressivoNelloScontrino == (_ElencoModificatori[i].ProgressivoNelloScontrino + 1) && _ElencoModificatori[i].vsType == (short)Tipi_modificatore.ScontoPercentualeSubtotale && adata.vusTipo == COMMENTO_SCONTO_COUPON && _ElencoModificatori[i].fcValid == 'V')
                             {
                                 ScontrinoWithFRW2.datiSpalmaturaEvoCoupon datiSetForSpalma = new ScontrinoWithFRW2.datiSpalmaturaEvoCoupon(_ElencoModificatori[i], adata);
                                 if (datiSetForSpalma.Algoritmo == Algoritmo && adata.ProgressivoNelloScontrino > CurrentProgr)
@@ -385,12 +385,12 @@ namespace ConsolidatoreLightFMW2
                         if (ScontoCoupon == false)
                         {
 
-                            if (_ElencoModificatori[i].vsType == (short)Tipi_modificatore.SubtotaleManuale || _ElencoModificatori[i].vsType == (short)Tipi_modificatore.Subtotale)
+                            if (_ElencoModificatori[i].vsType == (short)Tipi_modificatore.ScontoPercentualeSubtotale || _ElencoModificatori[i].vsType == (short)Tipi_modificatore.MaggiorazionePercentualeSubtotale)
                             {
                                 ProgressivoNelloScontrino = _TrailerScontrino.ProgressivoNelloScontrino;
                             }
 
-                            if (_ElencoModificatori[i].vsType == (short)Tipi_modificatore.Maggiorazione || _ElencoModificatori[i].vsType == (short)Tipi_modificatore.Sconto)
+                            if (_ElencoModificatori[i].vsType == (short)Tipi_modificatore.MaggiorazioneAmmontareSubtotale || _ElencoModificatori[i].vsType == (short)Tipi_modificatore.ScontoAmmontareSubtotale)
                             {
                                 ProgressivoNelloScontrino = _ElencoModificatori[i].ProgressivoNelloScontrino;
                             }
@@ -399,8 +399,8 @@ namespace ConsolidatoreLightFMW2
                             // counts as coming before the modifier.
                             if (ProgressivoNelloScontrino == -99) { ProgressivoNelloScontrino = Int32.MaxValue; }
 
-                            if (_ElencoModificatori[i].vsType == (short)Tipi_modificatore.SubtotaleManuale || _ElencoModificatori[i].vsType == (short)Tipi_modificatore.Subtotale
-                                || _ElencoModificatori[i].vsType == (short)Tipi_modificatore.Maggiorazione || _ElencoModificatori[i].vsType == (short)Tipi_modificatore.Sconto)
+                            if (_ElencoModificatori[i].vsType == (short)Tipi_modificatore.ScontoPercentualeSubtotale || _ElencoModificatori[i].vsType == (short)Tipi_modificatore.MaggiorazionePercentualeSubtotale
+                                || _ElencoModificatori[i].vsType == (short)Tipi_modificatore.MaggiorazioneAmmontareSubtotale || _ElencoModificatori[i].vsType == (short)Tipi_modificatore.ScontoAmmontareSubtotale)
                             {
                                 foreach (Articolo art in _ElencoArticoli)
                                 {
@@ -427,15 +427,15 @@ namespace ConsolidatoreLightFMW2
                             switch ((Tipi_modificatore)_ElencoModificatori[i].vsType)
                             {
                                 //sconto a livello di spesa
-                                case Tipi_modificatore.Subtotale:
-                                case Tipi_modificatore.SubtotaleManuale:
+                                case Tipi_modificatore.MaggiorazionePercentualeSubtotale:
+                                case Tipi_modificatore.ScontoPercentualeSubtotale:
                                     sottrazione = true;
                                     dRepartoSconto = dTotSpesaSconto;
                                     break;
 
                                 //sconto a livello di articolo
-                                case Tipi_modificatore.Maggiorazione:
-                                case Tipi_modificatore.Sconto:
+                                case Tipi_modificatore.MaggiorazioneAmmontareSubtotale:
+                                case Tipi_modificatore.ScontoAmmontareSubtotale:
 
                                     //SCONTO A LIVELLO DI REPARTO
                                     if (_ElencoModificatori[i].fcSelet == '1')

@@ -387,7 +387,7 @@ namespace ConsolidatoreLightFMW2
                 // ElencoAliquote.
                 foreach (InfoAliquoIva itemAliquotaProtagonistaDotata in ElencoAliquote)
                 {
-                    elencoIvaCalcolato.Add(UtilityFunctions.CloneExtension.MakeClone<InfoAliquoIva>(itemAliquotaProtagonistaDotata));
+                    elencoIvaCalcolato.Add(UtilityFunctions.CloneExtension.MakeClone(itemAliquotaProtagonistaDotata));
                 }
 
                 if (newAliquoteSetForRT.Count > 0)

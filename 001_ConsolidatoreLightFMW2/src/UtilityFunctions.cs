@@ -15,8 +15,8 @@ namespace ConsolidatoreLightFMW2
             private const int c_MemoryStreamInitialCapability = 51200*4; //200Kb
 
             /// <summary>
-            /// Copies every property of the struct into a new value; strings are immutable, so the
-            /// copy shares no mutable state with the source.
+            /// Copies every field of the VAT rate into a new object, so changing the copy leaves the
+            /// source as it was.
             /// </summary>
             static public InfoAliquoIva MakeClone(InfoAliquoIva data)
             {

@@ -51,7 +51,11 @@ namespace LibUtilitySct
         SIGNON_SCT, SIGNOFF_SCT, VOID_SCT, COMMESSO_SCT, SUSPEND_SCT, RECALL_SCT,
         UNKNOWN_SCT, RAPPORTO_SCT,CCDTYPE_SCT,OUTFISC_EFT_SCT,TRASFERIMENTO_SCT,
         CHIUSURAFISCALE_SCT,BOOTREV_SCT,BAP_DATA1_SCT,INFO_DATA1_SCT,
-        BAP_DATA2_SCT
+        BAP_DATA2_SCT,
+        // 001's names, valued as 002 reads the tag (1 sale, 5 opening, 6 closing, 7 return); training and
+        // after-sale have no known code, so they take codes of their own.
+        Transaction_sct = REGULARTYPE_SCT, True_sale_sct = SIGNON_SCT, Shutdown_sct = SIGNOFF_SCT, Refund_sct = VOID_SCT,
+        Training_sct = 21, AFTER_Sale_sct
     }
     /// <summary>
     /// Validity tags are stored as ASCII letter codes, not ordinals.

@@ -1,0 +1,2 @@
+// LibUtilityMSG: only `using` lines name it; no type of it is used.
+namespace LibUtilityMSG { }
