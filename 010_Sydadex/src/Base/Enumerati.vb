@@ -3,21 +3,86 @@ Namespace Base
     ''' <summary>
     ''' Enumerati condivisi dalle parti del gestionale.
     ''' </summary>
-    Public Class Enumerati
+    Public Module Enumerati
 
         Public Enum DocVendRiga_Tipo As Short
             Merce = 1
             Nota = 2
             FreccGiuInizio = 3
             FreccGiuFine = 4
+            ' Goods line: the article rows of FatturaPA_Export, ExportDocVendClienteFatt and the TP imports
+            Articolo = 1
+            Riga = 1
+            Riga_Articolo = 1
+            ' Text line: the rows every export leaves out of the goods (FatturaPA_Export, the transport-cost sum)
+            Note = 2
+            Descrizione = 2
+            Riga_Estesa = 2
+            Sconto = 5
         End Enum
 
         Public Enum DocVendRiga_TipoOmaggio As Short
+            ' Not free (FatturaPA_Export)
             NonOmaggio = 0
+            NO = 0
+            OmaggioCompleto = 1
         End Enum
 
         Public Enum Articolo_TipoVend As Short
+            ' By piece: the "quantity in Quantita" branch of every supplier-document import, Case Else of the
+            ' unit Select Cases, the generic articles of ExportContabilita, "PCE" in ExportDocVendClienteFatt
             QuantitaFissa = 0
+            Pezzo = 0
+            APezzo = 0
+            AlPezzo = 0
+            VenditaPezzo = 0
+            PezzoFisso = 0
+            TipoPezzo = 0
+            Unita = 0
+            Qta = 0
+            A = 0
+            AQuantita = 0
+            ACollo = 0
+            AConfezione = 0
+            acquisto = 0
+            ARTVEND_STD = 0
+            AZeroPerMille = 0
+            NonaMisura = 0
+            VendibileNoLettura = 0
+            QuantitaMisura = 0
+            ' By weight ("KG"/"KGM" in every unit Select Case; APesoAPezzo takes KG in ImportTPTerm)
+            Peso = 1
+            APeso = 1
+            VenditaPeso = 1
+            PesoVariabile = 1
+            Kilogrammo = 1
+            aKilogrammi = 1
+            atvKG = 1
+            TipoPesoCassa = 1
+            APesoAPezzo = 1
+            ' Fixed weight (pre-packed): SysEVOSQLite's TipoPesoFisso branch, Ditron and the Renvivo import
+            PesoFisso = 2
+            APesoFisso = 2
+            TipoPesoFisso = 2
+            ' By volume ("LT"/"LTR"; AMetro takes LT in ImportTPTerm, PrezzoVariabile is "LT" in ImportFlussiCeDi.10)
+            Volume = 3
+            ALitro = 3
+            Litro = 3
+            InLitri = 3
+            TipoLiquido = 3
+            PrezzoVariabile = 3
+            AMetro = 3
+            ' By length ("MT"/"MTR"; APesoAPrezzo takes MT in ImportTPTerm)
+            Lunghezza = 4
+            ALungMetro = 4
+            Metro = 4
+            InMetri = 4
+            UMeQMCollegata = 4
+            APesoAPrezzo = 4
+            ' By area
+            Area = 5
+            SUPERFICIE = 5
+            QtaACollo = 6
         End Enum
 
         ' Stati di testate offerte e coupon (OffertaTestata.CodStato, Coupon.CodStato).
@@ -394,6 +459,813 @@ Namespace Base
             NULL = -1
         End Enum
 
-    End Class
+        ' Stato articolo (Articolo.CodStato). 998 is the state ImportFlussiCeDi.8 writes for a new article not ready to sell.
+        Public Enum Articolo_CodStato As Short
+            ' No state: GetDSVarArt's default (active, disabled and cancelled articles)
+            None = -1
+            ' Aligned: the state ResetCodStato restores, the mark each till driver gives the articles it has
+            ' sent (Elaborato, Variato, Cancellazione, DaEscludereDaVarianti, DaNonEsportare, DaEliminare)
+            ' and the one ApplicaVarArt counts as applied (Eliminato); "A" is ImportTerm's active state
+            Attivo = 0
+            A = 0
+            Censito_Attivo = 0
+            Eliminato = 0
+            Elaborato = 0
+            Variato = 0
+            Cancellazione = 0
+            DaEscludereDaVarianti = 0
+            DaNonEsportare = 0
+            DaEliminare = 0
+            ' Changed, to send: the state ApplicaVarArt reads (DaVariare) and each import gives a changed article
+            DaVariare = 1
+            Modificato = 1
+            AttesaInvio = 1
+            DaInserire = 1
+            Attivo_InAggiornamento = 1
+            VariazioneStruttura = 1
+            DaConfermare = 1
+            DaEtichettare = 1
+            DaVerificare = 1
+            PoAcqPrSpPreContab = 1
+            ' Not active: ImportTerm writes N for every state but A
+            Disattivato = 2
+            N = 2
+            FuoriAssortim = 2
+            ' Cancelled, removal to send (Ditron's DaCancellare, the imports' cancelled and obsolete states)
+            Cancellato = 3
+            DaCancellare = 3
+            Annullato = 3
+            ToDel = 3
+            ObsoletoDefinitivo = 3
+            Sostituito = 4
+            Esaurito = 5
+            ' Imported from the central flows, reset after sending (VarArt)
+            Importato = 6
+            Importato_NoImportatoreDatiCEDI = 6
+            DaVarExPos = 7
+            ' Error: one value with the till-code and scale-code logs ApplicaVarArt compares with it
+            Errore = 9
+            ' New: the state each import gives the article it creates
+            Nuovo = 998
+            AttesaAttivazioneLocale = 998
+            AttesaDiVerifica_AppenaCaricata = 998
+            Importato_ConImportatoreDatiCEDI = 998
+            NuovoDaCompletare = 998
+            DaValorizzare = 998
+            Abilitato = 998
+            Bozza = 998
+            DaCompletare = 998
+            PREVISTO = 998
+        End Enum
+
+        Public Enum Articolo_HoReCaTipoArt As Short
+            Tabacchi = 1
+        End Enum
+
+        ' Tipo articolo-fornitore (importato da ImportFlussiCeDi.12; nessun membro nominato).
+        Public Enum Articolo_TipoArtForn As Short
+            NonDefinito = 0
+        End Enum
+
+        ' Stato codice cassa (Articolo_CodiciCassa.CodStato).
+        Public Enum ArtCodiceCassa_Stato As Short
+            ' Aligned: the state ResetCodStato restores, the mark each till driver gives the codes it has sent
+            ' (Elaborato, Variato, Cancellazione, DaEscludereDaVarianti, DaNonEsportare, TPListini's
+            ' CodiceCassaEsportato) and the ones ApplicaVarArt counts as applied (Eliminata, DaEliminare)
+            Attivo = 0
+            Elaborato = 0
+            Variato = 0
+            Cancellazione = 0
+            DaEscludereDaVarianti = 0
+            DaNonEsportare = 0
+            CodiceCassaEsportato = 0
+            Eliminata = 0
+            DaEliminare = 0
+            ' New code: the "new barcode" branch of each import (ImportFlussiCeDi.2/.4/.5/.6/.7/.9/.10/.13, document imports)
+            Nuovo = 1
+            AttesaAttivazioneLocale = 1
+            CodiceAttivoDefinitivo = 1
+            PerCassa = 1
+            Verificato = 1
+            Errati = 1
+            DaInserire = 1
+            Censito_Attivo = 1
+            [Default] = 1
+            ' Moved to another article: the parallel "code on another article" branch of those imports
+            Modificato = 2
+            AttesaAttivazione = 2
+            Attivo_InCodifica = 2
+            OK = 2
+            ' Deleted, removal to send (SysEVO deletes Eliminato codes, VarArt drops DeletedOnPdC after sending)
+            Cancellato = 3
+            DaCancellare = 3
+            Eliminato = 3
+            DeletedOnPdC = 3
+            Importato = 4
+            Errore = 9
+        End Enum
+
+        ' Tipo codice cassa (Articolo_CodiciCassa.CodTipo); 7, 9 and 11 as the Teldario names give them.
+        Public Enum ArtCodiceCassa_Tipo As Short
+            Non_definito = 0
+            ' Full barcode: SysEVO's BarCodeUnità branch is SysEVOSQLite's CodiceEAN13 (FlagEan2 1/6)
+            EAN13 = 1
+            EAN = 1
+            CodiceEAN13 = 1
+            BarCodeUnità = 1
+            UpcEan = 1
+            Tradizionale = 1
+            ' Reduced code: BarCodeNum2 is SysEVOSQLite's CodiceRidottoEAN13 (FlagEan2 2/7)
+            CodiceRidotto = 2
+            CodiceRidottoEAN13 = 2
+            BarCodeNum2 = 2
+            Ean8 = 3
+            ITF = 4
+            ' The till's own code
+            Interno = 5
+            Internal = 5
+            Codice = 5
+            CodiceCassa = 5
+            Codice_Cassa = 5
+            Plu = 6
+            Monouso_Bil_preval_tipo_7_json = 7
+            CodiceTareDiPeso = 8
+            Monouso_Bil_pesoprev_tipo_9_json = 9
+            Bilancia = 10
+            Monouso_bil_prezzot_tipo_11_json = 11
+            CodCassaOfferta = 12
+            ' Fidelity points collection code (Ditron, ImportFlussiCeDi.12)
+            RaccoltaFid = 13
+            RaccoltaPunti = 13
+            ProprioDaCoupons = 14
+            PrincipaleAggiuntivo = 15
+            ACQ = 16
+        End Enum
+
+        ' ExportContabilita compares CodTipoVendArt with it: Generico is the by-piece sale type.
+        Public Enum ArtCodiciCassa_Tipo As Short
+            Generico = Articolo_TipoVend.QuantitaFissa
+        End Enum
+
+        ' Stato codice bilancia (Articolo_CodiciBilancia.CodStato).
+        Public Enum ArtCodiceBilancia_Stato As Short
+            ' Aligned: the state ResetCodStato restores, the mark the scale drivers give the codes they have
+            ' sent (Bizerba Variato, Mettler/Omega DaEliminare, DaNonEsportare), ApplicaVarArt's applied state
+            ' (Eliminata) and OK (ImportFlussiCeDi.5)
+            Allineato = 0
+            Variato = 0
+            DaNonEsportare = 0
+            DaEliminare = 0
+            Eliminata = 0
+            OK = 0
+            ' New code
+            Nuovo = 1
+            DaInserire = 1
+            ' Changed code
+            Modificato = 2
+            DaModificare = 2
+            ' Removal from the scale to send (ExportDatiBilancia's delete record; VarArt drops DeletedOnPdC after sending)
+            DaEliminare_ManoBilancia = 3
+            DeletedOnPdC = 3
+            Importato = 4
+            Errore = 9
+        End Enum
+
+        Public Enum ArtCodiceBilancia_Tipo As Short
+            ' Weighed at the scale: Peso_NETTO writes "0", CodArtPLU is column 53 = "0"
+            Peso_NETTO = 0
+            Sfuso = 0
+            DaBilancia = 0
+            NormaleFunzionalita = 0
+            CodArtPLU = 0
+            ' Pre-packed: Peso_LORDOP writes "1"
+            Peso_LORDOP = 1
+            Preconfezionamento = 1
+            Preconfezionato = 1
+            LibFunzionalita = 1
+            CodArtGS1 = 1
+            Calcolo = 2
+            Fisso = 3
+        End Enum
+
+        Public Enum ArtFornPrezzoListino_Tipo As Short
+            ' No valid type (rows not saved)
+            NULL = -1
+            NonValorizzato = -1
+            ' Base list price: the plain price branch of each import (an open-ended validity is Inserimento)
+            BASE = 0
+            Normale = 0
+            Listino = 0
+            Prezzo = 0
+            Baseline = 0
+            Anagrafico = 0
+            Acquisto = 0
+            Inserimento = 0
+            Prezzo_Negoziato = 0
+            ' Promotional price
+            PROMOZIONALE = 1
+            Promo = 1
+            Promozione = 1
+            Offerta = 1
+        End Enum
+
+        Public Enum ArtStoricoLotti_Tipo As Short
+            NonDefinito = 0
+        End Enum
+
+        ' Documento di un lotto: TPDocPV_Export writes the first name, ImportTracciatiBase reads the second.
+        Public Enum ArtStoricoLotti_TipoDoc As Short
+            ' Purchase document
+            DocAcq = 1
+            Acquisto = 1
+            ' Goods transfer
+            DocTrasfMerci = 2
+            TrasferimentoMerc = 2
+            ' Sale to a customer
+            DocVend = 3
+            VenditaCliente = 3
+            LottoAzioneCommPV = 4
+        End Enum
+
+        ' Natura IVA della FatturaPA: N1 = 1, N2.1 = 21 ...
+        Public Enum AliquoteIVA_FatturaPA_Natura As Short
+            Natura1 = 1
+            Natura2 = 2
+            Natura2_1 = 21
+            ' N2.2 (ImportAnagTabacchi)
+            Natura2_2 = 22
+            N2_2 = 22
+            Natura3 = 3
+            Natura3_1 = 31
+            Natura3_2 = 32
+            Natura3_3 = 33
+            Natura3_4 = 34
+            Natura3_5 = 35
+            Natura3_6 = 36
+            Natura4 = 4
+            Natura5 = 5
+            Natura6 = 6
+            Natura6_1 = 61
+            Natura6_2 = 62
+            Natura6_3 = 63
+            Natura6_4 = 64
+            Natura6_5 = 65
+            Natura6_6 = 66
+            Natura6_7 = 67
+            Natura6_8 = 68
+            Natura6_9 = 69
+            Natura7 = 7
+        End Enum
+
+        Public Enum ClienteFatt_FatturaPA_EsigibilitaIVA As Short
+            Immediata = 0
+            Differita = 1
+            ConScissionePagamenti = 2
+        End Enum
+
+        Public Enum ClienteFatt_FatturaPA_Tipo As Short
+            SoggettoConPartitaIVA = 0
+            PrivatoConCF = 1
+            PrivatoSenzaCF = 2
+            AziendaFuoriUE = 3
+        End Enum
+
+        Public Enum ClienteFatt_TipoFileExportDocVend As Short
+            [Nothing] = 0
+            PAM_Euritmo = 1
+            TPDocCliente = 2
+        End Enum
+
+        ' Soglie dei coupon (CouponSoglieSpesa.CodTipo, the column of CouponSogliaSpesa_Tipo).
+        Public Enum Coupon_TipoSoglia As Short
+            Emissione = 0
+            Redenzione = 1
+        End Enum
+
+        ' ID dell'unità di misura "confezione" (ImportDocAcqForn.2 gives 1 to every unit not by weight, volume or length).
+        Public Enum CUMQta As Short
+            Conf = 1
+        End Enum
+
+        ' Tipo riga documento di acquisto (DocAcqRiga.CodTipo).
+        Public Enum DocAcqRiga_Tipo As Short
+            ' Goods line: the article line of each supplier-document import
+            Articolo = 1
+            ArticoloARigoConLotti = 1
+            Normale = 1
+            RigaMerce = 1
+            ' Text line
+            Commento = 2
+            Descrittiva = 2
+            Messaggio = 2
+            NonCensito = 5
+            Variabile = 6
+            SpeseAggiuntive = 7
+            CauzioneNoSconto = 8
+            CorrispettivoCessione = 9
+            Conto_Lavoro = 10
+            CessaD = 11
+            OnyAciclico = 12
+        End Enum
+
+        ' Omaggio della riga di acquisto (DocAcqRiga.CodOmaggio).
+        Public Enum DocAcqRiga_TipoOmaggio As Short
+            Normale = 0
+            Omaggio = 1
+            Campione = 2
+        End Enum
+
+        ' The same column as DocAcqRiga_TipoOmaggio under the name ImportDocAcqForn.9 gives it.
+        Public Enum DocAcqRiga_Omaggio As Short
+            Normale = DocAcqRiga_TipoOmaggio.Normale
+            Omaggio = DocAcqRiga_TipoOmaggio.Omaggio
+        End Enum
+
+        Public Enum DocAcqRiga_TipoPrezzo As Short
+            ' Price read from the supplier's document or list: the one each document import gives its lines
+            Listino = 0
+            Acquisto = 0
+            Acquisto_PuntoVendita = 0
+            BASE = 0
+            CostoScontoUnico = 0
+            FORN = 0
+            ListinoConfermato = 0
+            ListinoForn = 0
+            ListinoNetto = 0
+            NonDefinito = 0
+            PrezzoNettoFattura = 0
+            ProveniendoDaDocAcqFornitore = 0
+            Standard = 0
+            SuListino = 0
+            ' From the valid supplier price list in the registry (ImportTerm)
+            ListinoFornFisso = 1
+            UltimoAcquisto = 2
+        End Enum
+
+        Public Enum DocAcqTestata_Stato As Short
+            ' Open, to check: the state each document import gives the header it creates (NonSet when
+            ' the financial documents are managed, ImportTracciatiBase)
+            Aperto = 0
+            Acquisito = 0
+            Archiviato = 0
+            DaCompletare = 0
+            DaOrdinare = 0
+            InCorso = 0
+            Inviato_al_Punto_Vendita = 0
+            Modificabile = 0
+            NonElaborato = 0
+            NonSet = 0
+            SenzaErrori = 0
+            ToImport = 0
+            daValidare = 0
+            unknown = 0
+            Confermato = 1
+            Inviato = 2
+            Cancellato = 3
+        End Enum
+
+        ' Tipo documento di acquisto (DocAcqTestata.CodTipo; written as a number in the TP files).
+        Public Enum DocAcqTestata_Tipo As Short
+            unknown = 0
+            ' Delivery note: the plain document type of each supplier-document import
+            DDT = 1
+            Doc_DDT = 1
+            BollaAcquisto = 1
+            BollaIngresso = 1
+            BollaCedi = 1
+            Carico = 1
+            DocAccPC = 1
+            DocumentoAcquisto = 1
+            Acquisto = 1
+            Normale = 1
+            Fattura = 2
+            NotaDiCredito = 3
+            ' Return
+            Reso = 4
+            BollaDiReso = 4
+            FatturaReso = 5
+            Ordine = 6
+            OrdRifornimento = 7
+            OrdineDeposito = 8
+            ConsegnaDeposito = 9
+            Controllo = 10
+            CoCoFo = 11
+            Preventivo = 12
+            Carico_Ajust = 13
+            Bonifica = 14
+            BollaOmaggio = 15
+        End Enum
+
+        Public Enum DocTrasfMerciRighe_Tipo As Short
+            Articolo = 1
+        End Enum
+
+        Public Enum DocTrasfMerciTestate_Stato As Short
+            Pronto = 0
+            Inviata = 1
+            Confermato = 2
+        End Enum
+
+        Public Enum DocVendTestata_AspettoBeni As Short
+            ASalve = 1
+            Pacchi = 2
+        End Enum
+
+        Public Enum DocVendTestata_Porto As Short
+            Partenza = 1
+            Assegnato = 2
+        End Enum
+
+        Public Enum DocVendTestata_Stato As Short
+            DaElaborare = 0
+            DaCompletare = 1
+            Confermato = 2
+        End Enum
+
+        ' Tipo documento di vendita (DocVendTestata.CodTipo).
+        Public Enum DocVendTestata_Tipo As Short
+            ' Invoice
+            Fattura = 1
+            FatturaVend = 1
+            FatturaVendita = 1
+            FattureDiVendita = 1
+            ' Accompanying invoice
+            FatturaAccompagnatoriaVend = 2
+            FattAcc = 2
+            ' Delivery note
+            DDT = 3
+            DDTVend = 3
+            ' Credit note
+            NotaCredito = 4
+            NotaCreditoVend = 4
+            NotaDebito = 5
+            FatturaSempl = 6
+            FatturaDiff = 7
+            PreFatture = 8
+            Scontrini = 9
+            NoteDiPagamento = 10
+            Controllo = 11
+            Ordine = 12
+        End Enum
+
+        Public Enum DocVendTestata_TipoTrasporto As Short
+            NonDefinito = 0
+            Corriere = 1
+        End Enum
+
+        ' Tipo dettaglio cassetto (EDrawerTransactionDetail.Tipo): one per list of EDrawerTrans.
+        Public Enum EDrawerTransactionDetails_Tipo As Short
+            Inseriti = 1
+            Erogati = 2
+            Trasferiti = 3
+            Generico1 = 4
+            Generico2 = 5
+            Generico3 = 6
+            Generico4 = 7
+        End Enum
+
+        Public Enum EOD_StatoTrasm As Short
+            Non_definita = 0
+            Non_Trasmesso = 1
+            Trasmissione_in_corso = 2
+            Trasmesso = 3
+        End Enum
+
+        ' Condizioni di pagamento FatturaPA: TP01 = 1 ...
+        Public Enum FatturaPA_InfoPagamento_Condizioni As Short
+            PagamentoAFunPagamento = 1
+            PagamentoRateale = 2
+            AnticipoDoc = 3
+        End Enum
+
+        ' Modalità di pagamento FatturaPA: MP01 = 1 ...
+        Public Enum FatturaPA_InfoPagamento_Modalita As Short
+            Contanti = 1
+            AssegnoBancarioLiberoIntrasferibile = 2
+            AssegnoCirolare = 3
+            Caccidifondi = 4
+            Bonifico = 5
+            AssegnoBancario = 6
+            BollettinoBancaPostale = 7
+            ManRID = 8
+            AccreditoSuContoBancoPosta = 9
+            BonificoBancoPosta = 10
+            Sdd = 11
+            Lottopagamento = 12
+            PresentazioneDominio = 13
+            SepaDirectDebit = 14
+            SepaDirectDebitB2B = 15
+            Procedura = 16
+            Vaglia = 17
+            Posta = 18
+            Annullo = 19
+            SepaDirectDebitCore = 20
+            PagoPA = 21
+            IPTHiddenModeMBT = 22
+        End Enum
+
+        ' Stato di trasmissione FatturaPA dei documenti di vendita.
+        Public Enum FatturaPA_StatoTrasm As Short
+            NonAncoraTrasmesso = 1
+            RecapitataInvioSDI = 2
+            Report = 3
+            ' Waiting for the export: the documents FatturaPA_Export and ExportDocVendClienteFatt select ("stato 998")
+            DaTrasmettere = 998
+            AttesaEsportazione = 998
+        End Enum
+
+        ' Tipo FatturaPA ricevuta: TD01 = 1 ...
+        Public Enum FatturePA_Tipo As Short
+            Fattura = 1
+            Acconto_Anticipo = 2
+            Acconto_Anticipo_Su_Parcella = 3
+            NotaDiCredito = 4
+            NotaDiDebito = 5
+            Parcella = 6
+        End Enum
+
+        Public Enum Fornitore_TipoFileAnagArt As Short
+            NONDEFINITO = 0
+            MODERNA = 1
+            MODERNARI = 2
+            SIDISTELISOFTROMA = 3
+            ECOR = 4
+            GAMBARDELLA = 5
+            SIDISWINCOSMOS = 6
+            CRAITIRRENO = 7
+            SISACENTROSUD_DISMESSO = 8
+            GRUPPODIPALO = 9
+            SISACENTROSUD = 10
+        End Enum
+
+        ' Tracciato dei documenti del fornitore (Fornitore.CodTipoFileDoc), in the order of ImportDocAcqForn.13's Select Case.
+        Public Enum Fornitore_TipoFileDoc As Short
+            DocNone = 0
+            DocSAIS = 1
+            DocPAC = 2
+            DocMaiorana = 3
+            DocGambardella = 4
+            DocPilato = 5
+            DocSidis = 6
+            DocCrai = 7
+            DocSDA = 8
+            DocGrieco = 9
+            DocIngromarket = 10
+            DocProdis = 11
+            DocViscio = 12
+            DocModerna = 13
+            DocUnicoopTirreno = 14
+            DocOblerex = 15
+            DocMaioranaAffiliati = 16
+            DocDolceCapanna = 17
+            DocDolceCapannaCash = 18
+            DocGottardo = 19
+            DocStarHolding = 20
+            DocPratesi = 21
+            DocDiPalo = 22
+            DocMagoSolProf = 23
+            DocCaramico = 24
+            DocSidisWinCosmos = 25
+            DocMonge = 26
+            DocLeDelizie = 27
+            DocBava = 28
+            DocSigmaCampania = 29
+            DocOveralGdo = 30
+            DocPetrillo = 31
+            DocBellu = 32
+            DocCasaPiu = 33
+            DocVitulano = 34
+            DocBirImport = 35
+            TrattProdDocCliente = 36
+            DocFatigati = 37
+            DocEsseci = 38
+            DocCesar = 39
+            DocGMF = 40
+            DocGMFAffiliati = 41
+        End Enum
+
+        ' Codici delle gestioni (tabella Gestioni, Settings.Gestioni.GetCodAbilitazione).
+        Public Enum Gestioni As Short
+            Area_AnagraficheArt_RepartiStat = 1
+            OFFERTE = 2
+        End Enum
+
+        Public Enum Inventario_Stato As Short
+            Bozza = 0
+            Chiuso = 1
+        End Enum
+
+        Public Enum Inventario_Tipo As Short
+            NonDefinito = 0
+        End Enum
+
+        Public Enum Lingua As Short
+            None = 0
+            ' Italian
+            Italiano = 1
+            IT = 1
+        End Enum
+
+        ' Giorni di attivazione dell'offerta (Wincor: Giorno1 = lunedì).
+        Public Enum OffertaTestata_CodGGAttivazione As Short
+            Giorno1 = 1
+            Giorno2 = 2
+            Giorno3 = 3
+            Giorno4 = 4
+            Giorno5 = 5
+            Giorno6 = 6
+            Giorno7 = 7
+        End Enum
+
+        Public Enum PagamentiBase_Tipo As Short
+            RimessaDiretta = 1
+            RiBa = 2
+            Bonifico = 3
+            Assegno = 4
+            Carta_di_Credito = 5
+        End Enum
+
+        Public Enum PuntoVendita_CodModelloBilance As Short
+            Nessuno = 0
+            Bizerba_WinSWGX = 1
+            Bizerba_WinSWGX4 = 2
+            MettlerWinShop = 3
+            Omega = 4
+            Zenith = 5
+        End Enum
+
+        ' Modello casse del punto vendita: ApplicaVarArt picks the till driver, ImportDatacollect the reader.
+        Public Enum PuntoVendita_CodModelloCasse As Short
+            TPVariazioni = 1
+            WincorEveo = 2
+            WincorEveoMTTP = 3
+            ' SysEVO: its driver (SysEVO) and its reader (ImportSystemDC)
+            SysEvo = 4
+            eSystem = 4
+            SysEvoSQLite = 5
+            ' NetPOS LeonardoWin: driver Ditron_NetPos, reader ImportNetPosDC
+            NetPos = 6
+            eLeonardoWin = 6
+            ' Procas: driver BelteNix, reader ImportBelteNix
+            BelteNix = 7
+            eProcas = 7
+            ' The stores InterfacciamentoIlConto serves
+            IlConto = 8
+            Senaf = 8
+            eSystemOrafo = 9
+            eLeonardoMicro = 10
+            eMPoint = 11
+            ExportEsterno = 12
+            eMagazzinoEsterno = 13
+            eShopDirector = 14
+            Epos_3G = 15
+            TomprintBill = 16
+            SeicentoDl = 17
+            Cripto_Cassa = 18
+            Deposito_Sede_CASIP_Azienda = 19
+        End Enum
+
+        Public Enum PuntoVendita_CodModelloEtichette As Short
+            Nessuno = 0
+            TeldarioProfimax = 1
+            TeldarioProfimaxParam1 = 2
+        End Enum
+
+        Public Enum PuntoVendita_FatturaPA_RegimeFiscale As Short
+            RegimeMargine = 1
+        End Enum
+
+        ' Versione del tracciato TPVariazioni (0: the other price layout of ExportTPVariazioni).
+        Public Enum PuntoVendita_VerTPVariazioni As Short
+            TpVariazioni_99_9_99_999 = 1
+        End Enum
+
+        ' Stato scontrino (Scontrino.CodStato).
+        Public Enum Scontrini_Stato As Short
+            ' Valid: the readers' Valido is the issued state the accounting export selects
+            Valido = 0
+            Emesso = 0
+            Confermato = 0
+            Annullato = 1
+            ELABORATO = 2
+        End Enum
+
+        ' Tipo scontrino (Scontrino.CodTipo); ImportSystemDC's transaction tags give 1 to 7.
+        Public Enum Scontrini_Tipo As Short
+            ' Sale receipt (NetPos type 1)
+            Vendita = 1
+            Fiscale = 1
+            FiscaleTessera = 2
+            Pagamento = 3
+            Prelievo = 4
+            Apertura = 5
+            Chiusura = 6
+            Reso = 7
+            ' Non-fiscal receipt
+            NONFISCALE = 8
+            NoFiscale = 8
+            ANNULLO = 9
+            SCARICO = 10
+            DocSospeso = 11
+            TipoDR = 12
+        End Enum
+
+        ' Stato riga scontrino (ScontrinoDettaglio.CodStato), the same values as Scontrini_Stato.
+        Public Enum ScontrinoDettaglio_Stato As Short
+            ' Valid: the readers' Valido is the eNormale ImportDC selects and the issued state of the exports
+            Valido = 0
+            eNormale = 0
+            Emesso = 0
+            Confermato = 0
+            Annullato = 1
+            DA_ELABORARE = 2
+        End Enum
+
+        ' Tipo riga scontrino (ScontrinoDettaglio.CodTipo): the readers write it, ImportDC splits the discounts by it.
+        Public Enum ScontrinoDettaglio_Tipo As Short
+            ' Article sale: the readers' sale line is ImportDC's eArticolo
+            Vendita = 1
+            Normale = 1
+            eArticolo = 1
+            Articolo = 1
+            eArtListino = 2
+            eArtScontato = 3
+            Reso = 4
+            ' Article discount: ImportDC's eSconto (NetPos Offerta_t, BelteNix Offerta)
+            eSconto = 5
+            Offerta_t = 5
+            Offerta = 5
+            SCONTO = 5
+            ' Payment: ExportTracciatiBase writes Tender rows, ImportTracciatiBase reads TenderED
+            Pagamento = 6
+            Tender = 6
+            TenderED = 6
+            RESTO = 7
+            Fidelity = 8
+            PuntiFidelity = 9
+            RitiroPremio = 10
+            PrenotazionePremio = 11
+            Prelievo = 12
+            Versamento = 13
+            VAR = 14
+            TipoRF = 15
+            TipoDR = 16
+            TipoRC = 17
+            TipoRP = 18
+            TipoRS = 19
+            TipoBO = 20
+            InscrizioneFid = 21
+            ' Receipt-level discount, spread over the articles by ImportDC (eScontoTotale): 998 as ImportSystemDC
+            ' writes it ("Dati Senza") and BelteNix names it; NetPos Offerta_f
+            eScontoTotale = 998
+            Offerta_f = 998
+            FileDC0998 = 998
+            Senza = 998
+            Sconto_a_cascata = 998
+            ScontoSubTotale = 998
+        End Enum
+
+        ' Modo di immissione della riga (ScontrinoDettaglio.CodTipoInput).
+        Public Enum ScontrinoDettaglio_TipoInput As Short
+            ' Unknown: each reader's third case
+            [Default] = 0
+            Nullo = 0
+            Non_Noto = 0
+            ' Keyboard
+            Tastiera = 1
+            Manuale = 1
+            ' Code scanned
+            Codice = 2
+            Bar_Code_Scanning = 2
+            Mouse = 3
+            IlConto = 4
+        End Enum
+
+        ' Origine del prezzo della riga (ScontrinoDettaglio.CodTipoPrezzo).
+        Public Enum ScontrinoDettaglio_TipoPrezzo As Short
+            ' Unknown: each reader's third case
+            [Default] = 0
+            Nullo = 0
+            Non_Noto = 0
+            ' Keyed in
+            Manuale = 1
+            Immesso = 1
+            Digitato = 1
+            ' From the registry
+            Anagrafica = 2
+            Desunto = 2
+            Listino = 2
+            Dichiarato = 3
+        End Enum
+
+        Public Enum TesseraFid_Stato As Short
+            Attiva = 1
+        End Enum
+
+        Public Enum TipoValorizzazioneMagazzino As Short
+            UltimoPrezzoAcq = 1
+        End Enum
+
+    End Module
 
 End Namespace
