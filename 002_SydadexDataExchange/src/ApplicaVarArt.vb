@@ -761,7 +761,7 @@ Public Class ApplicaVarArt
         Log.WriteLog(Log.LevelType.Debug, Log.LoggerType.None, "Inizio generazione file variazioni Teldario Profimax.", Nothing, Nothing)
 
         Dim Teldario As New TeldarioProfimax(VarArt, Offerte, IDPV, IDClusterPrezzi)
-        Teldario.Execute()
+        Teldario.ApplicaVarArticolo()
 
         Log.WriteLog(Log.LevelType.Debug, Log.LoggerType.None, "Fine generazione file variazioni Teldario Profimax.", Nothing, Nothing)
 
@@ -774,7 +774,7 @@ Public Class ApplicaVarArt
         Log.WriteLog(Log.LevelType.Debug, Log.LoggerType.None, "Inizio generazione file variazioni Teldario Profimax (Personalizzazione 1).", Nothing, Nothing)
 
         Dim Teldario As New TeldarioProfimax(VarArt, Offerte, IDPV, IDClusterPrezzi) With {.CodPersonalizzazione = 1}
-        Teldario.Execute()
+        Teldario.ApplicaVarArticolo()
 
         Log.WriteLog(Log.LevelType.Debug, Log.LoggerType.None, "Fine generazione file variazioni Teldario Profimax (Personalizzazione 1).", Nothing, Nothing)
 

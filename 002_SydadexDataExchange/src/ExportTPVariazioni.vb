@@ -2269,7 +2269,7 @@ Public Class ExportTPVariazioni
                     For Each RowOffTestata In .Select(CommandFilter)
                         '  SOLO PER PV CORRENTE
                         If CInt(RowOffTestata("IDClusterPrezzi")) = _PuntoVendita.IDClusterPrezzi _
-                            AndAlso Not Array.IndexOf(Of String)(RowOffTestata("IDPVAttivazione").ToString.Split("|"c, StringSplitOptions.None), _PuntoVendita.ID.ToString) = -1 Then
+                            AndAlso Not Array.IndexOf(Of String)(RowOffTestata("IDPVAttivazione").ToString.Split({"|"c}, StringSplitOptions.None), _PuntoVendita.ID.ToString) = -1 Then
                             For Each RowDett In RowOffTestata.GetChildRows("TestateOff_DettaglioOff")
                                 ' Array.IndexOf throws ArgumentNullException when
                                 ' IDsRepartiEsclusi is Nothing, so the property must hold an
@@ -2387,7 +2387,7 @@ Public Class ExportTPVariazioni
                             ' exact whole piece. For example, "3|12|40" matches the ID 12 but not
                             ' 1 or 4. A header that fails the cluster or store test writes
                             ' nothing, but all its detail rows are still marked DaNonEsportare.
-                            If Not Array.IndexOf(Of String)(RowOffTestata("IDPVAttivazione").ToString.Split("|"c, StringSplitOptions.None), _PuntoVendita.ID.ToString) = -1 Then
+                            If Not Array.IndexOf(Of String)(RowOffTestata("IDPVAttivazione").ToString.Split({"|"c}, StringSplitOptions.None), _PuntoVendita.ID.ToString) = -1 Then
                                 FS.WriteLine(GetRecordTestataOfferta(RowOffTestata))
                                 For Each RecArt In GetRecordDettaglioOfferta(RowOffTestata("Codice").ToString.Trim, RowOffTestata.GetChildRows("TestateOff_DettaglioOff"), ArrOfferteEscludere)
                                     FS.WriteLine(RecArt)
@@ -2434,7 +2434,7 @@ Public Class ExportTPVariazioni
                         ' IDPVAttivazione holds the store ID as a whole piece are written, as
                         ' record 26 followed by records 27 to 32. Any other coupon is written
                         ' nowhere and only gets its CodStato set to DaNonEsportare.
-                        If Not Array.IndexOf(Of String)(RowCoupon("IDPVAttivazione").ToString.Split("|"c, StringSplitOptions.None), _PuntoVendita.ID.ToString) = -1 Then
+                        If Not Array.IndexOf(Of String)(RowCoupon("IDPVAttivazione").ToString.Split({"|"c}, StringSplitOptions.None), _PuntoVendita.ID.ToString) = -1 Then
                             'Coupons
                             FS.WriteLine(GetRecordCoupon(RowCoupon))
                             '  Messagi Scontrino                 

@@ -417,7 +417,7 @@ Partial Public Class ImportFlussiCeDi
                 ' starting at 1034.
                 If strRec.Length >= 1331 Then
                     Log.WriteLog(Log.LevelType.Debug, Log.LoggerType.Generale, "Record: " & strRec, Nothing, Nothing)
-                    recParts = strRec.Substring(0, 433).Split("!"c, StringSplitOptions.None)
+                    recParts = strRec.Substring(0, 433).Split({"!"c}, StringSplitOptions.None)
 
                     ' Field 2 is the record type and the third character of field 16 must be
                     ' "1". Types 01, 04 and 07 are articles, 02 and 03 make an article not
@@ -444,7 +444,7 @@ Partial Public Class ImportFlussiCeDi
                     End If
 
                     If (recParts(2) = "05" OrElse recParts(2) = "06") AndAlso recParts(16).Substring(2, 1) = "1" Then
-                        recPartsOfferta = strRec.Substring(1034, 273).Split("!"c, StringSplitOptions.None)
+                        recPartsOfferta = strRec.Substring(1034, 273).Split({"!"c}, StringSplitOptions.None)
                         GALROTEC_Offerte(recParts, recPartsOfferta, IDClusterPrezzi, CodClusterPrezzi, OnlyOneClusterPrezzi)
                     End If
                 End If

@@ -481,7 +481,7 @@ Partial Public Class ImportFlussiCeDi
                If strRecord Is Nothing Then Exit Do
                If String.IsNullOrEmpty(strRecord) = False Then
                   ' A line without a '|' has no second field, so reading arrRecord(1) throws.
-                  arrRecord = strRecord.Split("|"c, StringSplitOptions.None)
+                  arrRecord = strRecord.Split({"|"c}, StringSplitOptions.None)
                   ' Leading zeros are stripped, so "000123" becomes "123" and a code of all
                   ' zeros becomes empty.
                   strCodArtForn = arrRecord(0).TrimStart("0"c) _

@@ -10,12 +10,6 @@ Imports Sydadex.Offerte
 Imports Sydadex.Anag
 
 Partial Public Class ImportFlussiCeDi
-    Public Enum TipoCeDi
-        Unknown = 0
-        Agorà = 1
-        Elrilin = 2
-    End Enum
-
     ''' <summary>
     ''' Number of days, read elsewhere in the class.
     ''' </summary>
@@ -331,7 +325,7 @@ Partial Public Class ImportFlussiCeDi
                     ' Each line needs at least 8 fields. A shorter line throws
                     ' IndexOutOfRangeException, which stops the import after the earlier lines
                     ' are already saved and skips the backup, so the file stays in place.
-                    rElems = Riga.Split(";"c, StringSplitOptions.None)
+                    rElems = Riga.Split({";"c}, StringSplitOptions.None)
 
                     ' Popolamento Categoria
                     Cat.Codice = rElems(0).Trim & "" & rElems(2).Trim
@@ -402,7 +396,7 @@ Partial Public Class ImportFlussiCeDi
                     Riga = FileRead.ReadLine
                     If Riga Is Nothing Then Exit Do
 
-                    rElems = Riga.Split(";"c, StringSplitOptions.None)
+                    rElems = Riga.Split({";"c}, StringSplitOptions.None)
 
                     ' Popolamento RepartoCassa
                     RepCas.Codice = Integer.Parse(rElems(0).Trim)
@@ -445,7 +439,7 @@ Partial Public Class ImportFlussiCeDi
                     Riga = FileRead.ReadLine
                     If Riga Is Nothing Then Exit Do
 
-                    rElems = Riga.Split(";"c, StringSplitOptions.None)
+                    rElems = Riga.Split({";"c}, StringSplitOptions.None)
 
                     ' Popolamento Magazzino
                     Dep.SetDefault()

@@ -621,6 +621,7 @@ Partial Friend Class ImportNetPosDC
             For Each strFile As String In Microsoft.VisualBasic.FileIO.FileSystem.GetFiles(strCurPath)
                 Microsoft.VisualBasic.FileIO.FileSystem.DeleteFile(strFile)
             Next
+            Call New SevenZipCompress().Uncompress(FileDC, strCurPath)
 
             strFiles = IO.Directory.GetFiles(strCurPath, "dcascii.???", IO.SearchOption.TopDirectoryOnly)
         Else

@@ -263,7 +263,7 @@ Public Class ImportTerm
                 ' skipped without a message but still counted for progress. The quantity uses the
                 ' invariant culture, so a comma used as decimal separator adds a third field and
                 ' drops the line.
-                Dim ArrStrRecord() As String = Record.Split(","c, StringSplitOptions.None)
+                Dim ArrStrRecord() As String = Record.Split({","c}, StringSplitOptions.None)
                 Select Case ArrStrRecord.Length
                     Case 2
                         ReDim Preserve Labels(Labels.GetUpperBound(0) + 1)
@@ -320,7 +320,7 @@ Public Class ImportTerm
 
                 If Record Is Nothing Then Exit Do
 
-                Dim ArrStrRecord() As String = Record.Split("|"c, StringSplitOptions.None)
+                Dim ArrStrRecord() As String = Record.Split({"|"c}, StringSplitOptions.None)
                 ' Needs at least five pipe-separated fields; field 2 is the sales code and field 3
                 ' the quantity. The code is taken as read, with no zero normalisation.
                 If ArrStrRecord.Length > 4 Then

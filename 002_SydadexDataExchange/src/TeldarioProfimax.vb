@@ -2197,7 +2197,7 @@ Public Class TeldarioProfimax
     ''' temporary file. The file is then moved under the application folder, or deleted if nothing
     ''' was written.
     ''' </summary>
-    Public Sub Execute()
+    Public Overrides Sub ApplicaVarArticolo()
 
         ' Lines go to a temporary file first. The destination only ever receives a complete file,
         ' or none.

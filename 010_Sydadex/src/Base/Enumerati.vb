@@ -1142,12 +1142,13 @@ Namespace Base
 
         ' Stato scontrino (Scontrino.CodStato).
         Public Enum Scontrini_Stato As Short
-            ' Valid: the readers' Valido is the issued state the accounting export selects
-            Valido = 0
-            Emesso = 0
-            Confermato = 0
-            Annullato = 1
-            ELABORATO = 2
+            ' Valid: the readers' Valido is the issued state the accounting export selects; 1 as ImportDC's
+            ' filter on the valid rows reads it
+            Valido = 1
+            Emesso = 1
+            Confermato = 1
+            Annullato = 2
+            ELABORATO = 3
         End Enum
 
         ' Tipo scontrino (Scontrino.CodTipo); ImportSystemDC's transaction tags give 1 to 7.
@@ -1173,12 +1174,12 @@ Namespace Base
         ' Stato riga scontrino (ScontrinoDettaglio.CodStato), the same values as Scontrini_Stato.
         Public Enum ScontrinoDettaglio_Stato As Short
             ' Valid: the readers' Valido is the eNormale ImportDC selects and the issued state of the exports
-            Valido = 0
-            eNormale = 0
-            Emesso = 0
-            Confermato = 0
-            Annullato = 1
-            DA_ELABORARE = 2
+            Valido = 1
+            eNormale = 1
+            Emesso = 1
+            Confermato = 1
+            Annullato = 2
+            DA_ELABORARE = 3
         End Enum
 
         ' Tipo riga scontrino (ScontrinoDettaglio.CodTipo): the readers write it, ImportDC splits the discounts by it.

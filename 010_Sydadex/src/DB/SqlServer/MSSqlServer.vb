@@ -154,6 +154,16 @@ Namespace DB.SqlServer
             End Using
         End Function
 
+        ''' <summary>Tabella restituita dalla procedura; NoTimeout (estrazioni lunghe) toglie il limite di tempo.</summary>
+        Public Function GetDataTable(SP As SqlDBStoredProc, Conn As SqlConnection, Optional KeyFields As Object = Nothing, Optional Timeout As Integer = 30, Optional NoTimeout As Boolean = False, Optional Transaction As SqlTransaction = Nothing) As DataTable
+            Using Cmd = SP.GetCommand(Conn, If(NoTimeout, 0, Timeout))
+                Cmd.Transaction = Transaction
+                Dim Dt = FillTable(Cmd, KeyFields)
+                SP.ReadOutputs(Cmd)
+                Return Dt
+            End Using
+        End Function
+
         ''' <summary>Riempie la tabella e ne imposta la chiave primaria dai campi chiave.</summary>
         Public Shared Function FillTable(Cmd As SqlCommand, KeyFields As Object) As DataTable
             Dim Dt As New DataTable
