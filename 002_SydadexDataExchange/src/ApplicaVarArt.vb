@@ -460,7 +460,7 @@ Public Class ApplicaVarArt
                     drDettaglioOffVar("CodStato") = logRowOffProd("CodStato")
                     ' An errored detail row marks the whole offer as Errore. Detail rows after it
                     ' are not updated.
-                    If CShort(logRowOffProd("CodStato")) = Enumerati.OffertaTestata_Stato.Errore Then
+                    If CShort(logRowOffProd("CodStato")) = Enumerati.OffertaDettaglio_CodStato.Errore Then
                         drOfferta("CodStato") = Enumerati.OffertaTestata_Stato.Errore.ToString("D")
                         Exit For
                     End If

@@ -113,7 +113,9 @@ Public Class CorrispettiviTelematici_Export
                 _xtw.WriteEndElement()
 
                 If PuntoVendita.CorrispettiviVentilazioneIVA Then
-                    ImportoTotale = DT.Compute("SUM(Totale)", Nothing)
+                    ' A day without closures sums to NULL: it is written as 0.00.
+                    Dim Totale As Object = DT.Compute("SUM(Totale)", Nothing)
+                    ImportoTotale = If(IsDBNull(Totale), 0D, Totale)
 
                     _xtw.WriteStartElement("DatiRiepilogo")
                     ' Always two decimals with a dot and no grouping, for example 1234.5 becomes

@@ -3,6 +3,7 @@ Imports System.Text
 Imports System.Collections.ObjectModel
 Imports Sydadex.Base
 Imports Sydadex.Doc
+Imports Sydadex.Doc.ScontriniDettaglio
 Imports Sydadex.Base.Enumerati
 Imports Sydadex.Anag
 Imports Sydadex.Anag.Articoli
@@ -742,6 +743,36 @@ Partial Public Class ExportContabilita
     End Function
 
     ''' <summary>
+    ''' Sale row (RF/RC/RP/RS) as the 002 record: "|001|V|", the CEDI supplier code (else the till
+    ''' code) in 16, description in 20, department in 3, unit price, VAT rate, signed amount and
+    ''' quantity (the weight for weighed rows).
+    ''' </summary>
+    Private Function GMF_GetRecRigaVend(ByVal ScontrinoDett As DataRow) As String
+        Dim sb As New StringBuilder(400)
+        sb.Append("|001|V|")
+
+        Dim Codice As String = ScontrinoDett("Codice").ToString
+        Dim drArtCodCassa As DataRow = _dtArtCodCassa.Rows.Find(Codice)
+        Dim drArtForn() As DataRow = If(drArtCodCassa Is Nothing, New DataRow() {}, _
+            _dtArtForn.Select(String.Format("{0} = {1}", ArticoliForn.Columns.IDArt, drArtCodCassa(ArtCodiciCassa.Columns.IDArt))))
+        sb.Append(If(drArtForn.Length = 0, Codice, drArtForn(0)(ArticoliForn.Columns.CodArtForn).ToString.TrimStart("0"c).Trim).PadLeft(16) & "|")
+
+        Dim Descr As String = ScontrinoDett("Descrizione").ToString.ToUpper.Trim
+        sb.Append(If(Descr.Length < 20, Descr.PadRight(20), Descr.Substring(0, 20)) & "|")
+        sb.Append(ScontrinoDett("CodRepartoCassa").ToString.PadLeft(3, "0"c) & "|")
+
+        Dim Importo As Decimal = CDec(ScontrinoDett("Importo"))
+        Dim Qta As Decimal = If(CDec(ScontrinoDett("Peso")) <> 0, CDec(ScontrinoDett("Peso")), CDec(ScontrinoDett("Quantita")))
+        Dim Prezzo As Decimal = If(Qta = 0, Importo, Math.Round(Importo / Qta, 2, MidpointRounding.AwayFromZero))
+        sb.Append(Math.Abs(Prezzo).ToString("########0.00|", CultureInfo.InvariantCulture).PadLeft(14))
+        sb.Append(CDec(ScontrinoDett("AliquotaIVA")).ToString("00.00|", CultureInfo.InvariantCulture))
+        sb.Append(Importo.ToString("########0.00|", CultureInfo.InvariantCulture).PadLeft(14))
+        sb.Append(Math.Abs(Qta).ToString("0.###", CultureInfo.InvariantCulture).PadLeft(9) & "|")
+
+        Return sb.ToString
+    End Function
+
+    ''' <summary>
     ''' Offer rows entered as function keys (CodTipoInput = 2) produce a 002 record. All others
     ''' produce a 005 record built from InfoDC or from the offer type.
     ''' </summary>
@@ -950,7 +981,7 @@ Partial Public Class ExportContabilita
         End If
 
         'Popola le impostazioni per la codifica 
-        Using Arts As New Articoli.ArtCodiciCassa(_DBParams)
+        Using Arts As New Anag.Articoli.ArtCodiciCassa(_DBParams)
             _dtArtCodCassa = Arts.ItemList(New String() {ArtCodiciCassa.Columns.IDArt, ArtCodiciCassa.Columns.Codice}, Nothing, Nothing, Nothing, Nothing)
         End Using
 
@@ -959,7 +990,7 @@ Partial Public Class ExportContabilita
         Dim CodCEDI As Integer
         Using Fornitori As New Fornitori(_DBParams)
             CodCEDI = Fornitori.GetItemIDCeDi(False)
-            Using ArtForn As New Articoli.ArticoliForn(_DBParams)
+            Using ArtForn As New Anag.Articoli.ArticoliForn(_DBParams)
                 _dtArtForn = ArtForn.ItemList(Nothing,
                                               String.Format("{0} = {1}",
                                                   ArticoliForn.Columns.IDFornitore,
@@ -1398,7 +1429,7 @@ Partial Public Class ExportContabilita
         sb.Append("0.0" & Separator)
 
         'Importo Totale 
-        sb.Append(CInt(Scontrino("Totale")).ToString("##0.00" & Separator, CultureInfo.InvariantCulture))
+        sb.Append(CDec(Scontrino("Totale")).ToString("##0.00" & Separator, CultureInfo.InvariantCulture))
 
         'Numero Pezzi Totali
         sb.Append(CInt(Scontrino("NumPezzi")).ToString & Separator)
@@ -1740,7 +1771,7 @@ Partial Public Class ExportContabilita
         sb.Append("0" & Separator)
 
         'Importo Scontrino
-        sb.Append(CInt(Scontrino("Totale")).ToString("##0.00" & Separator, CultureInfo.InvariantCulture))
+        sb.Append(CDec(Scontrino("Totale")).ToString("##0.00" & Separator, CultureInfo.InvariantCulture))
 
         'CRC
         sb.Append(Separator)
@@ -1848,7 +1879,7 @@ Partial Public Class ExportContabilita
                                      ArtCodiciCassa.Columns.CodArt,
                                      ArtCodiciCassa.Columns.DescrArt}
         Dim CodIDMercato As String
-        Using ArtCodCassa As New Articoli.ArtCodiciCassa(_DBParams)
+        Using ArtCodCassa As New Anag.Articoli.ArtCodiciCassa(_DBParams)
             _dtArtCodCassa = ArtCodCassa.ItemList(SelFields,
                                                   Nothing,
                                                   Nothing,
@@ -1860,7 +1891,7 @@ Partial Public Class ExportContabilita
         'relativi al Fornitore CEDI 
         Using Fornitori As New Fornitori(_DBParams)
             Dim CodCEDI As Integer = Fornitori.GetItemIDCeDi(False)
-            Using ArtForn As New Articoli.ArticoliForn(_DBParams)
+            Using ArtForn As New Anag.Articoli.ArticoliForn(_DBParams)
                 SelFields = New String() {ArticoliForn.Columns.IDArtForn,
                                      ArticoliForn.Columns.IDArt,
                                      ArticoliForn.Columns.CodArtForn}
@@ -2164,13 +2195,13 @@ Partial Public Class ExportContabilita
                                 For k As Integer = 0 To drRighe.GetUpperBound(0) Step 1
                                     drRiga = drRighe(k)
                                     Dim Qta As Decimal = CDec(drRiga(ScontrinoDettaglio.Columns.Quantita))
-                                    Dim QtaStr As String = Qta.ToString(If(Qta >= Decimal.Zero, "00000.00", "-0000.00"), CultureInfo.InvariantCulture)
+                                    Dim QtaStr As String = Qta.ToString("00000.00;-0000.00", CultureInfo.InvariantCulture)
                                     Importo = CDec(drRiga(ScontrinoDettaglio.Columns.Importo))
-                                    ImportoStr = Importo.ToString(If(Importo >= Decimal.Zero, "00000.00", "-0000.00"), CultureInfo.InvariantCulture)
+                                    ImportoStr = Importo.ToString("00000.00;-0000.00", CultureInfo.InvariantCulture)
                                     ' Rounded half away from zero to two decimals, so 10.00 /
                                     ' 3 gives 3.33.
                                     Dim PrezzoUnit As Decimal = Math.Round(Importo / Qta, 2, MidpointRounding.AwayFromZero)
-                                    Dim PrezzoUnitstr As String = PrezzoUnit.ToString(If(PrezzoUnit >= Decimal.Zero, "00000.00", "-0000.00"), CultureInfo.InvariantCulture)
+                                    Dim PrezzoUnitstr As String = PrezzoUnit.ToString("00000.00;-0000.00", CultureInfo.InvariantCulture)
                                     Dim ImportoSconto As Decimal = CDec(drRiga("ImportoOff"))
                                     ' The offer amount is written without its sign.
                                     Dim ImportoScontoStr As String = Math.Abs(ImportoSconto).ToString("00000.00", CultureInfo.InvariantCulture)
@@ -2210,7 +2241,7 @@ Partial Public Class ExportContabilita
                                             strTipo = Space(1)
                                     End Select
                                     Importo = CDec(drRiga("Importo"))
-                                    ImportoStr = Importo.ToString(If(Importo >= Decimal.Zero, "00000.00", "-0000.00"), CultureInfo.InvariantCulture)
+                                    ImportoStr = Importo.ToString("00000.00;-0000.00", CultureInfo.InvariantCulture)
                                     ' In "HH:mm" the ":" is the culture's time separator,
                                     ' because no culture is passed. Points are written as
                                     ' their absolute value in ten digits.

@@ -231,11 +231,11 @@ Public Class ExportDocVendClienteFatt
                     ptm = String.Empty
             End Select
 
-            ' Money is written in thousandths with a literal plus sign and 15 digits. Example:
+            ' Money is written in thousandths with its sign and 15 digits. Example:
             ' 123.45 becomes +000000000123450. The instalment percentage is in ten-thousandths
             ' with 7 digits: 50 becomes 0500000.
             line = String.Format("PAT{0}{1:yyyyMMdd}5  1  D  {2,-3}", dataScad, CType(dr(Contabilita.ClientiFattScadenzePag.Columns.Data), Date), ctf_spr.Giorni) & _
-                   String.Format("{0:+000000000000000}EUR{1:0000000}{2,-35}", CType(dr(Contabilita.ClientiFattScadenzePag.Columns.Importo), Decimal) * 1000, ctf_spr.Percentuale * 10000, descrTipoPagamento) & _
+                   String.Format("{0:+000000000000000;-000000000000000}EUR{1:0000000}{2,-35}", CType(dr(Contabilita.ClientiFattScadenzePag.Columns.Importo), Decimal) * 1000, ctf_spr.Percentuale * 10000, descrTipoPagamento) & _
                    String.Format("{0,-35}{1,-35}{2}{3,-3}{4,-3}", bancanc, bancadescr, Space(35), tipoSpese, ptm)
             Me._SW.WriteLine(line)
         Next
@@ -297,8 +297,8 @@ Public Class ExportDocVendClienteFatt
                         If String.IsNullOrEmpty(PAM_DET1_CodArt) Then PAM_DET1_CodArt = dr(Doc.DocVendRighe.Columns.CodArt).ToString.Trim
                     End If
 
-                    line = String.Format("DET{0:000000}{1}000000{2}{3,-35}L01{4:+000000000000000}{5}{6:+000000000000000}", dr(Doc.DocVendRighe.Columns.NumRiga), Space(3), Space(108), PAM_DET1_CodArt, (PAM_DET1_Qta * 1000), PAM_DET1_codiceUnitaMisuraVendita, (PAM_DET1_Qta * 1000)) & _
-                           String.Format("{0}{1}{2:+000000000000000}AAB{3} 000000000000000{4}{5:+000000000000000}EUR 000000000000000{6}", PAM_DET1_codiceUnitaMisuraVendita, Space(19), (PAM_DET1_Prezzo * 1000), PAM_DET1_codiceUnitaMisuraVendita, Space(6), (PAM_DET1_Imponibile * 1000), Space(3))
+                    line = String.Format("DET{0:000000}{1}000000{2}{3,-35}L01{4:+000000000000000;-000000000000000}{5}{6:+000000000000000;-000000000000000}", dr(Doc.DocVendRighe.Columns.NumRiga), Space(3), Space(108), PAM_DET1_CodArt, (PAM_DET1_Qta * 1000), PAM_DET1_codiceUnitaMisuraVendita, (PAM_DET1_Qta * 1000)) & _
+                           String.Format("{0}{1}{2:+000000000000000;-000000000000000}AAB{3} 000000000000000{4}{5:+000000000000000;-000000000000000}EUR 000000000000000{6}", PAM_DET1_codiceUnitaMisuraVendita, Space(19), (PAM_DET1_Prezzo * 1000), PAM_DET1_codiceUnitaMisuraVendita, Space(6), (PAM_DET1_Imponibile * 1000), Space(3))
                     Me._SW.WriteLine(line)
 
                     line = String.Format("DES{0,-175}", dr(Doc.DocVendRighe.Columns.Descrizione))
@@ -306,7 +306,7 @@ Public Class ExportDocVendClienteFatt
 
                     ' The VAT rate is in ten-thousandths with 7 digits. Example: 22 becomes
                     ' 0220000.
-                    line = String.Format("TAXVAT{0,-35}S  {1:0000000}{2:+000000000000000}", PAM_DET1_DescrAliquotaIVA, (PAM_DET1_AliquotaIVA * 10000), (PAM_DET1_Imposta * 1000))
+                    line = String.Format("TAXVAT{0,-35}S  {1:0000000}{2:+000000000000000;-000000000000000}", PAM_DET1_DescrAliquotaIVA, (PAM_DET1_AliquotaIVA * 10000), (PAM_DET1_Imposta * 1000))
                     Me._SW.WriteLine(line)
                     '---------------
                     If SpeseAgg <> 0 OrElse PercCostoAgg <> 0 OrElse ScontoVal <> 0 OrElse Not String.IsNullOrEmpty(ScontoPerc) Then
@@ -327,7 +327,7 @@ Public Class ExportDocVendClienteFatt
                         DebPerc = dat_rig.Totale - PAM_DET1_Imponibile
                         If DebPerc <> 0 Then
                             'A = addebiti
-                            line = String.Format("ALD{0,-3}{1}001{2}{3:+000000000000000}{4}", If(DebPerc > 0, "A", "C"), Space(35), Space(6), Math.Abs(DebPerc) * 1000, Space(10))
+                            line = String.Format("ALD{0,-3}{1}001{2}{3:+000000000000000;-000000000000000}{4}", If(DebPerc > 0, "A", "C"), Space(35), Space(6), Math.Abs(DebPerc) * 1000, Space(10))
                             Me._SW.WriteLine(line)
                         End If
                     End If
@@ -372,14 +372,14 @@ Public Class ExportDocVendClienteFatt
             PAM_DET1_DescrAliquotaIVA = If(PAM_DET1_DescrAliquotaIVA.Length > 35, PAM_DET1_DescrAliquotaIVA.Substring(0, 35).Trim, PAM_DET1_DescrAliquotaIVA)
             Dim PAM_IVA_Imponibile As Decimal = CType(dr(Doc.DocVendRiepiloghiIVA.Columns.Imponibile), Decimal) * 1000
             Dim PAM_IVA_Imposta As Decimal = CType(dr(Doc.DocVendRiepiloghiIVA.Columns.Imposta), Decimal) * 1000
-            line = String.Format("IVAVAT{0,-35}S  {1:0000000}{2:+000000000000000}{3:+000000000000000}", PAM_DET1_DescrAliquotaIVA, TOTPerc_IVA, PAM_IVA_Imponibile, PAM_IVA_Imposta)
+            line = String.Format("IVAVAT{0,-35}S  {1:0000000}{2:+000000000000000;-000000000000000}{3:+000000000000000;-000000000000000}", PAM_DET1_DescrAliquotaIVA, TOTPerc_IVA, PAM_IVA_Imponibile, PAM_IVA_Imposta)
 
             Me._SW.WriteLine(line)
 
         Next
         ' The first amount is taxable plus tax. The trailing blocks are fixed zero fields that
         ' keep the record at its full width.
-        line = String.Format("TMA{0:+000000000000000}{1:+000000000000000}{2:+000000000000000}{3:+000000000000000}", (dvt.Imponibile + dvt.Imposta) * 1000, dvt.Imposta * 1000, dvt.Imponibile * 1000, PercTOTPerc_IVA * 1000) & _
+        line = String.Format("TMA{0:+000000000000000;-000000000000000}{1:+000000000000000;-000000000000000}{2:+000000000000000;-000000000000000}{3:+000000000000000;-000000000000000}", (dvt.Imponibile + dvt.Imposta) * 1000, dvt.Imposta * 1000, dvt.Imponibile * 1000, PercTOTPerc_IVA * 1000) & _
                " 000000000000000 000000000000000" & _
                "EUR 000000000000000 000000000000000 000000000000000 000000000000000" & _
                " 000000000000000 000000000000000" & _

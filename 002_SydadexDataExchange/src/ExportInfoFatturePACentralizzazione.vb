@@ -128,7 +128,7 @@ Public Class ExportInfoFatturePACentralizzazione : Inherits ExportTracciatiBase 
         _PathRoot = PathRoot
         _DBParams = DBParams
 
-        Using pvAnag As New PuntiVendita.PuntiVendita(_DBParams)
+        Using pvAnag As New PuntiVendita(_DBParams)
 
             ' Shops with the Cripto_Cassa till model that are neither external warehouses nor
             ' depots, ordered by Codice. The list is read once here and reused by every

@@ -100,8 +100,7 @@ Public Class ExportTPVariazioni
             'CodRepartoCassa
             .Append(Articolo("CodRepartoCassa").ToString.Trim & "|")
             ' Only the first price row for the store's cluster is used. If there is none, the
-            ' seven price fields are left out entirely and every later field moves seven places to
-            ' the left.
+            ' seven price fields are written empty, so every later field keeps its place.
             Rows = Articolo.GetChildRows("Articoli_PrezziVendita")
             ' GetUpperBound(0) is -1 for an empty array, so the loop does not run when the article
             ' has no prices.
@@ -149,6 +148,7 @@ Public Class ExportTPVariazioni
                     Exit For
                 End If
             Next
+            If I > RowsCount Then .Append("|||||||")
             'Codice Slayout Etichetta Standard
             .Append(Articolo("CodiceLayoutEtichettaStandard").ToString.Trim & "|")
             'Codice Slayout Etichetta Offerta
@@ -613,7 +613,7 @@ Public Class ExportTPVariazioni
                     'Soglia Subtotale
                     .Append(Math.Truncate((CDec(RowDett("SogliaSubtotale")) * 100)).ToString & "|")
                     'Descrizione
-                    .Append(RowDett("Descrizione").ToString & "|")
+                    .Append(RowDett("Descrizione").ToString.Replace("|", Space(1)) & "|")
                     'Codice MIX
                     .Append(RowDett("CodiceMIX").ToString & "|")
                     'Valore Attivazione 2
@@ -1412,11 +1412,11 @@ Public Class ExportTPVariazioni
             ' A time of day is written by adding the TimeSpan to a fixed base date and formatting
             ' it as HHmm. For example, 8 hours 30 minutes becomes "0830". A span of 24 hours or
             ' more rolls into the next day, so 25 hours becomes "0100".
-            DH = DH.Add(If(Coupon("Emissione_OraInizio") Is Nothing, New TimeSpan(), Coupon("Emissione_OraInizio")))
+            DH = DH.Add(If(IsDBNull(Coupon("Emissione_OraInizio")), New TimeSpan(), Coupon("Emissione_OraInizio")))
             .Append(DH.ToString("HHmm") & "|")
             'Emissione_OraFine 
             DH = New Date(1900, 1, 1)
-            DH = DH.Add(If(Coupon("Emissione_OraFine") Is Nothing, New TimeSpan(), Coupon("Emissione_OraFine")))
+            DH = DH.Add(If(IsDBNull(Coupon("Emissione_OraFine")), New TimeSpan(), Coupon("Emissione_OraFine")))
             .Append(DH.ToString("HHmm") & "|")
             'Emissione_NumArtScontrino 
             .Append(Coupon("Emissione_NumArtScontrino").ToString & "|")
@@ -1446,11 +1446,11 @@ Public Class ExportTPVariazioni
             .Append(DH.ToString("yyyyMMdd") & "|")
             'Redenzione_OraInizio 
             DH = New Date(1900, 1, 1)
-            DH = DH.Add(If(Coupon("Redenzione_OraInizio") Is Nothing, New TimeSpan(), Coupon("Redenzione_OraInizio")))
+            DH = DH.Add(If(IsDBNull(Coupon("Redenzione_OraInizio")), New TimeSpan(), Coupon("Redenzione_OraInizio")))
             .Append(DH.ToString("HHmm") & "|")
             'Redenzione_OraFine 
             DH = New Date(1900, 1, 1)
-            DH = DH.Add(If(Coupon("Redenzione_OraFine") Is Nothing, New TimeSpan(), Coupon("Redenzione_OraFine")))
+            DH = DH.Add(If(IsDBNull(Coupon("Redenzione_OraFine")), New TimeSpan(), Coupon("Redenzione_OraFine")))
             .Append(DH.ToString("HHmm") & "|")
             'Redenzione_CodTipo 
             .Append(Coupon("Redenzione_CodTipo").ToString & "|")
@@ -1495,7 +1495,7 @@ Public Class ExportTPVariazioni
             'NumRiga 
             .Append(CouponMsgScontrino("NumRiga").ToString & "|")
             'Testo 
-            .Append(CouponMsgScontrino("Testo").ToString & "|")
+            .Append(CouponMsgScontrino("Testo").ToString.Replace("|", Space(1)) & "|")
             'CodStile 
             .Append(CouponMsgScontrino("CodStile").ToString & "|")
             'CodAllinea

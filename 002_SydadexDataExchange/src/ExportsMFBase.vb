@@ -181,6 +181,22 @@ Public MustInherit Class ExportsMFBase
         Return PrezzoVend
     End Function
 
+    ''' <summary>
+    ''' The till codes (CodOffertaCassa) of the offer lines that hold the article, from the copy
+    ''' of the offers the Offerte setter keeps: its Articolo rows hang on their OffertaDettaglio
+    ''' line. Empty when no offers were set.
+    ''' </summary>
+    Protected Function GetCodiciOfferteQta(IDArt As Integer) As String()
+        Dim Codici As New List(Of String)
+        If _dsOfferteLink IsNot Nothing AndAlso _dsOfferteLink.Relations.Contains("TableRelName_DettaglioOff_Articoli") Then
+            For Each drArt As DataRow In _dsOfferteLink.Tables("Articolo").Select($"IDArt = {IDArt}")
+                Dim Codice As String = drArt.GetParentRow("TableRelName_DettaglioOff_Articoli")("CodOffertaCassa").ToString()
+                If Not Codici.Contains(Codice) Then Codici.Add(Codice)
+            Next
+        End If
+        Return Codici.ToArray()
+    End Function
+
     Protected Function GetDescOffertaDettaglio(CodTipoOfferta As Enumerati.OffertaDettaglio_Tipo) As String
         Dim DescrOfferta As String
         Select Case CodTipoOfferta

@@ -387,20 +387,21 @@ Public Class FatturaPA_Export
         ' <DatiGeneraliDocumento>
         _xtw.WriteStartElement("DatiGeneraliDocumento")
 
-        ' Re-invoices are always TD01, and so are NotaCredito documents. Only NotaDebito gets
-        ' TD04. A CodTipo outside these three would write no TipoDocumento; GetTestateDocVend
-        ' selects only these three.
+        ' Re-invoices are always TD01. NotaCredito is TD04 and NotaDebito TD05, the codes
+        ' FatturaPA_Import reads them by. A CodTipo outside these three would write no
+        ' TipoDocumento; GetTestateDocVend selects only these three.
         If IsDocRifat Then
             _xtw.WriteElementString("TipoDocumento", "TD01")
         Else
             Select Case CType(DocVendTestata.Item("CodTipo"), DocVendTestata_Tipo)
-                Case DocVendTestata_Tipo.Fattura,
-                     DocVendTestata_Tipo.NotaCredito
+                Case DocVendTestata_Tipo.Fattura
                     ' <TipoDocumento>TD01</TipoDocumento>
                     _xtw.WriteElementString("TipoDocumento", "TD01")
-                Case DocVendTestata_Tipo.NotaDebito
-                    ' <TipoDocumento>TD04</TipoDocumento>
+                Case DocVendTestata_Tipo.NotaCredito
                     _xtw.WriteElementString("TipoDocumento", "TD04")
+                Case DocVendTestata_Tipo.NotaDebito
+                    ' <TipoDocumento>TD05</TipoDocumento>
+                    _xtw.WriteElementString("TipoDocumento", "TD05")
             End Select
         End If
 
@@ -1195,8 +1196,8 @@ Public Class FatturaPA_Export
 
             'Se ci sono errori nel file XML, restituisco un errore dell'app
             Dim StrErrore As String = "Validazione Locale NON Superata:" & vbCrLf
-            For Each Right In result.Errors
-                StrErrore += vbCrLf & Right.ErrorCode & " - " & Right.ErrorMessage & " - " & Right.PropertyName
+            For Each Errore In result.Errors
+                StrErrore += vbCrLf & Errore.ErrorCode & " - " & Errore.ErrorMessage & " - " & Errore.PropertyName
             Next
             ' A file that fails local validation is copied only to backup. It is not sent to the
             ' accountant or transmission folder, and the temp file stays where it was written. The

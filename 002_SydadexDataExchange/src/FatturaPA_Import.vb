@@ -108,7 +108,7 @@ Public Class FatturaPA_Import
                                 If Not String.IsNullOrEmpty(FatturaPA.ScontoPerc) Then
                                     FatturaPA.ScontoPerc &= "+"
                                 End If
-                                FatturaPA.ScontoPerc = ScontoMaggiorazione.Percentuale.ToString()
+                                FatturaPA.ScontoPerc &= ScontoMaggiorazione.Percentuale.ToString()
                             End If
 
                         Case "MG"
@@ -239,6 +239,8 @@ Public Class FatturaPA_Import
                     _FatturePA.AddItem(FatturaPA)
                 Else
                     _FatturePA.UpdItem(FatturaPA)
+                    _FatturaPAPagamenti.ClearAllRows(FatturaPA.ID)
+                    _FatturaPARighe.ClearAllRows(FatturaPA.ID)
                 End If
 
                 ' Dettaglio
@@ -362,7 +364,7 @@ Public Class FatturaPA_Import
                                     If Not String.IsNullOrEmpty(FatturaPA_Riga.ScontoPerc) Then
                                         FatturaPA_Riga.ScontoPerc &= "+"
                                     End If
-                                    FatturaPA_Riga.ScontoPerc = ScontoMaggiorazione.Percentuale.ToString()
+                                    FatturaPA_Riga.ScontoPerc &= ScontoMaggiorazione.Percentuale.ToString()
                                 End If
 
                             Case "MG"

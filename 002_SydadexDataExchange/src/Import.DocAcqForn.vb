@@ -40,7 +40,7 @@ Partial Public Class ImportDocAcqForn
         Dim aScontoPerc As String()
         Dim decScontoVal As Decimal
 
-        Dim oUnitaMisura As New UnitaMisura(_DBParams)
+        Dim oUnitaMisura As New Anag.UnitaMisura(_DBParams)
         Try
 
             Using sr As New StreamReader(FullFileName)
@@ -406,7 +406,7 @@ Partial Public Class ImportDocAcqForn
         Dim decCosto As Decimal
         Dim strAcqUnitaMisura As String
         Dim intAcqPezziCollo As Integer
-        Dim oUnitaMisura As New UnitaMisura(_DBParams)
+        Dim oUnitaMisura As New Anag.UnitaMisura(_DBParams)
         Try
 
             Using sr As New StreamReader(FullFileName)

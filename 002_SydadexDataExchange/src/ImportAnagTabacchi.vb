@@ -89,7 +89,7 @@ Public Class ImportAnagTabacchi
         ' Without a date file the catalogue counts as today's, so it passes the obsolescence
         ' check and today is recorded.
         Dim dtaAggTabacchi As Date = If(File.Exists(strFileData),
-                Date.ParseExact(FileIO.FileSystem.ReadAllText(strFileData), "yyyy-MM-dd", CultureInfo.InvariantCulture),
+                Date.ParseExact(FileIO.FileSystem.ReadAllText(strFileData).Trim, "yyyy-MM-dd", CultureInfo.InvariantCulture),
                 Now.Date)
 
         'Verifica data anag vs data ultima anag importata
@@ -152,7 +152,6 @@ Public Class ImportAnagTabacchi
                     ' Otherwise only new articles take the catalogue text.
                     If (Articolo.ID = -1 OrElse _blnUsaDescrArt) Then Articolo.Descrizione = DtArt!Descrizione.ToString.Trim
                     Articolo.DescrBreve = DtArt!DescB.ToString.Trim
-                    Articolo.QtaConf = Articolo.TabacchiPezziUnita
                     ' With setting 6 on, the category is matched by the upper-cased, trimmed
                     ' Gruppo text. In that case _intIDCatTabacchi is -1 and is not used.
                     Articolo.IDCategoria = If(_blnUsaMerceologico, _Categorie.GetItemID_ByDescr(DtArt!Gruppo.ToString.ToUpper.Trim), _intIDCatTabacchi)
@@ -161,6 +160,7 @@ Public Class ImportAnagTabacchi
                     Articolo.TabacchiRiordino = CDec(DtArt!RiordinoA)
                     Articolo.TabacchiPesoUnita = CDec(DtArt!PesoU)
                     Articolo.TabacchiPezziUnita = CDec(DtArt!PezziU)
+                    Articolo.QtaConf = Articolo.TabacchiPezziUnita
                     Articolo.TabacchiPrezzoKG = CDec(DtArt!PrezzoKG)
                     Articolo.HoReCaCodTipoArt = Sydadex.Base.Enumerati.Articolo_HoReCaTipoArt.Tabacchi
                     ' Every step below keys on Articolo.ID, so that ID must be valid once
@@ -181,7 +181,7 @@ Public Class ImportAnagTabacchi
                         If _blnUsaRepHoReCa Then
                             ArticoloHoReCa.IDHoReCaReparto = _HoReCaReparti.GetItemID(ArticoloHoReCa.IDPV, DtArt!Gruppo.ToString.ToUpper.Trim, _intIDRepCassaTabacchi, Articolo.IDAliquotaIVA, Articolo.IDAliquotaIVA)
                         Else
-                            ArticoloHoReCa.IDHoReCaReparto = _HoReCaReparti.GetItemID_Tabaccchi(ArticoloHoReCa.IDPV, _intIDRepCassaTabacchi, Articolo.IDAliquotaIVA, Articolo.IDAliquotaIVA)
+                            ArticoloHoReCa.IDHoReCaReparto = _HoReCaReparti.GetItemID_Tabacchi(ArticoloHoReCa.IDPV, _intIDRepCassaTabacchi, Articolo.IDAliquotaIVA, Articolo.IDAliquotaIVA)
                         End If
                         If ArticoloHoReCa.ID = -1 Then
                             _ArtPVHoReCa.AddItem(ArticoloHoReCa)
@@ -225,9 +225,7 @@ Public Class ImportAnagTabacchi
                     Else
                         _ArtPrezziVendCluster.UpdItem(PrezzoVendArt)
                     End If
-                    ' The article code goes into the filter expression without quotes, so it
-                    ' must read as a numeric literal.
-                    For Each DtBarcode As DataRow In DtBarcodes.Select(String.Format("Codice = {0}", Articolo.TabacchiCodArt))
+                    For Each DtBarcode As DataRow In DtBarcodes.Select(String.Format("Codice = '{0}'", Articolo.TabacchiCodArt))
                         CodArtCassa.SetDefault()
                         CodArtCassa.Codice = DtBarcode!Barcode.ToString.Trim
                         ' Barcodes are looked up across all articles. A barcode already stored
@@ -304,14 +302,14 @@ Public Class ImportAnagTabacchi
 
             ' The filter is built from property names, so those names must match the column
             ' names. Stores flagged as external warehouse or depot are excluded.
-            _IDsPV = New PuntiVendita(_DBParams).GetItemIDs(String.Format("{0} = 0 AND {1} = 0", NameOf(PuntoVendita.FLMagEsterno), NameOf(PuntoVendita.FLDeposito)), Nothing, 0)
+            _IDsPV = New PuntiVendita(_DBParams).GetItemIDs(String.Format("{0} = 0 AND {1} = 0", NameOf(PuntiVendita.PuntoVendita.FLMagEsterno), NameOf(PuntiVendita.PuntoVendita.FLDeposito)), Nothing, 0)
 
             _intIDRepCassaTabacchi = New RepartiCassa(_DBParams).GetItemID_Tabacchi()
-            _intIDCatTabacchi = If(_blnUsaMerceologico, -1, _Categorie.GetItemID_Tabaccchi())
+            _intIDCatTabacchi = If(_blnUsaMerceologico, -1, _Categorie.GetItemID_Tabacchi())
 
             ' The generic supplier is resolved only when supplier association is on. Otherwise
             ' -1 is stored and never read.
-            _intIDFornGenericoTabacchi = If(_blnAssociaForn, New Fornitori(_DBParams).GetItemIDTabacchi(True), -1)
+            _intIDFornGenericoTabacchi = If(_blnAssociaForn, New Fornitori(_DBParams).GetItemID_Tabacchi(True), -1)
             _intIDAliquotaIVA = New AliquoteIVA(_DBParams).GetItemID(AliquoteIVA_FatturaPA_Natura.N2_2)
             _intIDUnitaMisuraConf = New UnitaMisura(_DBParams).GetItemIDBySigla("PZ")
             _intIDClusterPrezzi = New ClusterPrezzi(_DBParams).GetItemID()

@@ -47,8 +47,8 @@ Public Class ImportArtForn
     Private ReadOnly _intIDUnitaMisuraDefault As Integer
     Private ReadOnly _intIDRepartoCassaDefault As Integer
 
-    Private _Articolo As Articoli.Articoli.Articolo = New Articoli.Articoli.Articolo
-    Private _ArticoloForn As Articoli.ArticoliForn.ArticoloForn = New Articoli.ArticoliForn.ArticoloForn
+    Private _Articolo As Anag.Articoli.Articoli.Articolo = New Anag.Articoli.Articoli.Articolo
+    Private _ArticoloForn As Anag.Articoli.ArticoliForn.ArticoloForn = New Anag.Articoli.ArticoliForn.ArticoloForn
 
     Private _RepartiCassa As Anag.RepartiCassa
     Private _Categorie As Anag.Categorie
@@ -56,13 +56,13 @@ Public Class ImportArtForn
     Private _SottoClassi As Anag.SottoClassi
     Private _AliquoteIVA As Anag.AliquoteIVA
     Private _UnitaMisura As Anag.UnitaMisura
-    Private _Articoli As Articoli.Articoli
-    Private _ArtCodiciCassa As Articoli.ArtCodiciCassa
-    Private _ArtPrezziVendCluster As Articoli.ArtPrezziVendCluster
-    Private _ArtFornPrezziListino As Articoli.ArtFornPrezziListino
-    Private _ArticoliFornPV As Articoli.ArticoliFornPV
-    Private _ArticoliForn As Articoli.ArticoliForn
-    Private _ArtEtichetteCodaStampa As Articoli.ArtEtichetteCodaStampa
+    Private _Articoli As Anag.Articoli.Articoli
+    Private _ArtCodiciCassa As Anag.Articoli.ArtCodiciCassa
+    Private _ArtPrezziVendCluster As Anag.Articoli.ArtPrezziVendCluster
+    Private _ArtFornPrezziListino As Anag.Articoli.ArtFornPrezziListino
+    Private _ArticoliFornPV As Anag.Articoli.ArticoliFornPV
+    Private _ArticoliForn As Anag.Articoli.ArticoliForn
+    Private _ArtEtichetteCodaStampa As Anag.Articoli.ArtEtichetteCodaStampa
 
 #End Region
 
@@ -94,7 +94,7 @@ Public Class ImportArtForn
 
                 For Each CodiceCassa As String In CodiciCassa
 
-                    Dim CodArtCassa As Articoli.ArtCodiciCassa.ArtCodiceCassa
+                    Dim CodArtCassa As Anag.Articoli.ArtCodiciCassa.ArtCodiceCassa
                     CodArtCassa = _ArtCodiciCassa.GetItem(CodiceCassa)
 
                     If CodArtCassa.ID <> -1 Then
@@ -152,8 +152,8 @@ Public Class ImportArtForn
     Private Sub CreateNotRegisteredPayDeskCodes(ByVal CodiciCassa() As String)
 
         If CodiciCassa IsNot Nothing AndAlso CodiciCassa.Length <> 0 Then
-            Dim _ArtCodiceCassa As Articoli.ArtCodiciCassa.ArtCodiceCassa
-            _ArtCodiceCassa = New Articoli.ArtCodiciCassa.ArtCodiceCassa
+            Dim _ArtCodiceCassa As Anag.Articoli.ArtCodiciCassa.ArtCodiceCassa
+            _ArtCodiceCassa = New Anag.Articoli.ArtCodiciCassa.ArtCodiceCassa
 
             For Each CodiceCassa As String In CodiciCassa
                 If Not String.IsNullOrEmpty(CodiceCassa) Then
@@ -254,9 +254,9 @@ Public Class ImportArtForn
         _Articolo.IDProduttore = -1
 
         ' CodPosizionamento = Nessuno
-        _Articolo.CodPosizionamento = Articoli.Articoli.Posizionamento.NESSUNO
+        _Articolo.CodPosizionamento = Anag.Articoli.Articoli.Posizionamento.NESSUNO
         ' CodStagionalita = Nessuna
-        _Articolo.CodStagionalita = Articoli.Articoli.Stagionalita.NESSUNO
+        _Articolo.CodStagionalita = Anag.Articoli.Articoli.Stagionalita.NESSUNO
 
         ' Note = Vuoto
         _Articolo.Nota = String.Empty
@@ -316,9 +316,9 @@ Public Class ImportArtForn
         If _ArticoloForn.ID <> -1 AndAlso Prezzo <> 0 Then
 
             ' Registro i dati del prezzo sul cluster, Principale per impostare la percentuale di sconto
-            Dim ArtFornPrezzoListino As Articoli.ArtFornPrezziListino.ArtFornPrezzoListino
+            Dim ArtFornPrezzoListino As Anag.Articoli.ArtFornPrezziListino.ArtFornPrezzoListino
 
-            ArtFornPrezzoListino = New Articoli.ArtFornPrezziListino.ArtFornPrezzoListino
+            ArtFornPrezzoListino = New Anag.Articoli.ArtFornPrezziListino.ArtFornPrezzoListino
 
             ' Setto tutti i Dati della struttura localeArtForPrez
             ArtFornPrezzoListino.SetDefault()
@@ -372,11 +372,11 @@ Public Class ImportArtForn
     ''' prices are never copied, and a gross sale price of 0 or less means "leave sale prices
     ''' alone".
     ''' </summary>
-    Private Sub UpdPrzVendCluster(ByVal ArtFornPrezzoListino As Articoli.ArtFornPrezziListino.ArtFornPrezzoListino, ByVal PrzVendIvato As Decimal)
+    Private Sub UpdPrzVendCluster(ByVal ArtFornPrezzoListino As Anag.Articoli.ArtFornPrezziListino.ArtFornPrezzoListino, ByVal PrzVendIvato As Decimal)
         If PrzVendIvato > 0 AndAlso ArtFornPrezzoListino.Tipo <> ArtFornPrezzoListino_Tipo.PROMOZIONALE Then
             ' Registro i dati del cluster
 
-            Dim PrezzoVend As Articoli.ArtPrezziVendCluster.ArtPrezzoVendCluster
+            Dim PrezzoVend As Anag.Articoli.ArtPrezziVendCluster.ArtPrezzoVendCluster
             'Cerco di recuperarlo
             PrezzoVend = _ArtPrezziVendCluster.GetItem(_ArticoloForn.IDArt, _ClusterPrezzi.ID)
             ' verifico se ci sono Prezzi NON Validi che debbono essere Sostituiti
@@ -427,7 +427,7 @@ Public Class ImportArtForn
         If PrzVendIvato > 0 Then
 
             Dim Update As Boolean = False
-            Dim PrezzoVend As Articoli.ArtPrezziVendCluster.ArtPrezzoVendCluster
+            Dim PrezzoVend As Anag.Articoli.ArtPrezziVendCluster.ArtPrezzoVendCluster
 
             PrezzoVend = _ArtPrezziVendCluster.GetItem(_Articolo.ID, _ClusterPrezzi.ID)
 
@@ -2273,11 +2273,11 @@ Public Class ImportArtForn
         Dim _AliquotaIVA As Anag.AliquoteIVA.AliquotaIVA
         _AliquotaIVA = New Anag.AliquoteIVA.AliquotaIVA
 
-        Dim _ArtFornPrezzoListino As Articoli.ArtFornPrezziListino.ArtFornPrezzoListino
-        _ArtFornPrezzoListino = New Articoli.ArtFornPrezziListino.ArtFornPrezzoListino
+        Dim _ArtFornPrezzoListino As Anag.Articoli.ArtFornPrezziListino.ArtFornPrezzoListino
+        _ArtFornPrezzoListino = New Anag.Articoli.ArtFornPrezziListino.ArtFornPrezzoListino
 
-        Dim _ArtPrezzoVendCluster As Articoli.ArtPrezziVendCluster.ArtPrezzoVendCluster
-        _ArtPrezzoVendCluster = New Articoli.ArtPrezziVendCluster.ArtPrezzoVendCluster
+        Dim _ArtPrezzoVendCluster As Anag.Articoli.ArtPrezziVendCluster.ArtPrezzoVendCluster
+        _ArtPrezzoVendCluster = New Anag.Articoli.ArtPrezziVendCluster.ArtPrezzoVendCluster
 
         Dim EscludiPromo As Boolean
         Dim Descrizione, CodiceEan As String
@@ -2684,17 +2684,17 @@ Public Class ImportArtForn
         _decAliquotaDefault = _AliquoteIVA.GetAliquotaDefault()
 
         ' Inizializzo i Codici Cassa e gli Articoli
-        _Articoli = New Articoli.Articoli(_DBParams)
-        _ArtCodiciCassa = New Articoli.ArtCodiciCassa(_DBParams)
-        _ArtPrezziVendCluster = New Articoli.ArtPrezziVendCluster(_DBParams)
+        _Articoli = New Anag.Articoli.Articoli(_DBParams)
+        _ArtCodiciCassa = New Anag.Articoli.ArtCodiciCassa(_DBParams)
+        _ArtPrezziVendCluster = New Anag.Articoli.ArtPrezziVendCluster(_DBParams)
 
         ' inizializzo gli Articoli del fornitore
-        _ArticoliForn = New Articoli.ArticoliForn(_DBParams)
-        _ArticoliFornPV = New Articoli.ArticoliFornPV(_DBParams)
-        _ArtFornPrezziListino = New Articoli.ArtFornPrezziListino(_DBParams)
+        _ArticoliForn = New Anag.Articoli.ArticoliForn(_DBParams)
+        _ArticoliFornPV = New Anag.Articoli.ArticoliFornPV(_DBParams)
+        _ArtFornPrezziListino = New Anag.Articoli.ArtFornPrezziListino(_DBParams)
 
         ' inizializzo gli Articoli Etichette da stampare
-        _ArtEtichetteCodaStampa = New Articoli.ArtEtichetteCodaStampa(_DBParams)
+        _ArtEtichetteCodaStampa = New Anag.Articoli.ArtEtichetteCodaStampa(_DBParams)
 
         _UnitaMisura = New Anag.UnitaMisura(_DBParams)
         _intIDUnitaMisuraDefault = _UnitaMisura.GetDefaultItemID()

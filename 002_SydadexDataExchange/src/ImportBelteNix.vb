@@ -184,9 +184,11 @@ Friend Class ImportBelteNix
                 drRiga.CodRaccoltaFid = String.Empty
 
                 drRiga.CodiceMIX = FieldInfo(10).Trim
-                ' A mix code of "0" falls back to field 11, and a second "0" leaves it empty.
+                ' A mix code of "0" falls back to field 11, and a second "0" leaves it empty;
+                ' a code is kept between pipes, as ComputeMixArtDiscount looks for it.
                 If drRiga.CodiceMIX.Equals("0") Then drRiga.CodiceMIX = FieldInfo(11).Trim
                 If drRiga.CodiceMIX.Equals("0") Then drRiga.CodiceMIX = String.Empty
+                If drRiga.CodiceMIX <> String.Empty Then drRiga.CodiceMIX = $"|{drRiga.CodiceMIX}|"
 
                 ' "C" in field 14 turns the row into a loyalty enrolment carrying the points
                 ' from field 15.
@@ -255,7 +257,7 @@ Friend Class ImportBelteNix
 
                 ' A short return with no default department (-1) is dropped entirely: no row,
                 ' no line number, and _drLastVend is left unchanged.
-                If _shtCodRepCassaDefault.Equals(-1) Then
+                If _shtCodRepCassaDefault = -1 Then
                     Exit Sub
                 Else
                     drRiga.CodRepartoCassa = _shtCodRepCassaDefault.ToString
@@ -520,7 +522,7 @@ Friend Class ImportBelteNix
 
             drRiga.Codice = FieldInfo(2).Trim
             drRiga.Descrizione = String.Empty
-            drRiga.Quantita = Integer.Parse(FieldInfo(2).Trim)
+            drRiga.Quantita = 1
             drRiga.Importo = (Decimal.Parse(FieldInfo(4).Trim, CultureInfo.InvariantCulture) / 100) * drRiga.Quantita
             drRiga.AliquotaIVA = Decimal.Zero
             drRiga.Peso = Decimal.Zero

@@ -295,6 +295,10 @@ Public Class ImportDatacollect
         End If
 
         Dim objImportDC As ImportDC = New ImportSystemDC()
+        ' Prize bookings look their till code up here, as in the batch import.
+        Using objArtCodiciCassa As New Articoli.ArtCodiciCassa(_DBParams)
+            objImportDC.ArtCodiciCassa = objArtCodiciCassa.ItemList({"Codice", "AliquotaIVA", "CodRepCassa", "CodRaccoltaFid"})
+        End Using
 
         Using objMemorizzaScontrini As New MemorizzaScontrini(_DBParams) With {
               .PuntoVendita = PuntoVendita,

@@ -11,6 +11,9 @@ Imports Sydadex.Anag.Articoli.ArtPrezziVendCluster.ArtPrezzoVendCluster
 Imports Sydadex.Anag.Articoli.ArtCodiciCassa.ArtCodiceCassa
 Imports Sydadex.Doc.DocAcqRighe.DocAcqRiga
 Imports Sydadex.Doc
+Imports DocAcqRiga = Sydadex.Doc.DocAcqRighe.DocAcqRiga
+Imports ArtCodiceCassa = Sydadex.Anag.Articoli.ArtCodiciCassa.ArtCodiceCassa
+Imports Sydadex.Shared.MathFunctions
 
 Partial Public Class ImportDocAcqForn
   Implements IDisposable
@@ -257,7 +260,7 @@ Partial Public Class ImportDocAcqForn
         Case Fornitore_TipoFileDoc.DocGambardella
           Call ReadDocGambardella(FullFileName)
         Case Fornitore_TipoFileDoc.DocPilato
-          Call ReadDocPilato(FullFileName)
+          Call ReadDocCalnemex(FullFileName)
         Case Fornitore_TipoFileDoc.DocSidis
           Call ReadDocSidis(FullFileName)
         Case Fornitore_TipoFileDoc.DocCrai

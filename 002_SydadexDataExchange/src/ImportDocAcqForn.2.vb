@@ -67,7 +67,7 @@ Partial Public Class ImportDocAcqForn
       Next
       ' When no T????????.TXT file is found, _dtCodiciCassa stays Nothing.
       If Not String.IsNullOrEmpty(FullFileName_DDMOV) Then
-        _dtCodiciCassa = Maiorana_GetDataTableCodiciCassa(FullFileName_DDMOV)
+        _dtCodiciCassa = Renvivo_GetDataTableCodiciCassa(FullFileName_DDMOV)
       End If
     End If
 
@@ -267,7 +267,7 @@ Partial Public Class ImportDocAcqForn
     Dim ObjFlussiCeDi As New ImportFlussiCeDi(_DBParams)
     ' The cash-code table is read afresh on each call from FILEEAN.TXT in the folder of the
     ' document file. It is not cached in _dtCodiciCassa.
-    Dim dtCodiciCassa = ObjFlussiCeDi.Maiorana_GetDataTableCodiciCassa(Path.Combine(Path.GetDirectoryName(FullFileName), "FILEEAN.TXT"))
+    Dim dtCodiciCassa = ObjFlussiCeDi.Renvivo_GetDataTableCodiciCassa(Path.Combine(Path.GetDirectoryName(FullFileName), "FILEEAN.TXT"))
 
     Dim NumDocAcq As String
     Dim TmpDataDocAcq As DateTime

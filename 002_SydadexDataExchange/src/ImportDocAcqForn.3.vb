@@ -103,7 +103,7 @@ Partial Public Class ImportDocAcqForn
                             rowRiga("IDDocAcqTestata") = rowTestata("IDDocAcqTestata")
                             rowRiga("NumRiga") = GetNumRiga()
                             rowRiga("CodTipo") = DocAcqRiga_Tipo.Articolo.ToString("D")
-                            rowRiga("IDArt") = _Articolo.ID()
+                            rowRiga("IDArt") = _Articolo.ID
                             rowRiga("IDFornitore") = _IDFornitore
                             rowRiga("IDDeposito") = -1
                             rowRiga("CodArtForn") = codArtForn
@@ -229,7 +229,7 @@ Partial Public Class ImportDocAcqForn
                         rowRiga("IDDocAcqTestata") = rowTestata("IDDocAcqTestata")
                         rowRiga("NumRiga") = GetNumRiga()
                         rowRiga("CodTipo") = DocAcqRiga_Tipo.Articolo.ToString("D")
-                        rowRiga("IDArt") = _Articolo.ID()
+                        rowRiga("IDArt") = _Articolo.ID
                         rowRiga("IDFornitore") = _IDFornitore
                         rowRiga("IDDeposito") = -1
                         rowRiga("CodArtForn") = codArtForn
@@ -348,7 +348,7 @@ Partial Public Class ImportDocAcqForn
                         rowRiga("IDDocAcqTestata") = rowTestata("IDDocAcqTestata")
                         rowRiga("NumRiga") = GetNumRiga()
                         rowRiga("CodTipo") = DocAcqRiga_Tipo.Articolo.ToString("D")
-                        rowRiga("IDArt") = _Articolo.ID()
+                        rowRiga("IDArt") = _Articolo.ID
                         rowRiga("IDFornitore") = _IDFornitore
                         rowRiga("IDDeposito") = -1
                         rowRiga("CodArtForn") = codArtForn
@@ -488,7 +488,7 @@ Partial Public Class ImportDocAcqForn
                             rowRiga("IDDocAcqTestata") = rowTestata("IDDocAcqTestata")
                             rowRiga("NumRiga") = GetNumRiga()
                             rowRiga("CodTipo") = DocAcqRiga_Tipo.Articolo.ToString("D")
-                            rowRiga("IDArt") = _Articolo.ID()
+                            rowRiga("IDArt") = _Articolo.ID
                             rowRiga("IDFornitore") = _IDFornitore
                             rowRiga("IDDeposito") = -1
                             rowRiga("CodArtForn") = codArtForn

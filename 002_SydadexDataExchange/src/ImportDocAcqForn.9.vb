@@ -431,19 +431,19 @@ Partial Public Class ImportDocAcqForn
                     ' leading "+", so "10" becomes "+10".
                     If Not String.IsNullOrEmpty(Campi(12).Trim) Then
                         If Decimal.Parse(Campi(12).Trim, NumberStyles.Any, CultureInfo.InvariantCulture) <> 0 Then
-                            Sc1 = "+" & Campi(12).Trim
+                            Sc1 &= "+" & Campi(12).Trim
                         End If
                     End If
 
                     If Not String.IsNullOrEmpty(Campi(13).Trim) Then
                         If Decimal.Parse(Campi(13).Trim, NumberStyles.Any, CultureInfo.InvariantCulture) <> 0 Then
-                            Sc1 = "+" & Campi(13).Trim
+                            Sc1 &= "+" & Campi(13).Trim
                         End If
                     End If
 
                     If Not String.IsNullOrEmpty(Campi(14).Trim) Then
                         If Decimal.Parse(Campi(14).Trim, NumberStyles.Any, CultureInfo.InvariantCulture) <> 0 Then
-                            Sc1 = "+" & Campi(14).Trim
+                            Sc1 &= "+" & Campi(14).Trim
                         End If
                     End If
 

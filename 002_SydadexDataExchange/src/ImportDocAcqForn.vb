@@ -5,6 +5,8 @@ Imports Sydadex.Anag.Articoli
 Imports Sydadex.Base.Enumerati
 Imports Sydadex.DB.SqlServer.MSSqlServer
 Imports Sydadex.Doc
+Imports Sydadex.Doc.DocAcqTestate
+Imports Sydadex.Doc.DocAcqRighe
 Imports Sydadex.Shared
 
 Partial Public Class ImportDocAcqForn
@@ -32,10 +34,10 @@ Partial Public Class ImportDocAcqForn
     Private ReadOnly _intIDLayoutEtichettaStandardDefault As Integer
     Private ReadOnly _intIDLayoutEtichettaOffertaDefault As Integer
 
-    Private _Articoli As Articoli.Articoli
-    Private _ArtCodiciCassa As Articoli.ArtCodiciCassa
-    Private _ArticoliFornitore As Articoli.ArticoliForn
-    Private _ArtPrezziVendCluster As Articoli.ArtPrezziVendCluster
+    Private _Articoli As Anag.Articoli.Articoli
+    Private _ArtCodiciCassa As Anag.Articoli.ArtCodiciCassa
+    Private _ArticoliFornitore As Anag.Articoli.ArticoliForn
+    Private _ArtPrezziVendCluster As Anag.Articoli.ArtPrezziVendCluster
     Private _AliquoteIVA As AliquoteIVA
 
     ''' <summary>
@@ -43,8 +45,8 @@ Partial Public Class ImportDocAcqForn
     ''' line, and the readers then copy ID, QtaConf, unit and PezziCartone from them, so nothing
     ''' may run between those calls and the row being built.
     ''' </summary>
-    Private _Articolo As Articoli.Articoli.Articolo
-    Private _ArticoloFornitore As Articoli.ArticoliForn.ArticoloForn
+    Private _Articolo As Anag.Articoli.Articoli.Articolo
+    Private _ArticoloFornitore As Anag.Articoli.ArticoliForn.ArticoloForn
     Private _dtCodiciCassa As DataTable
 
     Private disposedValue As Boolean ' Per rilevare chiamate ridondanti
@@ -200,12 +202,12 @@ Partial Public Class ImportDocAcqForn
         End If
     End Sub
 
-    Private Function GetArt(ByVal IDArt As Integer) As Articoli.Articoli.Articolo
+    Private Function GetArt(ByVal IDArt As Integer) As Anag.Articoli.Articoli.Articolo
         Return _Articoli.GetItem(IDArt)
     End Function
 
-    Private Function GetArt(ByVal CodiceCassa As String) As Articoli.Articoli.Articolo
-        Dim Art As New Articoli.Articoli.Articolo
+    Private Function GetArt(ByVal CodiceCassa As String) As Anag.Articoli.Articoli.Articolo
+        Dim Art As New Anag.Articoli.Articoli.Articolo
         Dim ArtCodCassa = _ArtCodiciCassa.GetItem(CodiceCassa)
         ' An unregistered barcode returns a reset article rather than Nothing, so callers can
         ' always test its ID.
@@ -218,7 +220,7 @@ Partial Public Class ImportDocAcqForn
         Return Art
     End Function
 
-    Private Function GetArtForn(ByVal CodArtForn As String) As Articoli.ArticoliForn.ArticoloForn
+    Private Function GetArtForn(ByVal CodArtForn As String) As Anag.Articoli.ArticoliForn.ArticoloForn
         Return _ArticoliFornitore.GetItem(_ArticoliFornitore.GetItemID(_IDFornitore, CodArtForn))
     End Function
 
@@ -240,7 +242,7 @@ Partial Public Class ImportDocAcqForn
     Private Sub CreaCodiciCassaNonCensiti(ByVal CodiciCassa() As String)
         If ((CodiciCassa IsNot Nothing) AndAlso (CodiciCassa.Length <> 0)) Then
 
-            Dim ArtCodiceCassa As New Articoli.ArtCodiciCassa.ArtCodiceCassa
+            Dim ArtCodiceCassa As New Anag.Articoli.ArtCodiciCassa.ArtCodiceCassa
             ' Empty codes and codes already registered are skipped, so an existing barcode
             ' stays on its current article even when it arrives with another one. The single
             ' record object is reset with SetDefault before each use.
@@ -318,8 +320,8 @@ Partial Public Class ImportDocAcqForn
             _Articolo.NumEtichetteOfferta = 1
         End If
         _Articolo.IDProduttore = -1
-        _Articolo.CodPosizionamento = Articoli.Articoli.Posizionamento.Nessuno
-        _Articolo.CodStagionalita = Articoli.Articoli.Stagionalita.Nessuna
+        _Articolo.CodPosizionamento = Anag.Articoli.Articoli.Posizionamento.Nessuno
+        _Articolo.CodStagionalita = Anag.Articoli.Articoli.Stagionalita.Nessuna
         _Articolo.Nota = String.Empty
         _Articolo.PathImmagine = String.Empty
 
@@ -332,7 +334,7 @@ Partial Public Class ImportDocAcqForn
         CreaArticoloFornitoreNonCensito(CodArtForn, PezziCartone)
 
         'Inizializza i dati legati al cluster
-        Dim ArtPrezzoVendCluster As New Articoli.ArtPrezziVendCluster.ArtPrezzoVendCluster
+        Dim ArtPrezzoVendCluster As New Anag.Articoli.ArtPrezziVendCluster.ArtPrezzoVendCluster
         ArtPrezzoVendCluster.SetDefault()
 
         ArtPrezzoVendCluster.IDClusterPrezzi = _IDClusterPrezzi
@@ -354,7 +356,7 @@ Partial Public Class ImportDocAcqForn
         ArtPrezzoVendCluster.StatoAssortimento = 1
         ArtPrezzoVendCluster.PrezzoVendConsigliato = 0.0
         ArtPrezzoVendCluster.PrezzoVendConsigliatoData = #1/1/1900#
-        ArtPrezzoVendCluster.PrezzoVendConsigliatoCodApplicazione = Articoli.ArtPrezziVendCluster.PrezzoVendConsigliatoCodApplicazione.Nessuna
+        ArtPrezzoVendCluster.PrezzoVendConsigliatoCodApplicazione = Anag.Articoli.ArtPrezziVendCluster.PrezzoVendConsigliatoCodApplicazione.Nessuna
 
         _ArtPrezziVendCluster.AddItem(ArtPrezzoVendCluster)
 

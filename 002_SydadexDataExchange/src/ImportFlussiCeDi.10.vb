@@ -458,6 +458,7 @@ Partial Public Class ImportFlussiCeDi
 
 						If MyTestata.ID = -1 Then
 
+							MyTestata.SetDefault()
 							MyTestata.Codice = Codice
 							MyTestata.DataInizio = DataIniz
 							MyTestata.DataFine = DataFine

@@ -225,9 +225,9 @@ Partial Public Class ImportFlussiCeDi
 
             .ID = _OfferteTestata.GetItemID(.Codice, .Descrizione)
             If .ID <> -1 Then OffertaTestata = _OfferteTestata.GetItem(.ID)
-            ' For a header that is not active, the record is dropped: neither the header nor its
+            ' For an existing header that is not active, the record is dropped: neither the header nor its
             ' line is written.
-            If .CodStato <> Sydadex.Base.Enumerati.OffertaTestata_Stato.Attiva Then Exit Sub
+            If .ID <> -1 AndAlso .CodStato <> Sydadex.Base.Enumerati.OffertaTestata_Stato.Attiva Then Exit Sub
         End With
 
         If OffertaTestata.ID = -1 Then

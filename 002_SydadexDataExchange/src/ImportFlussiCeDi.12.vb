@@ -426,7 +426,7 @@ Partial Public Class ImportFlussiCeDi
                         GALROTEC_Articolo(recParts, IDClusterPrezzi)
                     ElseIf (recParts(2) = "02" OrElse recParts(2) = "03") AndAlso recParts(16).Substring(2, 1) = "1" Then
                         Dim artFornPV As Articoli.ArticoliFornPV.ArticoloFornPV
-                        Dim lngIDArtForn As Long = _ArticoliForn.GetItemID(_intIDFornCeDi, recParts(9))
+                        Dim lngIDArtForn As Long = _ArticoliForn.GetItemID(_intIDFornCeDi, recParts(9).TrimStart("0"c))
                         Dim dtaNPO As Date = Date.ParseExact(recParts(3), "yyyyMMd", System.Globalization.CultureInfo.InvariantCulture)
                         For i As Integer = 0 To _IDsPVClusterPrezzi.Count - 1
                             artFornPV = _ArticoliFornPV.GetItem(lngIDArtForn, _IDsPVClusterPrezzi(i))

@@ -21,7 +21,7 @@ Partial Public Class ImportFlussiCeDi
     Log.WriteLog(Log.LevelType.Info, Log.LoggerType.FileLog, If(isMonoCluster, "Elaborazione flussi mono Cluster Prezzi", "Elaborazione flussi multi Cluster Prezzi"))
 
     For ii As Integer = 0 To collIDClusterPrezzi.Count - 1
-      Dim itmClusterPrezzi As ClusterPrezzi.ClusterPrezzi = _ClusterPrezzi.GetItem(collIDClusterPrezzi(ii))
+      Dim itmClusterPrezzi As Anag.ClusterPrezzi.ClusterPrezzi = _ClusterPrezzi.GetItem(collIDClusterPrezzi(ii))
 
       Log.WriteLog(Log.LevelType.Info, Log.LoggerType.FileLog, String.Format("Importazione flussi cluster ID: {0} Codice: {1}", itmClusterPrezzi.ID, itmClusterPrezzi.Codice))
 
@@ -348,7 +348,7 @@ Partial Public Class ImportFlussiCeDi
     Log.WriteLog(Log.LevelType.Info, Log.LoggerType.FileLog, If(isMonoCluster, "Elaborazione flussi mono Cluster Prezzi", "Elaborazione flussi multi Cluster Prezzi"))
 
     For ii As Integer = 0 To collIDClusterPrezzi.Count - 1
-      Dim itmClusterPrezzi As ClusterPrezzi.ClusterPrezzi = _ClusterPrezzi.GetItem(collIDClusterPrezzi(ii))
+      Dim itmClusterPrezzi As Anag.ClusterPrezzi.ClusterPrezzi = _ClusterPrezzi.GetItem(collIDClusterPrezzi(ii))
 
       Log.WriteLog(Log.LevelType.Info, Log.LoggerType.FileLog, String.Format("Importazione flussi cluster ID: {0} Codice: {1}", itmClusterPrezzi.ID, itmClusterPrezzi.Codice))
 
@@ -405,6 +405,7 @@ Partial Public Class ImportFlussiCeDi
           If itmOffertaTestata.ID = -1 OrElse itmOffertaTestata.Codice <> sCodOfferta Then ' la testata dell'offerta è una sola per ogni file
             itmOffertaTestata.ID = _OfferteTestata.GetItemID(sCodOfferta)
             If itmOffertaTestata.ID = -1 Then
+              itmOffertaTestata.SetDefault()
               itmOffertaTestata.Codice = sCodOfferta
               itmOffertaTestata.DataInizio = dDataInizio
               itmOffertaTestata.DataFine = dDataFine

@@ -64,24 +64,24 @@ Partial Public Class ImportFlussiCeDi
 		' collections are still disposed.
 		Select Case _CeDi
 			Case TipoCeDi.UniCoop
-				Unicoop()
+				Elrilin()
 			Case TipoCeDi.Sidis
-				Sidis()
+				Raltanix()
 			Case TipoCeDi.Maiorana
-				Maiorana()
+				Renvivo()
 			Case TipoCeDi.SigmaLazio
-				SigmaLazio()
+				DradeNor()
 			Case TipoCeDi.SigmaCampania
-				SigmaCampania()
+				EvbeRex()
 			Case TipoCeDi.TPListini
 				TPListini()
 			Case TipoCeDi.Cesar
-				Cesar()
+				Pelravio()
             ' Value 8 runs the older OBLEREXCentroSud routine, while value 10 runs OBLEREXCentroSudNew.
             Case TipoCeDi.OBLEREXCentroSudDismesso
                 OBLEREXCentroSud()
             Case TipoCeDi.GrandiMagazziniFioroni
-                GrandiMagazziniFioroni()
+                GrandiMagazziniTalsano()
             Case TipoCeDi.OBLEREXCentroSud
                 OBLEREXCentroSudNew()
         End Select

@@ -29,7 +29,7 @@ Partial Public Class ImportFlussiCeDi
 		Log.WriteLog(Log.LevelType.Info, Log.LoggerType.Sistema, "Inizio importazione flusso ASSORT_NEG", Nothing, Nothing)
 
 		Dim strRecord, arrRecord() As String
-		Dim NuovoArt, VecchioArt As Articoli.Articoli.Articolo
+		Dim NuovoArt, VecchioArt As Anag.Articoli.Articoli.Articolo
 		Dim NuovoArtForn As ArticoliForn.ArticoloForn
 		Dim intIDArtForn As Long
 		Dim strTemp As String
@@ -119,11 +119,11 @@ Partial Public Class ImportFlussiCeDi
 
 					Case "C"
 
-						NuovoArt.CodPosizionamento = Articoli.Articoli.Posizionamento.Congelato
+						NuovoArt.CodPosizionamento = Anag.Articoli.Articoli.Posizionamento.Congelato
 
 					Case "D"
 
-						NuovoArt.CodPosizionamento = Articoli.Articoli.Posizionamento.Deperibile
+						NuovoArt.CodPosizionamento = Anag.Articoli.Articoli.Posizionamento.Deperibile
 
 				End Select
 
@@ -378,7 +378,7 @@ Partial Public Class ImportFlussiCeDi
 		Log.WriteLog(Log.LevelType.Info, Log.LoggerType.Sistema, "Inizio importazione flusso ART_EAN", Nothing, Nothing)
 
 		Dim strRecord, arrRecord() As String
-		Dim NuovoArtCodCass, VecchioArtCodCass As Articoli.ArtCodiciCassa.ArtCodiceCassa
+		Dim NuovoArtCodCass, VecchioArtCodCass As Anag.Articoli.ArtCodiciCassa.ArtCodiceCassa
 
 		NuovoArtCodCass = Nothing
 
@@ -526,8 +526,8 @@ Partial Public Class ImportFlussiCeDi
 		Log.WriteLog(Log.LevelType.Info, Log.LoggerType.Sistema, "Inizio importazione flusso PREZZI_NEG", Nothing, Nothing)
 
 		Dim strRecord, arrRecord() As String
-		Dim NuovoStPrezzoVend As Articoli.ArtStoricoPrezziVend.ArtStoricoPrezzoVend
-		Dim NuovoPrezzoVend As Articoli.ArtPrezziVendCluster.ArtPrezzoVendCluster
+		Dim NuovoStPrezzoVend As Anag.Articoli.ArtStoricoPrezziVend.ArtStoricoPrezzoVend
+		Dim NuovoPrezzoVend As Anag.Articoli.ArtPrezziVendCluster.ArtPrezzoVendCluster
 		Dim ModificatoPrezzoVend As Boolean
 		Dim RiduttoPrezzoVend As Boolean
 		Dim culIT As New CultureInfo("it-IT")
@@ -552,7 +552,7 @@ Partial Public Class ImportFlussiCeDi
 				' separator, e.g. "1,99" gives 1.99.
 				NuovoStPrezzoVend.Data = Date.ParseExact(arrRecord(2).Trim, "dd-MMM-yy", culIT)
 
-				NuovoStPrezzoVend.CodCausale = Articoli.ArtStoricoPrezziVend.Causale.PromoOfferman
+				NuovoStPrezzoVend.CodCausale = Anag.Articoli.ArtStoricoPrezziVend.Causale.PromoOfferman
 
 				NuovoStPrezzoVend.PrezzoVendIvato = Decimal.Parse(arrRecord(4).Trim, NumberStyles.Any, culIT)
 

@@ -112,9 +112,9 @@ Partial Public Class ImportFlussiCeDi
                   rec_testataOfferta = _OfferteTestata.GetItem(.ID)
                End If
 
-               ' Lines whose offer header is not Attiva are skipped entirely, and no detail is
+               ' Lines whose existing offer header is not Attiva are skipped entirely, and no detail is
                ' written for them.
-               If .CodStato <> OffertaTestata_Stato.Attiva Then
+               If .ID <> -1 AndAlso .CodStato <> OffertaTestata_Stato.Attiva Then
                   Continue Do
                End If
 
@@ -598,8 +598,7 @@ Partial Public Class ImportFlussiCeDi
       Dim dtMagForn As DataTable = _FornDepositi.ItemList(New String() {"IDDepositoForn", "Codice"}, _
                                                  String.Format("{0} = {1}", "IDFornitore", _intIDFornCeDi), _
                                                      "Codice", Nothing, Nothing)
-      ' The code is put into the filter without quotes, so it is compared as a number.
-      Dim strRowFilter As String = String.Concat("Codice", " = {0}")
+      Dim strRowFilter As String = String.Concat("Codice", " = '{0}'")
       Dim dRows() As DataRow
 
       WriteLog(LevelType.Debug, LoggerType.ImportDati, String.Concat("Importazione flusso: ", FlussiArtImba(0)), Nothing, Nothing)

@@ -109,9 +109,8 @@ Partial Public Class ImportFlussiCeDi
                     uStrutOfferta = objOfferta.GetItem(uStrutOfferta.ID)
                 End If
                 ' Headers that have already moved past AttesaAttivazione are left alone, and
-                ' so are their detail rows. A new header is written only if SetDefault leaves
-                ' CodStato at that value.
-                If uStrutOfferta.CodStato = OffertaTestata_Stato.AttesaAttivazione Then
+                ' so are their detail rows. A new header is always written.
+                If uStrutOfferta.ID = -1 OrElse uStrutOfferta.CodStato = OffertaTestata_Stato.AttesaAttivazione Then
                     uStrutOfferta.IDClusterPrezzi = IDCP
                     uStrutOfferta.IDPVAttivazione.Add(IDPV)
                     uStrutOfferta.CodStato = OffertaTestata_Stato.AttesaAttivazione
@@ -151,7 +150,7 @@ Partial Public Class ImportFlussiCeDi
 
 #End Region
 
-#Region " Renvivo (Non usati) "
+#Region " Renvivo "
 
     Private Function Renvivo_GetDateFlusso() As String()
         Dim Files As String()
@@ -420,7 +419,7 @@ Partial Public Class ImportFlussiCeDi
                     If ThisLine Is Nothing Then
                         Exit Do
                     Else
-                        If ThisLine.Trim.Length >= 124 Then
+                        If ThisLine.Trim.Length >= 126 Then
                             ' Log record
                             Log.WriteLog(Log.LevelType.Debug, Log.LoggerType.AppLog, "Record: " & ThisLine, Nothing, Nothing)
                             ' Decodifica codice articolo fe ed eans

@@ -39,9 +39,9 @@ Partial Public Class ImportFlussiCeDi
 			Dim curCodBilancia As String
 			Dim sngCodBanco As Byte
 			Dim intIxBanco As Integer
-			Dim curArticolo As Articoli.Articoli.Articolo = New Articoli.Articoli.Articolo
-			Dim curArtCodiciBilancia As Articoli.ArtCodiciBilancia.ArtCodiceBilancia = New Articoli.ArtCodiciBilancia.ArtCodiceBilancia
-			Dim curArtCodiciCassa As Articoli.ArtCodiciCassa.ArtCodiceCassa = New Articoli.ArtCodiciCassa.ArtCodiceCassa
+			Dim curArticolo As Anag.Articoli.Articoli.Articolo = New Anag.Articoli.Articoli.Articolo
+			Dim curArtCodiciBilancia As Anag.Articoli.ArtCodiciBilancia.ArtCodiceBilancia = New Anag.Articoli.ArtCodiciBilancia.ArtCodiceBilancia
+			Dim curArtCodiciCassa As Anag.Articoli.ArtCodiciCassa.ArtCodiceCassa = New Anag.Articoli.ArtCodiciCassa.ArtCodiceCassa
 
 			'Apro il file con StreamReader per poterlo leggere
 			Using objSR As StreamReader = New StreamReader(strFileNamePath, System.Text.Encoding.Default)
@@ -257,7 +257,7 @@ Partial Public Class ImportFlussiCeDi
 			Dim intIxIngrediente As Integer
 			Dim curCodBilancia As String
 			Dim arrIngredienti() As String = Nothing
-			Dim curArtCodiciBilancia As Articoli.ArtCodiciBilancia.ArtCodiceBilancia = New Articoli.ArtCodiciBilancia.ArtCodiceBilancia
+			Dim curArtCodiciBilancia As Anag.Articoli.ArtCodiciBilancia.ArtCodiceBilancia = New Anag.Articoli.ArtCodiciBilancia.ArtCodiceBilancia
 
 			'Apro il file con StreamReader per poterlo leggere
 			Using objSR As StreamReader = New StreamReader(strFileNamePath, System.Text.Encoding.Default)
@@ -659,9 +659,8 @@ Partial Public Class ImportFlussiCeDi
 						If curOffertaTestata.ID <> -1 Then curOffertaTestata = Me._OfferteTestata.GetItem(curOffertaTestata.ID)
 
 						' Only offers still in DaInserire are touched. Once their state changes,
-						' later lines for them are ignored. A new offer reaches this block only if
-						' SetDefault leaves CodStato at DaInserire.
-						If curOffertaTestata.CodStato = Enumerati.OffertaTestata_Stato.DaInserire Then
+						' later lines for them are ignored. A new offer always reaches this block.
+						If curOffertaTestata.ID = -1 OrElse curOffertaTestata.CodStato = Enumerati.OffertaTestata_Stato.DaInserire Then
 
 							dtDataInizio = Date.ParseExact(curLine.Substring(29, 8), "yyyyMMdd", CultureInfo.InvariantCulture)
 							dtDataFine = Date.ParseExact(curLine.Substring(37, 8), "yyyyMMdd", CultureInfo.InvariantCulture)

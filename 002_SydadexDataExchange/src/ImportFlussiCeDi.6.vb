@@ -312,7 +312,7 @@ Partial Public Class ImportFlussiCeDi
                If structOffertaTestata.ID <> -1 Then structOffertaTestata = _OfferteTestata.GetItem(structOffertaTestata.ID)
                ' Offers in any other state are left untouched, together with their lines and
                ' promo prices.
-               If structOffertaTestata.CodStato = Base.Enumerati.OffertaTestata_Stato.EmessoProvvisorio Then
+               If structOffertaTestata.ID = -1 OrElse structOffertaTestata.CodStato = Base.Enumerati.OffertaTestata_Stato.EmessoProvvisorio Then
 
                   ' Dates must be exactly dd/MM/yyyy; any other form throws and stops the
                   ' import.

@@ -74,9 +74,8 @@ Partial Public Class ImportFlussiCeDi
 
                         ' Only offers still in state Definita are written. An offer that has moved
                         ' to another state keeps its header, and no detail rows are added to it. A
-                        ' new header gets past this check only if SetDefault leaves it in that
-                        ' state.
-                        If OffertaTestata_Rec.CodStato = OffertaTestata_Stato.Definita Then
+                        ' new header always gets past this check.
+                        If OffertaTestata_Rec.ID = -1 OrElse OffertaTestata_Rec.CodStato = OffertaTestata_Stato.Definita Then
 
                             ' The publication dates in layout fields 28 and 29 sit at split
                             ' indexes 27 and 28, because the split array is zero-based. A date not

@@ -399,9 +399,9 @@ Partial Public Class ImportFlussiCeDi
                 objOffTest = _OfferteTestata.GetItem(objOffTest.ID)
             End If
 
-            ' Only headers in DaConfermare are written; headers in any other state are left as
+            ' Only new headers and those in DaConfermare are written; headers in any other state are left as
             ' they are and get no line.
-            If objOffTest.CodStato = Enumerati.OffertaTestata_Stato.DaConfermare Then
+            If objOffTest.ID = -1 OrElse objOffTest.CodStato = Enumerati.OffertaTestata_Stato.DaConfermare Then
                 DtaInizioValidita = Date.ParseExact(Record.Substring(192, 8),
                                                     "yyyyMMdd",
                                                     System.Globalization.CultureInfo.InvariantCulture)

@@ -189,7 +189,7 @@ Partial Friend Class ImportNetPosDC
         ds.CodRaccoltaFid = String.Empty
 
         ' The MIX code falls back from field 10 to field 11 when it is "0". If both are "0" it is
-        ' stored empty.
+        ' stored empty; otherwise between pipes, as ComputeMixArtDiscount looks for it.
         ds.CodiceMIX = fields(10).Trim()
         If ds.CodiceMIX.Equals("0") Then
             ds.CodiceMIX = fields(11).Trim()
@@ -198,6 +198,7 @@ Partial Friend Class ImportNetPosDC
         If ds.CodiceMIX.Equals("0") Then
             ds.CodiceMIX = String.Empty
         End If
+        If ds.CodiceMIX <> String.Empty Then ds.CodiceMIX = $"|{ds.CodiceMIX}|"
 
         ' A "C" flag overrides the Vendita type set above and turns the line into a fidelity line
         ' with the points from field 15.
@@ -495,7 +496,7 @@ Partial Friend Class ImportNetPosDC
 
         ds.Codice = fields(2).Trim
         ds.Descrizione = String.Empty
-        ds.Quantita = Integer.Parse(fields(2).Trim)
+        ds.Quantita = 1
         ds.Importo = Decimal.Parse(fields(4).Trim, CultureInfo.InvariantCulture) * ds.Quantita
         ds.AliquotaIVA = 0
         ds.Peso = 0

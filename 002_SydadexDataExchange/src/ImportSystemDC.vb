@@ -813,6 +813,83 @@ Partial Friend Class ImportSystemDC
     End Sub
 
     ''' <summary>
+    ''' A classic offer (killprice/multiprice) on the receipt: its amount is negative. An offer on the
+    ''' subtotal becomes a receipt discount; the others carry their code in CodiceMIX, the code that
+    ''' the linked sale rows hold between pipes, so ComputeMixArtDiscount spreads them.
+    ''' </summary>
+    Private Sub GetInfoFromRecord_Offerta(ByVal Offerta As ConsolidatoreLightFMW2.InfoOffertaTradizionale)
+        If _drTestata IsNot Nothing AndAlso Offerta.fcValid = AscW("V") Then
+            Dim drDettaglio As dsScontrini.ScontrinoDettaglioRow = _dsScontrini.ScontrinoDettaglio.NewScontrinoDettaglioRow()
+            Dim Cause As vcFlagCauseValues = CType(Offerta.vcFlagCause, vcFlagCauseValues)
+
+            drDettaglio.IDScontrino = _drTestata.IDScontrino
+            drDettaglio.CodStato = Enumerati.ScontrinoDettaglio_Stato.Valido
+            If Cause.HasFlag(vcFlagCauseValues.SubtotaleTransazione) Then
+                drDettaglio.CodTipo = Enumerati.ScontrinoDettaglio_Tipo.eScontoTotale
+                drDettaglio.CodiceMIX = String.Empty
+            Else
+                drDettaglio.CodTipo = Enumerati.ScontrinoDettaglio_Tipo.eSconto
+                drDettaglio.CodiceMIX = Offerta.vsCodice.ToString()
+            End If
+            ' Effect codes as SysEVO writes them to the till.
+            Select Case Offerta.vsCodiceEffetto
+                Case 31 : drDettaglio.CodTipoOfferta = Enumerati.OffertaDettaglio_Tipo.SconValPostAttrTessFid
+                Case 11, 21 : drDettaglio.CodTipoOfferta = Enumerati.OffertaDettaglio_Tipo.SconValArt
+                Case 10, 20 : drDettaglio.CodTipoOfferta = Enumerati.OffertaDettaglio_Tipo.SconPercArt
+                Case 5 : drDettaglio.CodTipoOfferta = Enumerati.OffertaDettaglio_Tipo.MixMatch
+                Case 1 : drDettaglio.CodTipoOfferta = Enumerati.OffertaDettaglio_Tipo.SconValSubtot
+                Case 7 : drDettaglio.CodTipoOfferta = Enumerati.OffertaDettaglio_Tipo.PuntiFidelityArt
+                Case Else : drDettaglio.CodTipoOfferta = Enumerati.OffertaDettaglio_Tipo.Valore_nullo
+            End Select
+            drDettaglio.IsOffertaFid = Cause.HasFlag(vcFlagCauseValues.Cliente)
+            drDettaglio.Codice = String.Empty
+            drDettaglio.Descrizione = DaCharAString(Offerta.acDesc)
+            drDettaglio.Importo = Math.Round(CDec(Offerta.vdAmount), 2, MidpointRounding.AwayFromZero)
+            drDettaglio.AliquotaIVA = CDec(Offerta.vdIva)
+            drDettaglio.CodRepartoCassa = "-1"
+            drDettaglio.Punti = 0
+            drDettaglio.CodRaccoltaFid = String.Empty
+            drDettaglio.CodTipoInput = Enumerati.ScontrinoDettaglio_TipoInput.Non_Noto
+            drDettaglio.CodTipoPrezzo = Enumerati.ScontrinoDettaglio_TipoPrezzo.Non_Noto
+            drDettaglio.Quantita = 1
+            drDettaglio.Peso = Decimal.Zero
+            drDettaglio.NumRiga = Offerta.ProgressivoNelloScontrino
+
+            _dsScontrini.ScontrinoDettaglio.AddScontrinoDettaglioRow(drDettaglio)
+        End If
+    End Sub
+
+    ''' <summary>
+    ''' The end-of-day row of a fiscal closure, keyed by register, closure number and receipt start,
+    ''' as GetInfoFromRecord_InfoRTFileStatus finds it; the VAT summary rows that follow hang on it.
+    ''' </summary>
+    Private Sub GetInfoFromRecord_ChiusuraFiscale(ByVal Chiusura As ConsolidatoreLightFMW2.InfoChiusuraFiscale)
+        _drEOD = Nothing
+        If _drTestata IsNot Nothing AndAlso Chiusura.fcValid = AscW("V") Then
+            _drEOD = _dsScontrini.EOD.FindByCodRegCassaNumChiusuraData(_drTestata.CodRegCassa, CInt(Chiusura.vdNumeroAzzeramento), _drTestata.Inizio)
+            If _drEOD Is Nothing Then
+                _drEOD = _dsScontrini.EOD.NewEODRow()
+                _drEOD.CodRegCassa = _drTestata.CodRegCassa
+                _drEOD.NumChiusura = CInt(Chiusura.vdNumeroAzzeramento)
+                _drEOD.Data = _drTestata.Inizio
+                _drEOD.CodStatoTrasm = Enumerati.EOD_StatoTrasm.Non_definita
+                _drEOD.IDTrasm = -1
+            End If
+            _drEOD.Matricola = _drTestata.Matricola
+            _drEOD.Corrispettivo = CDec(Chiusura.vdCorrispettivo)
+            _drEOD.Progressivo = CDec(Chiusura.vdProgressivo)
+            _drEOD.ValAnnulli = CDec(Chiusura.vdAnnullamenti)
+            _drEOD.ValResi = CDec(Chiusura.vdResi)
+            _drEOD.ValSconti = CDec(Chiusura.vdSconti)
+            _drEOD.NumTransAbortite = CShort(Chiusura.vdNumTransazAbort)
+            _drEOD.ValTransAbortite = CDec(Chiusura.vdImpTransazAbort)
+            If _drEOD.RowState = DataRowState.Detached Then
+                _dsScontrini.EOD.AddEODRow(_drEOD)
+            End If
+        End If
+    End Sub
+
+    ''' <summary>
     ''' One row per register, closure number, date and VAT rate. Records with the same rate add up
     ''' into a single row.
     ''' </summary>

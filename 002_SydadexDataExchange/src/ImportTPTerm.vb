@@ -1796,7 +1796,7 @@ Public Class ImportTPTerm
 										strDescrArtNotFound = String.Empty
 									End If
 
-									Dim tipoEtichetta As String = IIf(valori.Length >= 5, valori(4), String.Empty).ToString.Trim
+									Dim tipoEtichetta As String = If(valori.Length >= 5, valori(4), String.Empty).ToString.Trim
 									If tipoEtichetta = "1" Then
 										'Etichetta prodotto
 										EtichetteDaStampare.SetFlagEtichettaProdotto(ArticoloRow.ID, Int32.Parse(valori(1)))

@@ -1,4 +1,5 @@
 Imports Sydadex.DataExchange.OperazioniCentralizzazione
+Imports Sydadex.Shared
 Imports System.Globalization
 Imports System.IO
 
@@ -28,6 +29,7 @@ Public MustInherit Class ImportTracciatiBase
         ArtHoReCaArtComposto = 6
         ImgECommerce = 7
         ArtPrezziVendCluster = 8
+        ArtPrezziVendClusterDett = 9 ' 9, 21, 33, 42-45, 86, 87: recognised, no handler (ignored)
         OffertaTestata = 10
         OffertaDettaglio = 11
         ClusterPrezzi = 12
@@ -39,6 +41,7 @@ Public MustInherit Class ImportTracciatiBase
         Classe = 18
         SottoClasse = 19
         Fornitore = 20
+        ArtCaratt = 21
         ArticoloFornitore = 22
         Produttore = 23
         LayoutEtichette = 24
@@ -50,8 +53,13 @@ Public MustInherit Class ImportTracciatiBase
         CouponArt = 30
         CouponRepCassa = 31
         CouponCatTessFid = 32
+        LayoutMappaCoupon = 33
         HoReCaCentroPreparazione = 40
         HoReCaReparto = 41
+        ArtHoReCaProd_Materiale = 42
+        ArtHoReCaStatus = 43
+        ArtHoReCaArtComposto_Bozze = 44
+        Ricettario = 45
         RaccoltaFidelity = 50
         AccumulatoreFidelity = 51
         CircuitoTessereFidelity = 52
@@ -62,6 +70,8 @@ Public MustInherit Class ImportTracciatiBase
         OperazioneCentralizzazione = 70
         LottoArticolo = 80
         ArtDateScadenza = 85
+        DCF = 86
+        ListinoQPE = 87
         Inventario = 88
         ListaInventario = 89
         ArtListaInventario = 90
@@ -419,12 +429,12 @@ Public MustInherit Class ImportTracciatiBase
         objProduttore.Referente4_NumTelCell = arrFields(27).ToUpper.Trim
         objProduttore.Referente4_NumTelFax = arrFields(28).ToUpper.Trim
         objProduttore.Referente4_IndEMail = arrFields(29).ToUpper.Trim
-        objProduttore.Referente4_Nominativo = arrFields(30).ToUpper.Trim
-        objProduttore.Referente4_Titolo = arrFields(31).ToUpper.Trim
-        objProduttore.Referente4_NumTelUff = arrFields(32).ToUpper.Trim
-        objProduttore.Referente4_NumTelCell = arrFields(33).ToUpper.Trim
-        objProduttore.Referente4_NumTelFax = arrFields(34).ToUpper.Trim
-        objProduttore.Referente4_IndEMail = arrFields(35).ToUpper.Trim
+        objProduttore.Referente5_Nominativo = arrFields(30).ToUpper.Trim
+        objProduttore.Referente5_Titolo = arrFields(31).ToUpper.Trim
+        objProduttore.Referente5_NumTelUff = arrFields(32).ToUpper.Trim
+        objProduttore.Referente5_NumTelCell = arrFields(33).ToUpper.Trim
+        objProduttore.Referente5_NumTelFax = arrFields(34).ToUpper.Trim
+        objProduttore.Referente5_IndEMail = arrFields(35).ToUpper.Trim
 
         If objProduttore.ID = -1 Then
             _Produttori.AddItem(objProduttore)
@@ -539,9 +549,9 @@ Public MustInherit Class ImportTracciatiBase
             objArticolo.IDRepartoCassa = _RepartiCassa.GetItemID(Integer.Parse(arrFields(14)), True)
         End If
 
-        ' Label layouts are read only when the record extends beyond index 22. A label count
+        ' Label layouts are read only when the record extends to index 24. A label count
         ' is raised to 1 only when it is 0, so a count already stored on the article is kept.
-        If arrFields.GetUpperBound(0) > 22 Then
+        If arrFields.GetUpperBound(0) > 23 Then
 
             If Not String.IsNullOrEmpty(arrFields(22).Trim) Then
                 objArticolo.IDLayoutEtichettaStandard = _LayoutEtichette.GetItemID(arrFields(22).Trim)
@@ -559,10 +569,10 @@ Public MustInherit Class ImportTracciatiBase
 
         End If
 
-        ' Producer, origin and composition are read only when the record extends beyond index
-        ' 29. In that block an empty code stores -1 and clears an existing link. Fields 32–38
+        ' Producer, origin and composition are read only when the record extends to index
+        ' 31. In that block an empty code stores -1 and clears an existing link. Fields 32–38
         ' are each optional on their own and keep the stored value when missing or empty.
-        If arrFields.GetUpperBound(0) > 29 Then
+        If arrFields.GetUpperBound(0) > 30 Then
 
             If String.IsNullOrEmpty(arrFields(29).Trim) Then
                 objArticolo.IDProduttore = -1
@@ -874,8 +884,8 @@ Public MustInherit Class ImportTracciatiBase
     '-------------------------------------------------------------------------------
     Friend Sub ImportArtHoReCa(ByVal Record As String)
 
-        ' Writes the HoReCa settings of an article at a store (field 2). The row is always
-        ' passed to AddItem, and its composed-article components are then cleared.
+        ' Writes the HoReCa settings of an article at a store (field 2), then clears its
+        ' composed-article components.
         Dim arrFields() As String = Record.Split("|")
 
         Dim objArtPVHoReCa As Sydadex.Anag.Articoli.ArtPVHoReCa.ArtHoReCa
@@ -883,6 +893,7 @@ Public MustInherit Class ImportTracciatiBase
         objArtPVHoReCa.SetDefault()
         objArtPVHoReCa.IDArt = _Articoli.GetItemID(arrFields(1).Trim)
         objArtPVHoReCa.IDPV = _PuntiVendita.GetItemID(arrFields(2).Trim)
+        objArtPVHoReCa.ID = _ArtPVHoReCa.GetItemID(objArtPVHoReCa.IDPV, objArtPVHoReCa.IDArt)
         If objArtPVHoReCa.ID <> -1 Then objArtPVHoReCa = _ArtPVHoReCa.GetItem(objArtPVHoReCa.ID)
         objArtPVHoReCa.Attivo = arrFields(3).Equals("1")
         objArtPVHoReCa.AbilitaGestGiacenze = arrFields(4).Equals("1")
@@ -907,7 +918,7 @@ Public MustInherit Class ImportTracciatiBase
         ' Field 16 must fit a Byte (0–255).
         objArtPVHoReCa.MaxGustiArtCombinazione = Byte.Parse(arrFields(16))
 
-        _ArtPVHoReCa.AddItem(objArtPVHoReCa)
+        If objArtPVHoReCa.ID = -1 Then _ArtPVHoReCa.AddItem(objArtPVHoReCa) Else _ArtPVHoReCa.UpdItem(objArtPVHoReCa)
         ' Every composed-article component of this article at this store is removed right
         ' after the HoReCa row is saved. The ArtHoReCaArtComposto records for an article must
         ' therefore come after its ArtHoReCa record, or they are wiped.
@@ -1260,8 +1271,8 @@ Public MustInherit Class ImportTracciatiBase
 
         Dim arrFields() As String = Record.Split("|")
 
-        Dim objCouponMsgScontrino As Sydadex.Offerte.CouponMsgScontrino.CouponMsgScontrino
-        objCouponMsgScontrino = New Sydadex.Offerte.CouponMsgScontrino.CouponMsgScontrino
+        Dim objCouponMsgScontrino As Sydadex.Offerte.CouponMsgScontrino.CouponMsgScontrinoItem
+        objCouponMsgScontrino = New Sydadex.Offerte.CouponMsgScontrino.CouponMsgScontrinoItem
         objCouponMsgScontrino.SetDefault()
         objCouponMsgScontrino.IDCoupon = _Coupons.GetItemID(arrFields(1).Trim)
         objCouponMsgScontrino.NumRiga = Short.Parse(arrFields(2).Trim)
@@ -1380,8 +1391,8 @@ Public MustInherit Class ImportTracciatiBase
 
         Dim arrFields() As String = Record.Split("|")
 
-        Dim objCouponCatTessFid As Sydadex.Offerte.CouponCatTessFid.CouponCatTessFid
-        objCouponCatTessFid = New Sydadex.Offerte.CouponCatTessFid.CouponCatTessFid
+        Dim objCouponCatTessFid As Sydadex.Offerte.CouponCatTessFid.CouponCatTessFidItem
+        objCouponCatTessFid = New Sydadex.Offerte.CouponCatTessFid.CouponCatTessFidItem
         objCouponCatTessFid.SetDefault()
         objCouponCatTessFid.IDCoupon = _Coupons.GetItemID(arrFields(1).Trim)
         objCouponCatTessFid.IDCategoriaTessFid = _CategorieTessFid.GetItemID(arrFields(2).Trim)
@@ -1494,6 +1505,8 @@ Public MustInherit Class ImportTracciatiBase
         Else
             _ArticoliFornitore.UpdItem(objArticoloFornitore)
         End If
+        ' Without the store block (f7-f9) only the supplier article is written.
+        If arrFields.GetUpperBound(0) < 8 Then Return -1
 
         objArticoloFornitorePuntoVendita = New Sydadex.Anag.Articoli.ArticoliFornPV.ArticoloFornPV
         objArticoloFornitorePuntoVendita.SetDefault()
@@ -1829,8 +1842,8 @@ Public MustInherit Class ImportTracciatiBase
 
         _Scontrino.SetDefault()
         _Scontrino.IDPV = _PuntiVendita.GetItemID(arrFields(3))
-        _Scontrino.IDRegCassa = _RegistratoriCassa.GetItemID(arrFields(4), arrFields(3), True)
-        _Scontrino.IDOperatoreRegCassa = _OperatoriRegistratoreCassa.GetItemID(arrFields(5), arrFields(3), True)
+        _Scontrino.IDRegCassa = _RegistratoriCassa.GetItemID(arrFields(4), _Scontrino.IDPV, True)
+        _Scontrino.IDOperatoreRegCassa = _OperatoriRegistratoreCassa.GetItemID(arrFields(5), _Scontrino.IDPV, True)
         _Scontrino.Inizio = Date.ParseExact(arrFields(8).Trim, "yyyyMMddHHmmss", CultureInfo.InvariantCulture)
         _Scontrino.Fine = Date.ParseExact(arrFields(9).Trim, "yyyyMMddHHmmss", CultureInfo.InvariantCulture)
         _Scontrino.NumTransazione = Integer.Parse(arrFields(10).Trim)
@@ -2187,10 +2200,10 @@ Public MustInherit Class ImportTracciatiBase
         objDocVendRiga.Imponibile = Decimal.Parse(arrFields(16)) / Decimal.Parse("100000000")
         objDocVendRiga.Imposta = Decimal.Parse(arrFields(17)) / Decimal.Parse("100000000")
         objDocVendRiga.Nota = arrFields(22).Trim
-        ' A row is tied to a receipt only when field 19 (receipt row) or field 20 (receipt
+        ' A row is tied to a receipt only when field 19 (transaction number) or field 20 (fiscal
         ' number) is not "0". The receipt is then looked up at the header's store by till
-        ' serial (field 18), receipt number, row number and start time (field 21,
-        ' yyyyMMddHHmmss).
+        ' serial (field 18), transaction number and start time (field 21, yyyyMMddHHmmss),
+        ' the key record 91 imports receipts with.
         If arrFields(19).Trim.Equals("0") AndAlso arrFields(20).Trim.Equals("0") Then
             objDocVendRiga.IDScontrino = -1
         Else
@@ -2201,7 +2214,6 @@ Public MustInherit Class ImportTracciatiBase
             datDataInizioScontrino = Date.ParseExact(arrFields(21).Trim, "yyyyMMddHHmmss", CultureInfo.InvariantCulture)
             objDocVendRiga.IDScontrino = _Scontrini.GetItemID(intIDScontrinoPV,
                                                               _RegistratoriCassa.GetItemID(strNumSerieRegCassa, _DocVendTestata.IDPV, True),
-                                                              longNumScontrino,
                                                               intNumRigaScontrino,
                                                               datDataInizioScontrino)
         End If

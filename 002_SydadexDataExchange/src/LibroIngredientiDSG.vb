@@ -236,7 +236,7 @@ Public Class LibroIngredientiDSG
 			arrIngredienti(arrIngredienti.GetUpperBound(0)) = Etichetta
 		End If
 
-		sbTemp.Append(String.Join(",", arrIngredienti)) 'Ingredienti
+		sbTemp.Append(String.Join(",", arrIngredienti) & ";") 'Ingredienti
 
 		sbTemp.Append("2;") 'Colonna di stampa
 		sbTemp.Append("1;") 'Formato stampa etichetta
@@ -267,7 +267,7 @@ Public Class LibroIngredientiDSG
 		Using objStream
 
 			'Reparti
-			drCodBanco = _dsVariazioniArt.Tables(NameOf(Articolo_CodiciBilancia)).Select(Nothing, "NumBancoBilancia")
+			drCodBanco = _dsVariazioniArt.Tables("Articolo_CodiciBilancia").Select(Nothing, "NumBancoBilancia")
 			Dim arrRepartiDaScrivere() As String = GetRecordReparti(drCodBanco)
 			For Each strRecord In arrRepartiDaScrivere
 				objStream.WriteLine(strRecord)
@@ -280,7 +280,7 @@ Public Class LibroIngredientiDSG
 			Next
 
 			'Ciclo tutti gli articoli e scrivo sul file le varizioni dell'anagrafica articoli
-			For Each drArt As DataRow In _dsVariazioniArt.Tables(NameOf(Articolo)).Rows
+			For Each drArt As DataRow In _dsVariazioniArt.Tables("Articolo").Rows
 				Dim drArtPLUList As DataRow() = drArt.GetChildRows("Articoli_CodiciBilancia")
 				For Each drArtPLU As DataRow In drArtPLUList
 					' The ING record is built first because an empty result means neither

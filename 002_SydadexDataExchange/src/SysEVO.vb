@@ -168,211 +168,211 @@ Partial Public Class SysEVO
         Dim strRet As String
         Try
             Select Case CodiceErrore
-                Case API.RisultatiDLL.ERRNONE '// NO ERROR (0)
+                Case API.RisultatiDLL.DLL_OK_DB '// NO ERROR (0)
                     strRet = "Procedura andata a buon fine"
-                Case API.RisultatiDLL.ERRNOIVA '     1 =Iva Mancante
+                Case API.RisultatiDLL.NO_IVA_DB '     1 =Iva Mancante
                     strRet = "Iva Mancante"
-                Case API.RisultatiDLL.ERROFFE '      2 =Offerta Mancante
+                Case API.RisultatiDLL.NO_OFFERTA_DB '      2 =Offerta Mancante
                     strRet = "Offerta Mancante"
-                Case API.RisultatiDLL.ERRBBCRPLUM '  3 =Plu Mancante (nell'inserimento di un coupon)
+                Case API.RisultatiDLL.NO_PLU_DB '  3 =Plu Mancante (nell'inserimento di un coupon)
                     strRet = "Plu Mancante (nell'inserimento di un coupon)"
-                Case API.RisultatiDLL.ERRVUOTOM '    4 =Vuoto mancante
+                Case API.RisultatiDLL.NO_VUOTO_DB '    4 =Vuoto mancante
                     strRet = "Vuoto mancante"
-                Case API.RisultatiDLL.ERRCODCLIM '   5 =Cliente mancante
+                Case API.RisultatiDLL.NO_CLIENTE_DB '   5 =Cliente mancante
                     strRet = "Cliente mancante"
-                Case API.RisultatiDLL.ERRPERS '      6 =Generico errore di DB
+                Case API.RisultatiDLL.GENERR_DB '      6 =Generico errore di DB
                     strRet = "Generico errore di DB"
-                Case API.RisultatiDLL.ERRNOCOD '     7 =Chiave di record non trovata
+                Case API.RisultatiDLL.KEYNOTFOUND_DB '     7 =Chiave di record non trovata
                     strRet = "Chiave di record non trovata"
-                Case API.RisultatiDLL.ERRIVADUP '    8 =Iva Duplicata
+                Case API.RisultatiDLL.IVA_DUPL_DB '    8 =Iva Duplicata
                     strRet = "Iva Duplicata"
-                Case API.RisultatiDLL.ERRCONNES '    9 =Connessione in qualche set
+                Case API.RisultatiDLL.CONNESSIONE_DB '    9 =Connessione in qualche set
                     strRet = "Connessione in qualche set"
-                Case API.RisultatiDLL.ERRPARAM1 '    10=Errore parametri routine
+                Case API.RisultatiDLL.PARAMERR_DB '    10=Errore parametri routine
                     strRet = "Errore parametri routine"
-                Case API.RisultatiDLL.ERRNOPAGE '    11=Numero di pagine minore di 5 (errore interno)
+                Case API.RisultatiDLL.UNDRFLOWPAGE_DB '    11=Numero di pagine minore di 5 (errore interno)
                     strRet = "Numero di pagine minore di 5 (errore interno)"
-                Case API.RisultatiDLL.ERRINFPAG '    12=Numero di pagine troppo alto (errore interno)
+                Case API.RisultatiDLL.OVRFLOWPAGE_DB '    12=Numero di pagine troppo alto (errore interno)
                     strRet = "Numero di pagine troppo alto (errore interno)"
-                Case API.RisultatiDLL.ERRNOTEND '    13=Tender Mancante
+                Case API.RisultatiDLL.NO_TENDER_DB '    13=Tender Mancante
                     strRet = "Tender Mancante"
-                Case API.RisultatiDLL.ERRTENCON '    14=Tender Connesso
+                Case API.RisultatiDLL.TENDERCONN_DB '    14=Tender Connesso
                     strRet = "Tender Connesso"
-                Case API.RisultatiDLL.ERREOF '       15=Si è giunti alla fine della lista member
+                Case API.RisultatiDLL.ENDOFSET_DB '       15=Si è giunti alla fine della lista member
                     strRet = "Si è giunti alla fine della lista member"
-                Case API.RisultatiDLL.ERRNOOFF '     16=Errore di nessun legame con offerte
+                Case API.RisultatiDLL.NORECPLU_DB '     16=Errore di nessun legame con offerte
                     strRet = "Errore di nessun legame con offerte"
-                Case API.RisultatiDLL.ERRNOLINK '    17=Nessuna connessione in qualche set
+                Case API.RisultatiDLL.NO_CONNESSIONE_DB '    17=Nessuna connessione in qualche set
                     strRet = "Nessuna connessione in qualche set"
-                Case API.RisultatiDLL.ERREOF_SCAN '  18=Nella scan file,  flag stato eof
+                Case API.RisultatiDLL.SCANEOF_DB '  18=Nella scan file,  flag stato eof
                     strRet = "Nella scan file,  flag stato eof"
-                Case API.RisultatiDLL.ERRTOP '       19=Inizio del file
+                Case API.RisultatiDLL.SCANTOF_DB '       19=Inizio del file
                     strRet = "Inizio del file"
-                Case API.RisultatiDLL.ERRCODCLI_R '  20=Accesso a record riservato (es. codcli.)
+                Case API.RisultatiDLL.ACCESS_DENIED_DB '  20=Accesso a record riservato (es. codcli.)
                     strRet = "Accesso a record riservato (es. codcli.)"
-                Case API.RisultatiDLL.ERRCONN_PLU '  21=Plu già connesso
+                Case API.RisultatiDLL.PLU_CONNESSO_DB '  21=Plu già connesso
                     strRet = "Plu già connesso"
-                Case API.RisultatiDLL.ERRNO_CAN_IV ' 22=Iva non cancellabile,  poiché risulta essere legata a plu
+                Case API.RisultatiDLL.ERR_IVA_LINK ' 22=Iva non cancellabile,  poiché risulta essere legata a plu
                     strRet = "Iva non cancellabile,  poiché risulta essere legata a plu"
-                Case API.RisultatiDLL.ERRGRUP_BCR '  23=Gruppo connesso a BarCode
+                Case API.RisultatiDLL.GRUPPO_CONNESSO_DB '  23=Gruppo connesso a BarCode
                     strRet = "Gruppo connesso a BarCode"
-                Case API.RisultatiDLL.ERRCAT_BCR '   24=Categoria connesso a BarCode
+                Case API.RisultatiDLL.CATEGORIA_CONNESSO_DB '   24=Categoria connesso a BarCode
                     strRet = "Categoria connesso a BarCode"
-                Case API.RisultatiDLL.ERRREP_BCR '   25=Reparto connesso a BarCode
+                Case API.RisultatiDLL.REPARTO_CONNESSO_DB '   25=Reparto connesso a BarCode
                     strRet = "Reparto connesso a BarCode"
-                Case API.RisultatiDLL.ERRNOCON_R '   26=Nessun reparto da connettere
+                Case API.RisultatiDLL.NO_REP_TOCONNECT_DB '   26=Nessun reparto da connettere
                     strRet = "Nessun reparto da connettere"
-                Case API.RisultatiDLL.ERRNOREP_R '   27=Plu non connesso a reparto
+                Case API.RisultatiDLL.REPNOTFOUND_DB '   27=Plu non connesso a reparto
                     strRet = "Plu non connesso a reparto"
-                Case API.RisultatiDLL.ERRNOREP_D '   28=Manca il reparto di default (0000)
+                Case API.RisultatiDLL.REPDEFNOTFOUND_DB '   28=Manca il reparto di default (0000)
                     strRet = "Manca il reparto di default (0000)"
-                Case API.RisultatiDLL.ERRNOREP_PL '  29=IVA da legare a PLU non esistente
+                Case API.RisultatiDLL.IVANOTFOUND_DB '  29=IVA da legare a PLU non esistente
                     strRet = "IVA da legare a PLU non esistente"
-                Case API.RisultatiDLL.ERRNOCATEG '  30=Categoria Mancante
+                Case API.RisultatiDLL.NO_CATEG_DB '  30=Categoria Mancante
                     strRet = "Categoria Mancante"
-                Case API.RisultatiDLL.ERRNOGRUPPO '  31=Gruppo mancante
+                Case API.RisultatiDLL.NO_GROUP_DB '  31=Gruppo mancante
                     strRet = "Gruppo mancante"
-                Case API.RisultatiDLL.ERRNOCODICEINT '  32=Codice Interno mancante
+                Case API.RisultatiDLL.NO_INTCODE_DB '  32=Codice Interno mancante
                     strRet = "Codice Interno mancante"
-                Case API.RisultatiDLL.ERRNUMFATT '  33=Numero di fattori  diverso da 1 per vendite da bilancia.
+                Case API.RisultatiDLL.ERR_NUM_MULT_SCALE_DB '  33=Numero di fattori  diverso da 1 per vendite da bilancia.
                     strRet = "Numero di fattori  diverso da 1 per vendite da bilancia."
-                Case API.RisultatiDLL.ERRNUMDEC ' 34=Numero di decimali diverso da 3 per vendite da bilancia.
+                Case API.RisultatiDLL.ERR_NUM_DEC_SCALE_DB ' 34=Numero di decimali diverso da 3 per vendite da bilancia.
                     strRet = "Numero di decimali diverso da 3 per vendite da bilancia."
-                Case API.RisultatiDLL.ERRPESO '35=Occorre rendere obbligatorio l'inserimento del peso per vendite da bilancia.
+                Case API.RisultatiDLL.ERR_OBBL_PESO_SCALE_DB '35=Occorre rendere obbligatorio l'inserimento del peso per vendite da bilancia.
                     strRet = "Occorre rendere obbligatorio l'inserimento del peso per vendite da bilancia."
-                Case API.RisultatiDLL.ERRNOEAN2 ' 36=Un plu venduto da bilancia NON puo' essere un EAN2.
+                Case API.RisultatiDLL.ERR_EAN2_SCALE_DB ' 36=Un plu venduto da bilancia NON puo' essere un EAN2.
                     strRet = "Un plu venduto da bilancia NON puo' essere un EAN2."
-                Case API.RisultatiDLL.ERRNULLEG ' 37=Un plu venduto da bilancia NON puo' essere collegato ad un vuoto.
+                Case API.RisultatiDLL.ERR_VUOTO_SCALE_DB ' 37=Un plu venduto da bilancia NON puo' essere collegato ad un vuoto.
                     strRet = "Un plu venduto da bilancia NON puo' essere collegato ad un vuoto."
 
-                Case API.RisultatiDLL.ERRVOLTE '     100=Incongruenza volte-caso
+                Case API.RisultatiDLL.VOLTECASO_DB_ERR '     100=Incongruenza volte-caso
                     strRet = "Incongruenza volte-caso"
-                Case API.RisultatiDLL.ERRHALOLALO '  101=Errore nei dati Halo-Lalo
+                Case API.RisultatiDLL.HALOLALO_DB_ERR '  101=Errore nei dati Halo-Lalo
                     strRet = "Errore nei dati Halo-Lalo"
-                Case API.RisultatiDLL.ERRDESCRIZ '   102=Il campo descrizione non è stato introdotto
+                Case API.RisultatiDLL.DESCR_DB_ERR '   102=Il campo descrizione non è stato introdotto
                     strRet = "Il campo descrizione non è stato introdotto"
-                Case API.RisultatiDLL.ERRSOGSUBT ' 	 103=La soglia subtotale è minore dell'effetto
+                Case API.RisultatiDLL.SOGLIASUBT_DB_ERR ' 	 103=La soglia subtotale è minore dell'effetto
                     strRet = "La soglia subtotale è minore dell'effetto"
-                Case API.RisultatiDLL.ERRVOLTE_TIPO ' 104=Il valore di volte non è supportato dal tipo offerta
+                Case API.RisultatiDLL.VOLTE_DB_ERR ' 104=Il valore di volte non è supportato dal tipo offerta
                     strRet = "Il valore di volte non è supportato dal tipo offerta"
-                Case API.RisultatiDLL.ERRRIF_CUMULO ' 105=Il flag cumulo non può essere 2 per questo tipo di offerta
+                Case API.RisultatiDLL.CUMULO_SU_OFF ' 105=Il flag cumulo non può essere 2 per questo tipo di offerta
                     strRet = "Il flag cumulo non può essere 2 per questo tipo di offerta"
-                Case API.RisultatiDLL.ERROFF_VUOTO ' 	106=Il  codice di riferimento dell'offerta non può essere vuoto
+                Case API.RisultatiDLL.NOCODPLU_DB_ERR ' 	106=Il  codice di riferimento dell'offerta non può essere vuoto
                     strRet = "Il  codice di riferimento dell'offerta non può essere vuoto"
-                Case API.RisultatiDLL.ERROFF_RIF_NO ' 	107=Il codice plu immesso nel codice di riferimento non esiste in tabella
+                Case API.RisultatiDLL.CODPLU_DB_ERR ' 	107=Il codice plu immesso nel codice di riferimento non esiste in tabella
                     strRet = "Il codice plu immesso nel codice di riferimento non esiste in tabella"
-                Case API.RisultatiDLL.ERRVALORE_INCONG ' 108=Il valore effetto non è congruente con gli altri dati
+                Case API.RisultatiDLL.VALEFF_DB_ERR ' 108=Il valore effetto non è congruente con gli altri dati
                     strRet = "Il valore effetto non è congruente con gli altri dati"
-                Case API.RisultatiDLL.ERRCOUPON_NOEX '   109=Il coupon immesso nel codice di riferimento non esiste in tabella
+                Case API.RisultatiDLL.CODCOUP_DB_ERR '   109=Il coupon immesso nel codice di riferimento non esiste in tabella
                     strRet = "Il coupon immesso nel codice di riferimento non esiste in tabella"
-                Case API.RisultatiDLL.ERRZERO_SOGLIA '   110=Per questo tipo di offera le soglie devono essere a zero
+                Case API.RisultatiDLL.SOGLIA_DB_ERR '   110=Per questo tipo di offera le soglie devono essere a zero
                     strRet = "Per questo tipo di offera le soglie devono essere a zero"
-                Case API.RisultatiDLL.ERRNO_PRALT '      111=Non tutti i prezzi alternativi sono contenuti nell'halo lalo
+                Case API.RisultatiDLL.PREZZIALT_DB_ERR '      111=Non tutti i prezzi alternativi sono contenuti nell'halo lalo
                     strRet = "Non tutti i prezzi alternativi sono contenuti nell'halo lalo"
-                Case API.RisultatiDLL.ERRNO_CACAS '      112=Il valore di casualità non può essere attivo
+                Case API.RisultatiDLL.CASO_DB_ERR '      112=Il valore di casualità non può essere attivo
                     strRet = "Il valore di casualità non può essere attivo"
-                Case API.RisultatiDLL.ERRDATE '          113=La data di inizio è posteriore a quella di fine
+                Case API.RisultatiDLL.DATAFINE_DB_ERR '          113=La data di inizio è posteriore a quella di fine
                     strRet = "La data di inizio è posteriore a quella di fine"
-                Case API.RisultatiDLL.ERRPLUVUOT '       114=Il collegamento Plu-Vuoto non può essere effettuato per incongruenza con il Num. Moltiplicazioni
+                Case API.RisultatiDLL.VUOTO_MAXM_DB_ERR '       114=Il collegamento Plu-Vuoto non può essere effettuato per incongruenza con il Num. Moltiplicazioni
                     strRet = "Il collegamento Plu-Vuoto non può essere effettuato per incongruenza con il Num. Moltiplicazioni"
-                Case API.RisultatiDLL.ERRPLUVUOT2 '      115=Il collegamento Plu-Vuoto non puo' essere effettuato per incongruenza con le cifre significative sulla moltiplicazione
+                Case API.RisultatiDLL.VUOTO_NUMM_DB_ERR '      115=Il collegamento Plu-Vuoto non puo' essere effettuato per incongruenza con le cifre significative sulla moltiplicazione
                     strRet = "Il collegamento Plu-Vuoto non puo' essere effettuato per incongruenza con le cifre significative sulla moltiplicazione"
-                Case API.RisultatiDLL.ERRPLUFATT '       116=Il fattore di conversione e' errato
+                Case API.RisultatiDLL.FAT_CONV_DB_ERR '       116=Il fattore di conversione e' errato
                     strRet = "Il fattore di conversione e' errato"
-                Case API.RisultatiDLL.ERRVOLTEQTA '      117=Offerta MxN e cifre significative su molt. per gli articoli collegati
+                Case API.RisultatiDLL.OFF_MOLT_DB_ERR '      117=Offerta MxN e cifre significative su molt. per gli articoli collegati
                     strRet = "Offerta MxN e cifre significative su molt. per gli articoli collegati"
-                Case API.RisultatiDLL.ERREAN2PCEMODIF '  118=Errore Ean2/moltiplicazioni
+                Case API.RisultatiDLL.EAN2_MOLT_DB_ERR '  118=Errore Ean2/moltiplicazioni
                     strRet = "Errore Ean2/moltiplicazioni"
-                Case API.RisultatiDLL.ERR_CODOPGIAPRES ' 119=Codice già presente nel file operatore
+                Case API.RisultatiDLL.COD_OPERAT_DB_ERR ' 119=Codice già presente nel file operatore
                     strRet = "Codice già presente nel file operatore"
-                Case API.RisultatiDLL.ERR_TESFIDGIAPRES '120=Codice gia presente nel file cliente
+                Case API.RisultatiDLL.COD_CLI_DB_ERR '120=Codice gia presente nel file cliente
                     strRet = "Codice gia presente nel file cliente"
-                Case API.RisultatiDLL.ERR_OFFPLU_COLLEG '122=Codice per messaggio esplicito errore collegamento offerta/plu
+                Case API.RisultatiDLL.OFF5_EAN2_DB_ERR '122=Codice per messaggio esplicito errore collegamento offerta/plu
                     strRet = "Codice per messaggio esplicito errore collegamento offerta/plu"
 
-                Case API.RisultatiDLL.EFTCINCO1 ' 137=Tender con EFT attivo e dati incongruenti
+                Case API.RisultatiDLL.EFT_DB_ERR ' 137=Tender con EFT attivo e dati incongruenti
                     strRet = "Tender con EFT attivo e dati incongruenti"
-                Case API.RisultatiDLL.ERRVOLTEQTAEX '   138=Le offerte di tipo 10 e 11 devono avere attiva la soglia in qty
+                Case API.RisultatiDLL.SOGLIANUM_DB_ERR '   138=Le offerte di tipo 10 e 11 devono avere attiva la soglia in qty
                     strRet = "Le offerte di tipo 10 e 11 devono avere attiva la soglia in qty"
-                Case API.RisultatiDLL.ERRDATEATTPROMO '142=la data di attivazione coincide con un altro record (promozioni)
+                Case API.RisultatiDLL.DATARANGE_DB_ERR '142=la data di attivazione coincide con un altro record (promozioni)
                     strRet = "la data di attivazione coincide con un altro record (promozioni)"
-                Case API.RisultatiDLL.ERRCOSTO_VEND_NO ' 144=il plu ha il costo impostato ma la vendita non è bloccata (promozioni)
+                Case API.RisultatiDLL.VEND_NO_BLOC_DB_ERR ' 144=il plu ha il costo impostato ma la vendita non è bloccata (promozioni)
                     strRet = "il plu ha il costo impostato ma la vendita non è bloccata (promozioni)"
-                Case API.RisultatiDLL.ERRPROMOPLU_NO ' 145=la promozione impostata nel plu non esiste
+                Case API.RisultatiDLL.PROMONOTF_DB_ERR ' 145=la promozione impostata nel plu non esiste
                     strRet = "la promozione impostata nel plu non esiste"
-                Case API.RisultatiDLL.ERRMANCODPROMO ' 146=il plu ha una rendita o un costo ma non ha impostato il codice della promozione
+                Case API.RisultatiDLL.MANCAPROMO_DB_ERR ' 146=il plu ha una rendita o un costo ma non ha impostato il codice della promozione
                     strRet = "il plu ha una rendita o un costo ma non ha impostato il codice della promozione"
-                Case API.RisultatiDLL.ERRIDX_PROMO ' 	147=errore nel file promozioni
+                Case API.RisultatiDLL.PROMO_FILE_ERR ' 	147=errore nel file promozioni
                     strRet = "errore nel file promozioni"
-                Case API.RisultatiDLL.ERRPLU_COSTO_NULLA ' 148=il plu ha una promozione impostata,  ma non ha una rendita o un costo (promozioni)
+                Case API.RisultatiDLL.NO_RENDITA_COSTO_DB_ERR ' 148=il plu ha una promozione impostata,  ma non ha una rendita o un costo (promozioni)
                     strRet = "il plu ha una promozione impostata,  ma non ha una rendita o un costo (promozioni)"
-                Case API.RisultatiDLL.ERRCONNESSO_RACCOLTA ' 149=promozione gia' connessa ad un cliente
+                Case API.RisultatiDLL.PROMO_CONN_ERR ' 149=promozione gia' connessa ad un cliente
                     strRet = "promozione gia' connessa ad un cliente"
-                Case API.RisultatiDLL.ERRNO_PROMO ' 150=Promozione non ancora memorizzata
+                Case API.RisultatiDLL.PROMO_NONSALV_ERR ' 150=Promozione non ancora memorizzata
                     strRet = "Promozione non ancora memorizzata"
-                Case API.RisultatiDLL.ERRINCO_OFF_AZ ' 151=Offerta con azione posticipata non legata a fidelity
+                Case API.RisultatiDLL.RITARDOOFF_DB_ERR ' 151=Offerta con azione posticipata non legata a fidelity
                     strRet = "Offerta con azione posticipata non legata a fidelity"
-                Case API.RisultatiDLL.ERRTROPPE_CAUSE '	152=Errore multisoglia (troppe cause)
+                Case API.RisultatiDLL.MULTISOGLIACAUSA_ERR '	152=Errore multisoglia (troppe cause)
                     strRet = "Errore multisoglia (troppe cause)"
-                Case API.RisultatiDLL.ERRSTAT_MENS ' 	153=Errore nell'inserimento del plu nel file statistico mensile
+                Case API.RisultatiDLL.ER_PLUMESE_DB ' 	153=Errore nell'inserimento del plu nel file statistico mensile
                     strRet = "Errore nell'inserimento del plu nel file statistico mensile"
-                Case API.RisultatiDLL.ERRADP_CLICLIEST '154=Errore: non esiste relazione tra clienti e clienti estesi
+                Case API.RisultatiDLL.CLIEXT_NOFIND_DB_ERR '154=Errore: non esiste relazione tra clienti e clienti estesi
                     strRet = "Errore: non esiste relazione tra clienti e clienti estesi"
-                Case API.RisultatiDLL.ERRADP_CODFORN '155=Non esiste il codice fornitore da collegare al plu
+                Case API.RisultatiDLL.FORN_NOT_FOUND '155=Non esiste il codice fornitore da collegare al plu
                     strRet = "Non esiste il codice fornitore da collegare al plu"
-                Case API.RisultatiDLL.ERR_LINK_BCR '       156=Disallineamento del file plu con il file bcr
+                Case API.RisultatiDLL.PLUBCRDISALL_DB '       156=Disallineamento del file plu con il file bcr
                     strRet = "Disallineamento del file plu con il file bcr"
-                Case API.RisultatiDLL.ERRNO_CODTENDER '    157=Il codice tender immesso non esiste in archivio
+                Case API.RisultatiDLL.CODTEN_DB_ERR '    157=Il codice tender immesso non esiste in archivio
                     strRet = "Il codice tender immesso non esiste in archivio"
 
 
-                Case API.RisultatiDLL.ERR_CODFID_INSDB ' 	180=Cliente non trovato nel file fidelity (listacli.dat)
+                Case API.RisultatiDLL.CLIFID_NOTFOUND ' 	180=Cliente non trovato nel file fidelity (listacli.dat)
                     strRet = "Cliente non trovato nel file fidelity (listacli.dat)"
 
-                Case API.RisultatiDLL.ERR_DLL '      1000=Errore nella dll
+                Case API.RisultatiDLL.DLL_ERR_DB '      1000=Errore nella dll
                     strRet = "Errore nella dll"
-                Case API.RisultatiDLL.ERR_APERTURA_SYS '     1001=Errore aprendo il database delle casse
+                Case API.RisultatiDLL.DLL_ERROPEN_DB '     1001=Errore aprendo il database delle casse
                     strRet = "Errore aprendo il database delle casse"
-                Case API.RisultatiDLL.ERR_CONFIGURA ' 	1002=Errore nel file di configurazione della dll
+                Case API.RisultatiDLL.DLL_ERRFILECFG_DB ' 	1002=Errore nel file di configurazione della dll
                     strRet = "Errore nel file di configurazione della dll"
-                Case API.RisultatiDLL.ERROFFERTA_GIAESIST '1003=L'offerta e l'articolo sono già collegati (warning)
+                Case API.RisultatiDLL.DLL_ALREADYLINKED_DB '1003=L'offerta e l'articolo sono già collegati (warning)
                     strRet = "L'offerta e l'articolo sono già collegati (warning)"
-                Case API.RisultatiDLL.ERR_FILENOTFOUND ' 1004=Codice non trovato in archivio
+                Case API.RisultatiDLL.DLL_KEYNOTFOUND_DB ' 1004=Codice non trovato in archivio
                     strRet = "Codice non trovato in archivio"
-                Case API.RisultatiDLL.ERRNO_LINK1 ' 	1005=Warning: l'offerta non e' linkata al plu specificato
+                Case API.RisultatiDLL.DLL_OFFNOTLINKED ' 	1005=Warning: l'offerta non e' linkata al plu specificato
                     strRet = "Warning: l'offerta non e' linkata al plu specificato"
-                Case API.RisultatiDLL.ERRAPPCLIST '	According with the result codes in databases.dll, this code (1006/ERR_APPCLIST) cannot be generated.
+                Case API.RisultatiDLL.DLL_ERROPENFILECLI '	According with the result codes in databases.dll, this code (1006/ERR_APPCLIST) cannot be generated.
                     strRet = "Errore aprendo listacli.dat"
-                Case API.RisultatiDLL.ERR_DBFIDELY ' 	1007=Errore nel db dei clienti (fidelity)
+                Case API.RisultatiDLL.DLL_ERRDBCLI ' 	1007=Errore nel db dei clienti (fidelity)
                     strRet = "Errore nel db dei clienti (fidelity)"
-                Case API.RisultatiDLL.ERR_DELETECLI ' 	1008=Errore nella creazione del file temporaneo (fidelity)
+                Case API.RisultatiDLL.DLL_ERROPENFILETMP ' 	1008=Errore nella creazione del file temporaneo (fidelity)
                     strRet = "Errore nella creazione del file temporaneo (fidelity)"
-                Case API.RisultatiDLL.ERR_CLIREP ' 		1009=Mancano i file db per l'allineamento tra clienti e fidelity
+                Case API.RisultatiDLL.DLL_FILEDBMISSING ' 		1009=Mancano i file db per l'allineamento tra clienti e fidelity
                     strRet = "Mancano i file db per l'allineamento tra clienti e fidelity"
-                Case API.RisultatiDLL.ERR_APERTURAPROMO ' 	1010=Errore aprendo il database di fidelity (promo_db)
+                Case API.RisultatiDLL.DLL_ERROPENDBFID ' 	1010=Errore aprendo il database di fidelity (promo_db)
                     strRet = "Errore aprendo il database di fidelity (promo_db)"
-                Case API.RisultatiDLL.ERR_SCRIVEPROM '1011=Errore scrivendo nel data base di fidelity (promo_db)
+                Case API.RisultatiDLL.DLL_ERRWRITE_DB '1011=Errore scrivendo nel data base di fidelity (promo_db)
                     strRet = "Errore scrivendo nel data base di fidelity (promo_db)"
-                Case API.RisultatiDLL.ERR_APERTM '      1012=Errore aprendo il file dei messaggi (msgcli.dat)
+                Case API.RisultatiDLL.DLL_ERROPENFILECLIMSG '      1012=Errore aprendo il file dei messaggi (msgcli.dat)
                     strRet = "Errore aprendo il file dei messaggi (msgcli.dat)"
-                Case API.RisultatiDLL.ERR_SCRIVEM '     1013=Errore scrivendo il file dei messaggi (msgcli.dat)
+                Case API.RisultatiDLL.DLL_ERRWRITEFILECLI '     1013=Errore scrivendo il file dei messaggi (msgcli.dat)
                     strRet = "Errore scrivendo il file dei messaggi (msgcli.dat)"
-                Case API.RisultatiDLL.ERR_CLIMSG '      1014=Warning: il cliente non e' linkato al messaggio specificato
+                Case API.RisultatiDLL.DLL_MSGCLINOTEQUAL '      1014=Warning: il cliente non e' linkato al messaggio specificato
                     strRet = "Warning: il cliente non e' linkato al messaggio specificato"
-                Case API.RisultatiDLL.ERR_CHIUSURA_DB '	According with the result codes in databases.dll, this code (1015/ERR_CHIUSURA_DB) cannot be generated.
+                Case API.RisultatiDLL.DLL_ERRCLOSEDB '	According with the result codes in databases.dll, this code (1015/ERR_CHIUSURA_DB) cannot be generated.
                     strRet = "Errore durante la chiusura del database casse."
-                Case API.RisultatiDLL.ERR_NOPASS '	According with the result codes in databases.dll, this code (1016/ERR_NOPASS) cannot be generated.
+                Case API.RisultatiDLL.DLL_ERRSN '	According with the result codes in databases.dll, this code (1016/ERR_NOPASS) cannot be generated.
                     strRet = "Dll non registrata con protezione password."
 
-                Case API.RisultatiDLL.ERR_OPEN_SYSDB ' 	1102=DATABASE APERTO DA UN'ALTRA APPLICAZIONE(RIPROVARE IN SEGUITO).
+                Case API.RisultatiDLL.DLL_MULT_INSTANCES_DB ' 	1102=DATABASE APERTO DA UN'ALTRA APPLICAZIONE(RIPROVARE IN SEGUITO).
                     strRet = "DATABASE APERTO DA UN'ALTRA APPLICAZIONE(RIPROVARE IN SEGUITO)."
 
-                Case API.RisultatiDLL.ERR_TIPO_PROMO ' 	1017=Funzione DllPromocli: specificato un Tipo Promozione diverso da zero ma il campo promozione e' zero
+                Case API.RisultatiDLL.DLL_ERRPROMOMISSING ' 	1017=Funzione DllPromocli: specificato un Tipo Promozione diverso da zero ma il campo promozione e' zero
                     strRet = "Funzione DllPromocli: specificato un Tipo Promozione diverso da zero ma il campo promozione e' zero"
 
-                Case API.RisultatiDLL.OPEN_WARN ' 	1100=warning: database aperto
+                Case API.RisultatiDLL.DLL_DBOPENED ' 	1100=warning: database aperto
                     strRet = "warning: database aperto"
-                Case API.RisultatiDLL.CLOSE_WARN ' 	1101=warning: database chiuso
+                Case API.RisultatiDLL.DLL_DBCLOSED ' 	1101=warning: database chiuso
                     strRet = "warning: database chiuso"
 
                 Case Else
@@ -2139,6 +2139,112 @@ Partial Public Class SysEVO
             OffDett("CodStato") = OffertaDettaglio_CodStato.Elaborato.ToString("D")
         End If
 
+    End Sub
+
+    ''' <summary>
+    ''' Writes one subtotal offer detail as a Promozione of the open EvoPromo XML, in the form
+    ''' ApplicaCoupon gives coupons: the whole file replaces the till's promotions, so confirmed
+    ''' offers are written again and cancelled ones go out with PromoAttiva false. Only offers of
+    ''' this store's price cluster and store are written; the detail is then marked Elaborato.
+    ''' </summary>
+    Private Sub ApplicaSysEvoOfferte(ByRef OffTestata As DataRow, ByRef OffDett As DataRow)
+        Dim statoteste = CType(OffTestata("CodStato"), OffertaTestata_Stato)
+        If CInt(OffTestata("IDClusterPrezzi")) = PuntoVendita.IDClusterPrezzi AndAlso
+            Array.IndexOf(OffTestata("IDPVAttivazione").ToString.Split("|"c), PuntoVendita.ID.ToString) <> -1 Then
+
+            Dim DataIniz As Date = CDate(OffDett("DataInizio"))
+            If DataIniz = #1/1/1900# Then DataIniz = CDate(OffTestata("DataInizio"))
+            Dim DataFine As Date = CDate(OffDett("DataFine"))
+            If DataFine = #1/1/1900# Then DataFine = CDate(OffTestata("DataFine"))
+            Dim GGSettimana = CType(CByte(OffTestata("CodGGAttivazione")), GiorniSettimana)
+            Dim Inv = CultureInfo.InvariantCulture
+
+            _xtw.WriteStartElement("Promozione")
+            _xtw.WriteAttributeString("xsi:type", "EvoPromo")
+            _xtw.WriteElementString("CodicePromo", OffDett("CodOffertaCassa").ToString)
+            _xtw.WriteElementString("DescrizionePromo", OffDett("Descrizione").ToString.Trim)
+            _xtw.WriteElementString("TipoPromo", "NonSpecificata")
+            _xtw.WriteStartElement("ValoriPromo")
+            For Each Col In {"ValRicompensa", "ValRicompensa2", "ValRicompensa3", "ValRicompensa4"}
+                If CDec(OffDett(Col)) > 0 Then _xtw.WriteElementString("double", CDec(OffDett(Col)).ToString("##0.##", Inv))
+            Next
+            _xtw.WriteEndElement() 'chiusura ValoriPromo
+
+            _xtw.WriteStartElement("Controlli")
+            _xtw.WriteElementString("PromoAttiva", (statoteste <> OffertaTestata_Stato.Cancellata AndAlso CShort(OffDett("CodStato")) <> OffertaDettaglio_CodStato.Eliminato).ToString.ToLower)
+            _xtw.WriteElementString("PrioritaPromo", "0")
+            _xtw.WriteElementString("DataInizioValidita", DataIniz.ToString("yyyy-MM-ddT00:00:00"))
+            _xtw.WriteElementString("DataFineValidita", DataFine.ToString("yyyy-MM-ddT23:59:59"))
+            _xtw.WriteElementString("OraMinutoSecondoInizio", DataIniz.ToString("HHmmss"))
+            _xtw.WriteElementString("OraMinutoSecondoFine", If(DataFine.TimeOfDay = TimeSpan.Zero, "235959", DataFine.ToString("HHmmss")))
+            ' Monday first, as for the coupons.
+            _xtw.WriteElementString("GiorniValidita", String.Concat({GiorniSettimana.Lun, GiorniSettimana.Mar, GiorniSettimana.Mer, GiorniSettimana.Gio,
+                                                                      GiorniSettimana.Ven, GiorniSettimana.Sab, GiorniSettimana.Dom}.Select(Function(G) If((GGSettimana And G) = G, "1", "0"))))
+            _xtw.WriteElementString("NumeroMassimoScatti", If(CDec(OffDett("ValAttStep")) = 0, "1", "0"))
+            _xtw.WriteElementString("Contingentata", "false")
+            _xtw.WriteElementString("ValoreMassimoDiSconto", "0")
+            _xtw.WriteElementString("ValoreMinimoDiSconto", "0")
+            _xtw.WriteElementString("CasseAbilitatePerXML", String.Empty)
+            _xtw.WriteEndElement() 'chiusura Controlli
+
+            ' Causes: the subtotal threshold, then the card category when the offer names one.
+            _xtw.WriteStartElement("Cause")
+            _xtw.WriteStartElement("OggettoScontrino")
+            _xtw.WriteAttributeString("TipoElemento", "trailer_sct")
+            _xtw.WriteAttributeString("Codice", "ValoreSoglia")
+            _xtw.WriteAttributeString("Quantita", "0")
+            _xtw.WriteAttributeString("SogliaValore", Math.Max(CDec(OffDett("ValAtt")), CDec(OffDett("SogliaSubtotale"))).ToString("##0.##", Inv))
+            _xtw.WriteAttributeString("CausaNecessaria", "true")
+            _xtw.WriteAttributeString("Vincolo", "true")
+            _xtw.WriteAttributeString("Beneficio", "true")
+            _xtw.WriteAttributeString("PesoElemento", "0")
+            _xtw.WriteEndElement() 'chiusura oggetto Scontrino
+            If Not String.IsNullOrEmpty(OffTestata("CodCategoriaTessFid").ToString.Trim) Then
+                _xtw.WriteStartElement("OggettoScontrino")
+                _xtw.WriteAttributeString("TipoElemento", "clustercli_sct")
+                _xtw.WriteAttributeString("Codice", OffTestata("CodCategoriaTessFid").ToString.Trim)
+                _xtw.WriteAttributeString("Quantita", "0")
+                _xtw.WriteAttributeString("SogliaValore", "0")
+                _xtw.WriteAttributeString("CausaNecessaria", "true")
+                _xtw.WriteAttributeString("Vincolo", "true")
+                _xtw.WriteAttributeString("Beneficio", "true")
+                _xtw.WriteAttributeString("PesoElemento", "0")
+                _xtw.WriteEndElement() 'chiusura oggetto Scontrino
+            End If
+            _xtw.WriteEndElement() 'fine sezione cause
+
+            _xtw.WriteStartElement("Inibizioni")
+            _xtw.WriteEndElement()
+            _xtw.WriteStartElement("Esclusioni")
+            _xtw.WriteEndElement()
+            _xtw.WriteElementString("PromoFittizia", "false")
+            _xtw.WriteElementString("IncipitArticoliEsclusi", "#")
+            _xtw.WriteElementString("AgisciSoloSuScontabiliSubTot", "true")
+            _xtw.WriteElementString("CampagnaPromo", "0")
+            _xtw.WriteElementString("SoglieMutuamenteEsclusive", "true")
+            ' One step per tier threshold (ValAtt..ValAtt4), matching the values above.
+            _xtw.WriteStartElement("StepPromo")
+            For Each Col In {"ValAtt", "ValAtt2", "ValAtt3", "ValAtt4"}
+                If CDec(OffDett(Col)) > 0 OrElse Col = "ValAtt" Then _xtw.WriteElementString("double", CDec(OffDett(Col)).ToString("##0.##", Inv))
+            Next
+            _xtw.WriteEndElement() 'fine step promo
+            _xtw.WriteStartElement("PromoSuperiori")
+            _xtw.WriteEndElement()
+            _xtw.WriteStartElement("Raggruppamenti")
+            _xtw.WriteEndElement()
+            _xtw.WriteElementString("TaglioPrezzo", "false")
+            _xtw.WriteElementString("DisattivaEsclusioniStatiche", "false")
+            _xtw.WriteElementString("EscludiArticoliConteggiatiDallePromoSuccessive", "false")
+
+            _xtw.WriteStartElement("Beneficio")
+            _xtw.WriteAttributeString("xsi:type", "DefinizioneBeneficioSconto")
+            _xtw.WriteElementString("TipologiaEffetto", "Spesa")
+            _xtw.WriteElementString("TipologiaSconto", If(CShort(OffDett("CodTipo")) = OffertaDettaglio_Tipo.SconPercSubtot, "Percentuale", "ValoreFisso"))
+            _xtw.WriteEndElement() 'chiusura beneficio
+
+            _xtw.WriteEndElement() 'chiusura Promozione
+        End If
+        OffDett("CodStato") = OffertaDettaglio_CodStato.Elaborato.ToString("D")
     End Sub
 
     ''' <summary>

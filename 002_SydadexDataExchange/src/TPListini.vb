@@ -245,7 +245,7 @@ Public Class TPListini
 
         FillInfoExportDS()
 
-        Using CluseterPuntiVendita As New Anag.ClusterPrezzi.ClusterPrezzi(_DBParams)
+        Using CluseterPuntiVendita As New Anag.ClusterPrezzi(_DBParams)
 
             For Each id As Integer In CluseterPuntiVendita.GetItemIDs(Nothing, Nothing, 0)
                 Try

@@ -317,7 +317,7 @@ Public Class VarArt
         DS = New DataSet
         ' All data objects are disposed together when this block ends, including when a read
         ' throws.
-        Using Art As New Articoli.Articoli(_DBParams), ArtCodCassa As New ArtCodiciCassa(_DBParams),
+        Using Art As New Anag.Articoli.Articoli(_DBParams), ArtCodCassa As New ArtCodiciCassa(_DBParams),
               ArtCodBilancia As New ArtCodiciBilancia(_DBParams), ArtPrzVendCluster As New ArtPrezziVendCluster(_DBParams),
               ArtForn As New ArticoliForn(_DBParams), ArtFornPrzListino As New ArtFornPrezziListino(_DBParams),
               ArtFornPV As New ArticoliFornPV(_DBParams)
@@ -401,7 +401,7 @@ Public Class VarArt
 
         ' The data objects are created once and disposed at the end of the block, even on an
         ' exception.
-        Using Art As New Articoli.Articoli(_DBParams), ArtCodCassa As New ArtCodiciCassa(_DBParams),
+        Using Art As New Anag.Articoli.Articoli(_DBParams), ArtCodCassa As New ArtCodiciCassa(_DBParams),
               ArtCodBilancia As New ArtCodiciBilancia(_DBParams), ArtPrzVendCluster As New ArtPrezziVendCluster(_DBParams),
               ArtDiBaVend As New ArtDiBaVend(_DBParams),
               ArtPVHoReCa As New ArtPVHoReCa(_DBParams),
@@ -529,9 +529,9 @@ Public Class VarArt
 
         Log.WriteLog(Log.LevelType.DebugInfos, , "Inizio Metodo 'GetDSArticoliECommerce'")
         DS = New DataSet
-        Using Art As New Articoli.Articoli(_DBParams), ArtCodCassa As New Articoli.ArtCodiciCassa(_DBParams),
-              ArtPrezziVend As New Articoli.ArtPrezziVendCluster(_DBParams),
-              ArtImgEComm As New Articoli.ArtImgEComm(_DBParams)
+        Using Art As New Anag.Articoli.Articoli(_DBParams), ArtCodCassa As New Anag.Articoli.ArtCodiciCassa(_DBParams),
+              ArtPrezziVend As New Anag.Articoli.ArtPrezziVendCluster(_DBParams),
+              ArtImgEComm As New Anag.Articoli.ArtImgEComm(_DBParams)
             ' Articles are read with no state filter, so the e-commerce set covers every
             ' article in the table.
             DT_Articolo = Art.ItemList()
@@ -577,9 +577,9 @@ Public Class VarArt
              $"{CType(OffertaTestata_Stato.AttivatoInMasterizzazione, Integer).ToString("D")}," &
              $"{CType(OffertaTestata_Stato.CancellatoInMasterizzazione, Integer).ToString("D")})"
         Using _Off_OfferteTestata As New OfferteTestata(_DBParams), _Off_OfferteDettaglio As New OfferteDettaglio(_DBParams),
-              _Art_Articoli As New Articoli.Articoli(_DBParams), _Art_ArtCodiciCassa As New Articoli.ArtCodiciCassa(_DBParams),
-              _Art_ArtCodiciBilancia As New Articoli.ArtCodiciBilancia(_DBParams),
-              _Art_ArtPrezziVend As New Articoli.ArtPrezziVendCluster(_DBParams)
+              _Art_Articoli As New Anag.Articoli.Articoli(_DBParams), _Art_ArtCodiciCassa As New Anag.Articoli.ArtCodiciCassa(_DBParams),
+              _Art_ArtCodiciBilancia As New Anag.Articoli.ArtCodiciBilancia(_DBParams),
+              _Art_ArtPrezziVend As New Anag.Articoli.ArtPrezziVendCluster(_DBParams)
             DT_OfferteTestata = _Off_OfferteTestata.ItemList(WhereCondition:=wc)
             DT_OfferteTestata.TableName = "OffertaTestata"
             Log.WriteLog(Log.LevelType.DebugInfos, , "Dettaglio Offerte")
@@ -736,8 +736,8 @@ Public Class VarArt
             Exit Sub
         End If
         Log.WriteLog(Log.LevelType.WorkflowMessages, , "Reset stato variazione articoli.")
-        Using Art As New Articoli.Articoli(Me._DBParams), ArtCodCassa As New Articoli.ArtCodiciCassa(Me._DBParams),
-              ArtCodBilancia As New Articoli.ArtCodiciBilancia(Me._DBParams)
+        Using Art As New Anag.Articoli.Articoli(Me._DBParams), ArtCodCassa As New Anag.Articoli.ArtCodiciCassa(Me._DBParams),
+              ArtCodBilancia As New Anag.Articoli.ArtCodiciBilancia(Me._DBParams)
             DT = DSVariazioni.Tables("Articolo")
             ' The loop reads the rows by index and never removes rows from the table.
             For DR_Index As Integer = 0 To DT.Rows.Count - 1
@@ -798,7 +798,9 @@ Public Class VarArt
                     End If
                 Next
             End Using
-            ' ''-------- Coupons
+        End If
+        ' ''-------- Coupons
+        If DSCoupons IsNot Nothing Then
             Log.WriteLog(Log.LevelType.WorkflowMessages, , "Reset stato attivazione Coupons.")
             Using Off_Coupons As New Coupons(Me._DBParams)
                 DT = DSCoupons.Tables("Coupon")
@@ -824,7 +826,7 @@ Public Class VarArt
         ' Till codes are removed first, then scale codes, then offer lines. Each step opens
         ' its own data object.
         Log.WriteLog(Log.LevelType.WorkflowMessages, , "Eliminazione da DB codici cassa cancellati.")
-        Using ArtCodCassa As New Articoli.ArtCodiciCassa(_DBParams)
+        Using ArtCodCassa As New Anag.Articoli.ArtCodiciCassa(_DBParams)
             ' Every till code marked DeletedOnPdC is removed, whether or not it was in a
             ' dataset just sent. Each row is read and then deleted one at a time.
             For Each IDArtCodCassa In ArtCodCassa.GetItemIDs($"{ConstTableFields.CodStato} = {CType(ArtCodiceCassa_Stato.DeletedOnPdC, Integer):D}")
@@ -833,7 +835,7 @@ Public Class VarArt
         End Using
 
         Log.WriteLog(Log.LevelType.WorkflowMessages, , "Eliminazione da DB codici bilancia cancellati.")
-        Using ArtCodB As New Articoli.ArtCodiciBilancia(_DBParams)
+        Using ArtCodB As New Anag.Articoli.ArtCodiciBilancia(_DBParams)
             ' Scale codes follow the same rule: every row in state DeletedOnPdC is deleted
             ' individually.
             For Each IDArtCodB In ArtCodB.GetItemIDs($"{ConstTableFields.CodStato} = {CType(ArtCodiceBilancia_Stato.DeletedOnPdC, Integer):D}")

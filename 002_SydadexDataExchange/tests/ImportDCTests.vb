@@ -64,7 +64,7 @@ Public Class ImportDCTests
         Assert.Equal(8.8D, T1.Totale)
         Dim R1 = Righe(ds, 7)
         Assert.Equal(4.5D, R1(0).Importo)
-        Assert.Equal("12", R1(1).CodiceMIX)
+        Assert.Equal("|12|", R1(1).CodiceMIX)
         ' Reso corto: reparto di default, quantità e importo negativi
         Assert.Equal({"7", "-1", "-1.20"}, {R1(2).CodRepartoCassa, R1(2).Quantita.ToString, R1(2).Importo.ToString(Globalization.CultureInfo.InvariantCulture)})
         Assert.Equal(8.8D, R1.Single(Function(R) R.CodTipo = ScontrinoDettaglio_Tipo.Pagamento).Importo)
@@ -79,7 +79,7 @@ Public Class ImportDCTests
         Assert.Equal(10, R2(0).Punti)
         ' Il modificatore 12 prende codice e reparto dall'ultima vendita
         Assert.Equal({"9001", "03", CStr(OffertaDettaglio_Tipo.SRep)}, {R2(1).Codice, R2(1).CodRepartoCassa, CStr(R2(1).CodTipoOfferta)})
-        Assert.Equal(2D, R2(2).Importo) ' il codice del pagamento fa da quantità
+        Assert.Equal(1D, R2(2).Importo) ' il codice del pagamento non fa da quantità
     End Sub
 
     <Fact>

@@ -33,93 +33,91 @@ internal static class EDrawerExtentionMethods
                 {
                     case 1:
                         {
-                            // A repeated denomination overwrites the earlier quantity instead of
-                            // summing it, while the total below still adds both.
-                            EDrawerDet.Qta00001 = it.quantita;
+                            EDrawerDet.Qta00001 += it.quantita;
                             break;
                         }
 
                     case 2:
                         {
-                            EDrawerDet.Qta00002 = it.quantita;
+                            EDrawerDet.Qta00002 += it.quantita;
                             break;
                         }
 
                     case 5:
                         {
-                            EDrawerDet.Qta00005 = it.quantita;
+                            EDrawerDet.Qta00005 += it.quantita;
                             break;
                         }
 
                     case 10:
                         {
-                            EDrawerDet.Qta00010 = it.quantita;
+                            EDrawerDet.Qta00010 += it.quantita;
                             break;
                         }
 
                     case 20:
                         {
-                            EDrawerDet.Qta00020 = it.quantita;
+                            EDrawerDet.Qta00020 += it.quantita;
                             break;
                         }
 
                     case 50:
                         {
-                            EDrawerDet.Qta00050 = it.quantita;
+                            EDrawerDet.Qta00050 += it.quantita;
                             break;
                         }
 
                     case 100:
                         {
-                            EDrawerDet.Qta00100 = it.quantita;
+                            EDrawerDet.Qta00100 += it.quantita;
                             break;
                         }
 
                     case 200:
                         {
-                            EDrawerDet.Qta00200 = it.quantita;
+                            EDrawerDet.Qta00200 += it.quantita;
                             break;
                         }
 
                     case 500:
                         {
-                            EDrawerDet.Qta00500 = it.quantita;
+                            EDrawerDet.Qta00500 += it.quantita;
                             break;
                         }
 
                     case 1000:
                         {
-                            EDrawerDet.Qta01000 = it.quantita;
+                            EDrawerDet.Qta01000 += it.quantita;
                             break;
                         }
 
                     case 2000:
                         {
-                            EDrawerDet.Qta02000 = it.quantita;
+                            EDrawerDet.Qta02000 += it.quantita;
                             break;
                         }
 
                     case 5000:
                         {
-                            EDrawerDet.Qta05000 = it.quantita;
+                            EDrawerDet.Qta05000 += it.quantita;
                             break;
                         }
 
                     case 10000:
                         {
-                            EDrawerDet.Qta10000 = it.quantita;
+                            EDrawerDet.Qta10000 += it.quantita;
                             break;
                         }
 
                     case 20000:
                         {
-                            EDrawerDet.Qta20000 = it.quantita;
+                            EDrawerDet.Qta20000 += it.quantita;
                             break;
                         }
 
                     case 50000:
                         {
-                            EDrawerDet.Qta50000 = it.quantita;
+                            EDrawerDet.Qta50000 += it.quantita;
                             break;
                         }
                 }

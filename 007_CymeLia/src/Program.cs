@@ -1,4 +1,4 @@
-using Sydadex.DB.SqlServer.MSSqlServer;
+using static Sydadex.DB.SqlServer.MSSqlServer;
 using NorbeRel;
 using NorbeRel.Authentication;
 using NorbeRel.Handlers;
@@ -18,7 +18,7 @@ class Program
 
         builder.Services.AddEndpointsApiExplorer();
         builder.Services.AddSwaggerGen();
-        builder.Services.AddValidatorsFromAssemblyContaining<Program>();
+        builder.Services.AddValidatorsFromAssemblyContaining<Program>(includeInternalTypes: true);
 
         // Every request is authenticated against UserRepositoryDummy.
         builder.Services.AddScoped<IUserRepository, UserRepositoryDummy>();

@@ -981,3 +981,270 @@ ALTER VIEW viewInventarioListaArticolo AS
 SELECT L.*, ISNULL(A.Codice, '') AS CodArt, ISNULL(U.Sigla, '') AS SiglaUnitaMisuraConf
 FROM InventarioListaArticolo L LEFT JOIN Articolo A ON A.IDArt = L.IDArt LEFT JOIN UnitaMisura U ON U.IDUnitaMisura = L.IDUnitaMisuraConf;
 GO
+ALTER TABLE Produttore ADD Referente5_Nominativo nvarchar(100) NOT NULL DEFAULT '', Referente5_Titolo nvarchar(100) NOT NULL DEFAULT '', Referente5_NumTelUff nvarchar(100) NOT NULL DEFAULT '', Referente5_NumTelCell nvarchar(100) NOT NULL DEFAULT '', Referente5_NumTelFax nvarchar(100) NOT NULL DEFAULT '', Referente5_IndEMail nvarchar(100) NOT NULL DEFAULT '';
+GO
+EXEC sp_refreshview 'viewProduttore';
+GO
+
+-- 002 accounting exports, reports, sync queue, centralisation, Il Conto. A receipt's sale rows are
+-- ScontrinoDettaglio.CodTipo 1 (Articolo) and 15 (RF); its offer discounts 5 (Sconto) and 16 (DR), on
+-- the same Codice; receipts and rows count in state 1 (Emesso). CSV parameters list IDs joined by ",".
+CREATE TABLE WSCodaSincAnag (IDCodaSincAnag bigint IDENTITY PRIMARY KEY, CodTipoEntitaAnag tinyint NOT NULL, IDEntitaAnag int NOT NULL,
+    IDPV int NOT NULL DEFAULT -1, Data datetime NOT NULL, FLAcquisito bit NOT NULL DEFAULT 0, TimeStampCol rowversion);
+CREATE TABLE PuntoVendita_OperazioniCentralizzazione (IDPVOpCentralizzazione bigint IDENTITY PRIMARY KEY, IDPV int NOT NULL,
+    CodTipo smallint NOT NULL, Info1 nvarchar(100) NULL, Info2 nvarchar(100) NULL, FLEsportato bit NOT NULL DEFAULT 0,
+    DataInserimento datetime NOT NULL DEFAULT GETDATE());
+GO
+CREATE PROCEDURE uspInsWSCodaSincAnag @CodTipoEntitaAnag tinyint, @IDEntitaAnag int, @IDPV int, @Data datetime, @FLAcquisito bit,
+    @TimeStampCol binary(8) OUTPUT, @IDCodaSincAnag bigint OUTPUT
+AS
+INSERT INTO WSCodaSincAnag (CodTipoEntitaAnag, IDEntitaAnag, IDPV, Data, FLAcquisito) VALUES (@CodTipoEntitaAnag, @IDEntitaAnag, @IDPV, @Data, @FLAcquisito);
+SET @IDCodaSincAnag = SCOPE_IDENTITY();
+SELECT @TimeStampCol = TimeStampCol FROM WSCodaSincAnag WHERE IDCodaSincAnag = @IDCodaSincAnag;
+GO
+CREATE VIEW viewScontrinoVenduto AS
+SELECT S.IDPV, S.IDScontrino, S.Inizio, CAST(S.Inizio AS date) AS Data, S.NumFiscale, S.FLEsportato, D.NumRiga, D.Codice, D.Descrizione,
+    D.Quantita, D.Peso, D.Importo, D.AliquotaIVA, D.IDRepartoCassa, RC.Codice AS CodRepartoCassa, RC.Descrizione AS DescrRepartoCassa,
+    A.IDArt, A.Codice AS CodArt, A.Descrizione AS DescrArt, A.IDCategoria, A.IDClasse, A.IDSottoClasse, A.CodTipoVendArt, A.IDUnitaMisuraConf,
+    ISNULL((SELECT SUM(O.Importo) FROM ScontrinoDettaglio O WHERE O.IDScontrino = D.IDScontrino AND O.Codice = D.Codice AND O.CodTipo IN (5, 16) AND O.CodStato = 1 AND O.IsOffertaFid = 0), 0) AS ImportoOff,
+    ISNULL((SELECT SUM(O.Importo) FROM ScontrinoDettaglio O WHERE O.IDScontrino = D.IDScontrino AND O.Codice = D.Codice AND O.CodTipo IN (5, 16) AND O.CodStato = 1 AND O.IsOffertaFid = 1), 0) AS ImportoOffFid,
+    ISNULL((SELECT MAX(O.CodTipoOfferta) FROM ScontrinoDettaglio O WHERE O.IDScontrino = D.IDScontrino AND O.Codice = D.Codice AND O.CodTipo IN (5, 16) AND O.CodStato = 1), 0) AS CodTipoOfferta
+FROM Scontrino S JOIN ScontrinoDettaglio D ON D.IDScontrino = S.IDScontrino LEFT JOIN RepartoCassa RC ON RC.IDRepartoCassa = D.IDRepartoCassa
+LEFT JOIN Articolo_CodiciCassa AC ON AC.Codice = D.Codice LEFT JOIN Articolo A ON A.IDArt = AC.IDArt
+WHERE S.CodStato = 1 AND D.CodStato = 1 AND D.CodTipo IN (1, 15);
+GO
+-- Daily receipt totals per VAT rate (telematic totals, CalraNo export).
+CREATE VIEW ConsolidatoAliquotaIVA AS
+SELECT IDPV, Data, AliquotaIVA, SUM(Importo + ImportoOff + ImportoOffFid) AS Totale FROM viewScontrinoVenduto GROUP BY IDPV, Data, AliquotaIVA;
+GO
+CREATE PROCEDURE uspExportCorrispettiviContabilitaTipo1 @IDPV int AS
+SELECT V.IDScontrino, V.NumRiga, V.Inizio, V.NumFiscale, V.Codice, ISNULL(V.CodArt, '') AS CodArt, ISNULL(V.DescrArt, V.Descrizione) AS DescrArt,
+    V.Quantita, V.Importo, V.ImportoOff + V.ImportoOffFid AS ImportoSconto, V.CodRepartoCassa, ISNULL(C.Codice, '') AS CodCategoria, V.AliquotaIVA,
+    CASE WHEN V.Quantita = 0 THEN V.Importo ELSE V.Importo / V.Quantita END AS PrezzoVendIvato
+FROM viewScontrinoVenduto V LEFT JOIN Categoria C ON C.IDCategoria = V.IDCategoria
+WHERE V.IDPV = @IDPV AND V.FLEsportato = 0 ORDER BY V.IDScontrino, V.NumRiga;
+GO
+CREATE PROCEDURE uspExportCorrispettiviContabilitaTipo2 @IDPV int, @Data date AS
+SELECT V.Codice, ISNULL(MAX(V.DescrArt), MAX(V.Descrizione)) AS Descrizione, ISNULL(V.CodArt, '') AS CodArt,
+    ISNULL((SELECT TOP 1 F.CodArtForn FROM Fornitore_Articoli F JOIN Fornitore FO ON FO.IDFornitore = F.IDFornitore WHERE F.IDArt = V.IDArt AND FO.FLCeDi = 1), '') AS CodArtForn,
+    SUM(V.Quantita) AS Quantita, SUM(V.Peso) AS QtaMisura, SUM(V.Importo + V.ImportoOff + V.ImportoOffFid) AS ValVend,
+    SUM(V.Importo + V.ImportoOff + V.ImportoOffFid) - SUM((V.Importo + V.ImportoOff + V.ImportoOffFid) * 100 / (100 + V.AliquotaIVA)) AS Imposta,
+    CAST(MAX(CASE WHEN V.ImportoOff + V.ImportoOffFid <> 0 THEN 1 ELSE 0 END) AS bit) AS FLInOfferta, MAX(V.CodRepartoCassa) AS CodRepartoCassa,
+    ISNULL((SELECT TOP 1 IDAliquotaIVA FROM AliquotaIVA WHERE Aliquota = V.AliquotaIVA ORDER BY IDAliquotaIVA), -1) AS IDAliquotaIVA
+FROM viewScontrinoVenduto V WHERE V.IDPV = @IDPV AND V.Data = @Data GROUP BY V.Codice, V.CodArt, V.IDArt, V.AliquotaIVA;
+GO
+CREATE PROCEDURE uspExportCorrispettiviContabilitaTipo2Bis @IDPV int, @Data date AS
+SELECT CodRepartoCassa AS CodRepCassa, COUNT(DISTINCT IDScontrino) AS NumClienti FROM viewScontrinoVenduto
+WHERE IDPV = @IDPV AND Data = @Data GROUP BY CodRepartoCassa;
+GO
+CREATE PROCEDURE uspExportCorrispettiviContabilitaTipo3 @IDPV int, @Data date AS
+SELECT ISNULL(V.CodArt, V.Codice) AS CodArt, ISNULL(MAX(V.DescrArt), MAX(V.Descrizione)) AS DescrArt, MAX(V.CodRepartoCassa) AS CodRepartoCassa,
+    CONVERT(char(8), V.Data, 112) AS Data, P.Codice AS CodPV, SUM(V.Importo + V.ImportoOff + V.ImportoOffFid) AS ValVend,
+    SUM(CASE WHEN V.Peso <> 0 THEN V.Peso ELSE V.Quantita END) AS QtaVend, MAX(V.CodTipoOfferta) AS CodOffertaTestata,
+    SUM(V.ImportoOffFid) AS ValVendFid, SUM(V.ImportoOff) AS ValVendOff
+FROM viewScontrinoVenduto V JOIN PuntoVendita P ON P.IDPV = V.IDPV WHERE V.IDPV = @IDPV AND V.Data = @Data
+GROUP BY ISNULL(V.CodArt, V.Codice), V.Data, P.Codice;
+GO
+-- Unexported invoices, one row per VAT rate, with the receipt of their first receipt row.
+CREATE PROCEDURE uspExportCorrispettiviContabilitaTipo4 AS
+SELECT T.IDDocVendTestata, T.CodClienteFatt, T.Cliente_Nominativo, T.Cliente_Indirizzo, T.Cliente_Citta, T.Cliente_Provincia, T.Cliente_CAP,
+    T.Cliente_PartitaIVA, T.Cliente_CodiceFiscale, T.Numero, T.Data, ISNULL(S.NumFiscale, 0) AS ScontrinoNumFiscale,
+    ISNULL(S.Inizio, T.Data) AS ScontrinoInizio, ISNULL(S.CodRegCassa, '') AS ScontrinoCodRegCassa, A.Aliquota AS AliquotaIVA, R.Imponibile,
+    R.Imposta, T.SubTotScontoVal, T.Imponibile AS TotImponibile, T.Imposta AS TotImposta, T.CodPV
+FROM viewDocVendTestata T JOIN DocVendRiepilogoIVA R ON R.IDDocVendTestata = T.IDDocVendTestata JOIN AliquotaIVA A ON A.IDAliquotaIVA = R.IDAliquotaIVA
+OUTER APPLY (SELECT TOP 1 SC.NumFiscale, SC.Inizio, SC.CodRegCassa FROM DocVendRiga DR JOIN viewScontrino SC ON SC.IDScontrino = DR.IDScontrino
+             WHERE DR.IDDocVendTestata = T.IDDocVendTestata ORDER BY DR.NumRiga) S
+WHERE T.IDDocVendTestata > 0 AND T.CodTipo = 1 AND T.FLEsportato = 0 ORDER BY T.IDDocVendTestata, A.Aliquota;
+GO
+CREATE PROCEDURE uspExportCorrispettiviContabilitaTipo5 @IDPV int, @DataInizio date, @DataFine date AS
+SELECT C.Data, C.AliquotaIVA, C.Totale AS TotaleLordo,
+    (SELECT COUNT(*) FROM Scontrino S WHERE S.IDPV = @IDPV AND S.CodStato = 1 AND CAST(S.Inizio AS date) = C.Data) AS NumScontrini
+FROM ConsolidatoAliquotaIVA C WHERE C.IDPV = @IDPV AND C.Data BETWEEN @DataInizio AND @DataFine ORDER BY C.Data, C.AliquotaIVA;
+GO
+CREATE PROCEDURE uspExportCorrispettiviContabilitaTipo6 @IDPV int, @IDFornitore int, @Data date AS
+SELECT V.Codice AS CodArtCassa, ISNULL((SELECT TOP 1 F.CodArtForn FROM Fornitore_Articoli F WHERE F.IDArt = V.IDArt AND F.IDFornitore = @IDFornitore), '') AS CodArtForn,
+    MAX(V.CodRepartoCassa) AS CodRepCassa, ISNULL(MAX(V.CodTipoVendArt), 0) AS CodTipoVendArt, SUM(V.Quantita) AS Quantita,
+    SUM(CASE WHEN V.ImportoOff + V.ImportoOffFid <> 0 THEN V.Quantita ELSE 0 END) AS QuantitaOff, SUM(V.Peso) AS QtaMisura,
+    SUM(CASE WHEN V.ImportoOff + V.ImportoOffFid <> 0 THEN V.Peso ELSE 0 END) AS QtaMisuraOff, SUM(V.Importo + V.ImportoOff + V.ImportoOffFid) AS ValVend,
+    SUM(CASE WHEN V.ImportoOff + V.ImportoOffFid <> 0 THEN V.Importo + V.ImportoOff + V.ImportoOffFid ELSE 0 END) AS ValVendOff
+FROM viewScontrinoVenduto V WHERE V.IDPV = @IDPV AND V.Data = @Data GROUP BY V.Codice, V.IDArt;
+GO
+CREATE PROCEDURE uspExportCorrispettiviContabilitaTipo8 @IDPV int, @Data date AS
+SELECT IDScontrino, NumRiga, Quantita, Importo, ImportoOff + ImportoOffFid AS ImportoOff, AliquotaIVA, Codice, Descrizione,
+    ISNULL(CodRepartoCassa, 0) AS CodRepartoCassa, CAST(CASE WHEN Peso <> 0 THEN 1 ELSE 0 END AS bit) AS FLPeso
+FROM viewScontrinoVenduto WHERE IDPV = @IDPV AND Data = @Data;
+GO
+CREATE PROCEDURE uspExportCorrispettiviContabilitaTipo8bis @IDPV int, @Data date AS
+SELECT D.IDScontrino, D.NumRiga, D.CodTipo, D.Importo, ISNULL(D.CodRaccoltaFidelity, '') AS CodRaccoltaFidelity, D.Punti, D.Codice, D.Quantita,
+    ISNULL(D.CodRepartoCassa, 0) AS CodRepartoCassa
+FROM viewScontrinoDettaglio D JOIN Scontrino S ON S.IDScontrino = D.IDScontrino
+WHERE S.IDPV = @IDPV AND S.CodStato = 1 AND CAST(S.Inizio AS date) = @Data AND D.CodStato = 1 AND D.CodTipo IN (16, 17, 18, 19);
+GO
+CREATE PROCEDURE uspGetDatiVendExportInfoScan @IDPV int, @DataInizio date, @DataFine date AS
+SELECT (SELECT COUNT(DISTINCT CAST(Inizio AS date)) FROM Scontrino WHERE IDPV = @IDPV AND CodStato = 1 AND CAST(Inizio AS date) BETWEEN @DataInizio AND @DataFine) AS NumGGApertura,
+    V.Codice AS CodCassa, ISNULL(V.CodArt, '') AS CodArt, ISNULL(MAX(V.DescrArt), MAX(V.Descrizione)) AS Descrizione, ISNULL(MAX(U.Sigla), '') AS SiglaUM,
+    MAX(V.CodTipoOfferta) AS CodTipoOfferta, SUM(CASE WHEN V.Peso <> 0 THEN V.Peso ELSE V.Quantita END) AS Quantita,
+    SUM(V.Importo + V.ImportoOff + V.ImportoOffFid) AS Valore,
+    ISNULL(SUM(V.Importo) / NULLIF(SUM(CASE WHEN V.Peso <> 0 THEN V.Peso ELSE V.Quantita END), 0), 0) AS PrezzoVend
+FROM viewScontrinoVenduto V LEFT JOIN UnitaMisura U ON U.IDUnitaMisura = V.IDUnitaMisuraConf
+WHERE V.IDPV = @IDPV AND V.Data BETWEEN @DataInizio AND @DataFine GROUP BY V.Codice, V.CodArt ORDER BY V.Codice;
+GO
+CREATE PROCEDURE uspGetDatiVendExportNielsen @IDPV int, @DataInizio date, @DataFine date AS
+SELECT Codice, Data, SUM(CASE WHEN Peso <> 0 THEN Peso ELSE Quantita END) AS QtaVend, SUM(Importo + ImportoOff + ImportoOffFid) AS ValVend,
+    SUM(CASE WHEN ImportoOff + ImportoOffFid <> 0 THEN CASE WHEN Peso <> 0 THEN Peso ELSE Quantita END ELSE 0 END) AS QtaVendOff,
+    SUM(CASE WHEN ImportoOff + ImportoOffFid <> 0 THEN Importo + ImportoOff + ImportoOffFid ELSE 0 END) AS ValVendOff
+FROM viewScontrinoVenduto WHERE IDPV = @IDPV AND Data BETWEEN @DataInizio AND @DataFine GROUP BY Codice, Data ORDER BY Data, Codice;
+GO
+-- Registry of the codes sold in the period; the primary supplier is the article's first supplier row.
+CREATE PROCEDURE uspGetDatiAnagExportNielsen @IDPV int, @DataInizio date, @DataFine date AS
+SELECT AC.Codice, ISNULL(RC.Codice, 0) AS CodRepCassa, ISNULL(RC.Descrizione, '') AS DescrRepCassa, ISNULL(C.Codice, '') AS CodCategoria,
+    ISNULL(C.Descrizione, '') AS DescrCategoria, ISNULL(CL.Codice, '') AS CodClasse, ISNULL(CL.Descrizione, '') AS DescrClasse,
+    ISNULL(SC.Codice, '') AS CodSottoClasse, ISNULL(SC.Descrizione, '') AS DescrSottoClasse,
+    ISNULL((SELECT TOP 1 FO.Descrizione FROM Fornitore_Articoli F JOIN Fornitore FO ON FO.IDFornitore = F.IDFornitore WHERE F.IDArt = A.IDArt ORDER BY F.IDArtForn), '') AS DescrFornPrimario,
+    ISNULL(A.DescrBreve, '') AS DescrBreve, ISNULL(CAST(A.QtaConf AS nvarchar(20)) + ' ' + U.Sigla, '') AS Confezione, ISNULL(A.Descrizione, '') AS Descrizione
+FROM Articolo_CodiciCassa AC JOIN Articolo A ON A.IDArt = AC.IDArt LEFT JOIN RepartoCassa RC ON RC.IDRepartoCassa = A.IDRepartoCassa
+LEFT JOIN Categoria C ON C.IDCategoria = A.IDCategoria LEFT JOIN Classe CL ON CL.IDClasse = A.IDClasse LEFT JOIN SottoClasse SC ON SC.IDSottoClasse = A.IDSottoClasse
+LEFT JOIN UnitaMisura U ON U.IDUnitaMisura = A.IDUnitaMisuraConf
+WHERE AC.Codice IN (SELECT Codice FROM viewScontrinoVenduto WHERE IDPV = @IDPV AND Data BETWEEN @DataInizio AND @DataFine) ORDER BY AC.Codice;
+GO
+-- Margin: sales net of VAT against the store cluster's purchase price (PrezzoAcq).
+CREATE PROCEDURE uspGetDatiExportVenditeArtMargine @IDPV int, @IDFornitore int, @IDRepartiCassa nvarchar(max), @DataInizio date, @DataFine date AS
+SELECT CodRepartoCassa, DescrFornitore, CodArtForn, Descrizione, QuantitaVend, ValVend, Costo, PrezzoVend, ValNetto - Costo AS ValoreMargine,
+    ISNULL((ValNetto - Costo) * 100 / NULLIF(ValNetto, 0), 0) AS PercMargine, QuantitaVendOff, ValVendOff, CostoOff, ValNettoOff - CostoOff AS ValoreMargineOff,
+    ISNULL((ValNettoOff - CostoOff) * 100 / NULLIF(ValNettoOff, 0), 0) AS PercMargineOff
+FROM (SELECT MAX(V.CodRepartoCassa) AS CodRepartoCassa, MAX(FO.Descrizione) AS DescrFornitore, F.CodArtForn,
+        ISNULL(MAX(V.DescrArt), MAX(V.Descrizione)) AS Descrizione, MAX(P.PrezzoVendIvato) AS PrezzoVend, SUM(Q.Qta) AS QuantitaVend, SUM(Q.Val) AS ValVend,
+        SUM(Q.Netto) AS ValNetto, SUM(Q.Qta * ISNULL(P.PrezzoAcq, 0)) AS Costo, SUM(Q.FLOff * Q.Qta) AS QuantitaVendOff, SUM(Q.FLOff * Q.Val) AS ValVendOff,
+        SUM(Q.FLOff * Q.Netto) AS ValNettoOff, SUM(Q.FLOff * Q.Qta * ISNULL(P.PrezzoAcq, 0)) AS CostoOff
+    FROM viewScontrinoVenduto V
+    CROSS APPLY (SELECT CASE WHEN V.Peso <> 0 THEN V.Peso ELSE V.Quantita END AS Qta, V.Importo + V.ImportoOff + V.ImportoOffFid AS Val,
+        (V.Importo + V.ImportoOff + V.ImportoOffFid) * 100 / (100 + V.AliquotaIVA) AS Netto, CASE WHEN V.ImportoOff + V.ImportoOffFid <> 0 THEN 1 ELSE 0 END AS FLOff) Q
+    JOIN Fornitore_Articoli F ON F.IDArt = V.IDArt AND F.IDFornitore = @IDFornitore JOIN Fornitore FO ON FO.IDFornitore = F.IDFornitore
+    JOIN PuntoVendita PV ON PV.IDPV = V.IDPV LEFT JOIN Articolo_PrezzoVendCluster P ON P.IDArt = V.IDArt AND P.IDClusterPrezzi = PV.IDClusterPrezzi
+    WHERE V.IDPV = @IDPV AND V.Data BETWEEN @DataInizio AND @DataFine
+        AND (@IDRepartiCassa = '' OR ',' + @IDRepartiCassa + ',' LIKE '%,' + CAST(V.IDRepartoCassa AS nvarchar(20)) + ',%')
+    GROUP BY V.IDArt, F.CodArtForn) M
+ORDER BY CodRepartoCassa, Descrizione;
+GO
+-- Stock (Articolo.QtaGiacenza) valued at the last purchase cost of the store up to the date (CodTipoValorizzazione 1).
+CREATE PROCEDURE uspRptValorizzazioneMagazzinoUltimoCosto @IDPuntiVendita int, @IDRepartiCassa nvarchar(max), @DataValorizzazione date,
+    @CodTipoValorizzazione smallint
+AS
+SELECT PV.Descrizione AS DescrPV, A.Codice AS CodArt, A.Descrizione AS DescrArt, A.QtaGiacenza, A.QtaMisuraGiacenza, ISNULL(U.Costo, 0) AS UltimoPrezzoAcq,
+    ISNULL(P.PrezzoVendIvato, 0) AS PrezzoVendIvato,
+    ISNULL((SELECT TOP 1 FO.Descrizione FROM Fornitore_Articoli F JOIN Fornitore FO ON FO.IDFornitore = F.IDFornitore WHERE F.IDArt = A.IDArt ORDER BY F.IDArtForn), '') AS DescrForn,
+    ISNULL(RC.Descrizione, '') AS DescrRepartoCassa, A.QtaGiacenza * ISNULL(U.Costo, 0) AS ValGiacenzaUltimoPrezzoAcq,
+    A.QtaGiacenza * ISNULL(P.PrezzoVendIvato, 0) AS ValGiacenzaPrezzoVend
+FROM Articolo A JOIN PuntoVendita PV ON PV.IDPV = @IDPuntiVendita LEFT JOIN RepartoCassa RC ON RC.IDRepartoCassa = A.IDRepartoCassa
+LEFT JOIN Articolo_PrezzoVendCluster P ON P.IDArt = A.IDArt AND P.IDClusterPrezzi = PV.IDClusterPrezzi
+OUTER APPLY (SELECT TOP 1 R.CostoNettoSconti AS Costo FROM DocAcqRiga R JOIN DocAcqTestata T ON T.IDDocAcqTestata = R.IDDocAcqTestata
+             WHERE R.IDArt = A.IDArt AND T.IDPV = @IDPuntiVendita AND T.Data <= @DataValorizzazione ORDER BY T.Data DESC) U
+WHERE A.QtaGiacenza <> 0 AND (@IDRepartiCassa = '' OR ',' + @IDRepartiCassa + ',' LIKE '%,' + CAST(A.IDRepartoCassa AS nvarchar(20)) + ',%')
+ORDER BY RC.Descrizione, A.Descrizione;
+GO
+-- Il Conto: the receipt's first subtotal discount (CodTipo 998) becomes one discount row (5) per article row, in proportion to
+-- the row amount, rounded to cents with the gap on the last row (as ImportDC.ComputeReceiptDiscount); called once per discount.
+CREATE PROCEDURE uspVentilazioneScontiSubTotale @IDScontrino bigint AS
+DECLARE @NumRiga int, @Sconto decimal(18,4), @Tot decimal(18,4), @Max int;
+SELECT TOP 1 @NumRiga = NumRiga, @Sconto = Importo FROM ScontrinoDettaglio WHERE IDScontrino = @IDScontrino AND CodTipo = 998 ORDER BY NumRiga;
+SELECT @Tot = SUM(CASE WHEN CodTipo = 1 THEN Importo END), @Max = MAX(NumRiga) FROM ScontrinoDettaglio WHERE IDScontrino = @IDScontrino;
+IF @NumRiga IS NULL OR ISNULL(@Tot, 0) = 0 RETURN;
+INSERT INTO ScontrinoDettaglio (IDScontrino, NumRiga, CodTipo, CodStato, CodTipoInput, CodTipoPrezzo, CodTipoOfferta, Codice, Descrizione, Quantita,
+    Importo, AliquotaIVA, IDRepartoCassa)
+SELECT D.IDScontrino, @Max + ROW_NUMBER() OVER (ORDER BY D.NumRiga), 5, S.CodStato, S.CodTipoInput, S.CodTipoPrezzo, S.CodTipoOfferta, D.Codice,
+    S.Descrizione, 1, ROUND(@Sconto * D.Importo / @Tot, 2), D.AliquotaIVA, D.IDRepartoCassa
+FROM ScontrinoDettaglio D JOIN ScontrinoDettaglio S ON S.IDScontrino = D.IDScontrino AND S.NumRiga = @NumRiga
+WHERE D.IDScontrino = @IDScontrino AND D.CodTipo = 1 AND D.NumRiga < @Max + 1;
+UPDATE ScontrinoDettaglio SET Importo = Importo + @Sconto - (SELECT SUM(Importo) FROM ScontrinoDettaglio WHERE IDScontrino = @IDScontrino AND NumRiga > @Max)
+WHERE IDScontrino = @IDScontrino AND NumRiga = (SELECT MAX(NumRiga) FROM ScontrinoDettaglio WHERE IDScontrino = @IDScontrino);
+DELETE FROM ScontrinoDettaglio WHERE IDScontrino = @IDScontrino AND NumRiga = @NumRiga;
+GO
+
+-- Receipt imports (002 ImportDatacollect, ImportVendBilance). MemorizzaScontrini saves the lines
+-- DA_ELABORARE (3); consolidating gives them their receipt's state and marks the receipt Elaborato.
+CREATE PROCEDURE uspConsolidaScontrini AS
+UPDATE D SET CodStato = S.CodStato FROM ScontrinoDettaglio D JOIN Scontrino S ON S.IDScontrino = D.IDScontrino WHERE D.CodStato = 3;
+UPDATE Scontrino SET Elaborato = 1 WHERE Elaborato = 0;
+GO
+-- Point movements of the cards from the valid receipt lines not imported yet. The pass phrase is
+-- the one the fidelity data is encrypted with; the card codes are plain.
+CREATE PROCEDURE uspFillTessFidMovFromDatacollect @PassPhrase nvarchar(128) AS
+INSERT INTO TessFidMov (IDTessFid, IDRaccoltaFid, IDPV, Data, Punti)
+SELECT T.IDTessFid, D.IDRaccoltaFid, S.IDPV, S.Inizio, SUM(D.Punti)
+FROM ScontrinoDettaglio D JOIN Scontrino S ON S.IDScontrino = D.IDScontrino JOIN TesseraFid T ON T.Codice = S.CodTessera
+WHERE D.FLFidelityImported = 0 AND D.Punti <> 0 AND D.CodStato = 1 AND S.CodStato = 1
+GROUP BY T.IDTessFid, D.IDRaccoltaFid, S.IDPV, S.Inizio;
+UPDATE D SET FLFidelityImported = 1 FROM ScontrinoDettaglio D JOIN Scontrino S ON S.IDScontrino = D.IDScontrino
+JOIN TesseraFid T ON T.Codice = S.CodTessera WHERE D.FLFidelityImported = 0 AND D.Punti <> 0 AND D.CodStato = 1 AND S.CodStato = 1;
+GO
+CREATE TABLE VendPluBilancia (IDVendPluBilancia bigint IDENTITY PRIMARY KEY, IDPV int NOT NULL, Data datetime NOT NULL,
+    IDBancoBilancia int NOT NULL DEFAULT -1, CodPLU nvarchar(50) NOT NULL DEFAULT '', IDArt int NOT NULL DEFAULT -1,
+    Quantita decimal(18,4) NOT NULL DEFAULT 0, NumPezzi int NOT NULL DEFAULT 0, Importo decimal(18,4) NOT NULL DEFAULT 0,
+    CodiceCassa nvarchar(50) NOT NULL DEFAULT '', CodTipoArt smallint NOT NULL DEFAULT 0);
+GO
+CREATE PROCEDURE uspInsVendPluBilancia @IDPV int, @Data datetime, @IDBancoBilancia int, @CodPLU nvarchar(50), @IDArt int,
+    @Quantita decimal(18,4), @NumPezzi int, @Importo decimal(18,4), @CodiceCassa nvarchar(50), @CodTipoArt smallint AS
+INSERT INTO VendPluBilancia (IDPV, Data, IDBancoBilancia, CodPLU, IDArt, Quantita, NumPezzi, Importo, CodiceCassa, CodTipoArt)
+VALUES (@IDPV, @Data, @IDBancoBilancia, @CodPLU, @IDArt, @Quantita, @NumPezzi, @Importo, @CodiceCassa, @CodTipoArt);
+GO
+
+-- Invoices whose FatturaPA info is to be sent to their store (ExportInfoFatturePACentralizzazione, record 82); cleared once sent.
+ALTER TABLE DocVendTestata ADD FLEsportaInfoFatturaPA bit NOT NULL DEFAULT 0;
+GO
+ALTER VIEW viewDocVendTestata AS
+SELECT T.IDDocVendTestata, T.IDPV, T.CodTipo, T.CodStato, T.Numero, T.Suffisso, T.Data, T.DataMov, T.IDClienteFatt, T.IDClienteFattDest,
+    T.IDSchemaPagClienteFatt, T.IDVettore, T.IDPVRitiro, T.Cliente_Nominativo, T.Cliente_Cognome, T.Cliente_Indirizzo, T.Cliente_Citta,
+    T.Cliente_Provincia, T.Cliente_CAP, T.Cliente_IDNazione, T.Cliente_PartitaIVA, T.Cliente_CodiceFiscale, T.Cliente_IndirizzoEMail,
+    T.Cliente_Telefono, T.Cliente_FatturaPA_CodTipo, T.Cliente_FatturaPA_IDNazione, T.Cliente_FatturaPA_Codice,
+    T.Cliente_FatturaPA_CodEsigibilitaIVA, T.Cliente_FatturaPA_IndirizzoPEC, T.ClienteDest_Nominativo, T.ClienteDest_Indirizzo,
+    T.ClienteDest_Citta, T.ClienteDest_Provincia, T.ClienteDest_CAP, T.ClienteDest_IndirizzoEMail, T.ClienteDest_Telefono,
+    T.CodAspettoBeni, T.CodTipoPorto, T.CodTipoTrasporto, T.CausaleTrasporto, T.DataTrasporto, T.DataConsegna, T.NumColli, T.Peso,
+    T.Imponibile, T.Imposta, T.Acconto, T.SubTotCostoAggPerc, T.SubTotCostoAggVal, T.SubTotScontoPerc, T.SubTotScontoVal,
+    T.SpeseTrasportoPerc, T.SpeseTrasportoVal, T.SpeseTrasportoIVA, T.CodPagato, T.FLIsDocRif, T.FLIsDocEComm, T.ECommIDOrdine,
+    T.ECommIDCarrello, T.ECommTrackingCode, T.ECommEsportato, T.FatturaPA_CodStatoTrasm, T.FatturaPA_ProgressivoInvio,
+    T.FatturaPA_ProgressivoPortale, T.FatturaPA_IdentificativoSDI, T.FatturaPA_NoteTrasm, T.FatturaPA_FLInfoEsportate, T.FLEsportato,
+    T.FLExpClienteFatt, T.Nota, T.TimeStampCol, P.Codice AS CodPV, C.Codice AS CodClienteFatt, '' AS CodClienteFattModPag, '' AS CodVettore,
+    PR.Codice AS CodPVRitiro, N.Sigla AS Cliente_SiglaNazione, NPA.Sigla AS Cliente_FatturaPA_SiglaNazione,
+    CAST(0 AS bit) AS Cliente_FLPrezziNettoIVA, T.FatturaPA_Causale, '' AS DescrForn, T.Imponibile + T.Imposta AS Totale, T.FLEsportaInfoFatturaPA,
+    T.SubTotCostoAggVal - T.SubTotScontoVal AS ValCostiScontiSubTot,
+    (SELECT TOP 1 FatturaPA_Natura FROM AliquotaIVA WHERE Aliquota = T.SpeseTrasportoIVA ORDER BY IDAliquotaIVA) AS SpeseTrasportoCodNaturaIVA
+FROM DocVendTestata T LEFT JOIN PuntoVendita P ON P.IDPV = T.IDPV LEFT JOIN ClienteFatt C ON C.IDClienteFatt = T.IDClienteFatt
+LEFT JOIN PuntoVendita PR ON PR.IDPV = T.IDPVRitiro LEFT JOIN Nazione N ON N.IDNazione = T.Cliente_IDNazione
+LEFT JOIN Nazione NPA ON NPA.IDNazione = T.Cliente_FatturaPA_IDNazione
+UNION ALL
+SELECT -R.IDDocRifatTestata, R.IDPV, R.CodTipo, 0, R.Numero, R.Suffisso, R.Data, R.Data, -1, -1, -1, -1, -1,
+    F.RagioneSociale, '', F.Indirizzo, F.Citta, '', F.CAP, -1, F.PartitaIVA, F.CodiceFiscale, '', '', 0, -1, '', 0, '',
+    '', '', '', '', '', '', '', 0, 0, 0, '', NULL, NULL, 0, 0, R.Imponibile, R.Imposta, 0, 0, 0, 0, 0, 0, 0, 0, 0, 0, 0, -1, '', '', 0,
+    R.FatturaPA_CodStatoTrasm, R.FatturaPA_ProgressivoInvio, R.FatturaPA_ProgressivoPortale, R.FatturaPA_IdentificativoSDI,
+    R.FatturaPA_NoteTrasm, 0, 0, 0, R.Nota, R.TimeStampCol, P.Codice, F.Codice, '', '', '', 'IT', 'IT', CAST(0 AS bit), R.Nota, F.Descrizione,
+    R.Imponibile + R.Imposta, 0, 0, NULL
+FROM DocRifatTestata R LEFT JOIN PuntoVendita P ON P.IDPV = R.IDPV LEFT JOIN Fornitore F ON F.IDFornitore = R.IDFornitore;
+GO
+
+-- LogicaGestDoc's goods total reads Totale and ArtCompostoRigaRifCodTipo: the CodTipo of the row ArtCompostoNumRigaRif, the
+-- composite article a row belongs to (0: none; re-invoices hold no composite articles).
+ALTER TABLE DocVendRiga ADD ArtCompostoNumRigaRif int NOT NULL DEFAULT -1;
+GO
+ALTER VIEW viewDocVendRiga AS
+SELECT R.*, R.Imponibile + R.Imposta AS Totale,
+    ISNULL((SELECT C.CodTipo FROM DocVendRiga C WHERE C.IDDocVendTestata = R.IDDocVendTestata AND C.NumRiga = R.ArtCompostoNumRigaRif), 0) AS ArtCompostoRigaRifCodTipo, A.Descrizione AS DescrAliquotaIVA, A.FatturaPA_Natura AS FatturaPA_CodNatura,
+    ISNULL(U.Sigla, '') AS SiglaUnitaMisura, ISNULL(U.Imballo, 0) AS UnitaMisuraFLImballo,
+    ISNULL(S.CodTipo, 0) AS ScontrinoCodTipo, ISNULL(S.Inizio, '19000101') AS ScontrinoInizio, ISNULL(S.NumFiscale, 0) AS ScontrinoNumFiscale,
+    ISNULL(S.NumTransazione, 0) AS ScontrinoNumTransazione, ISNULL(RG.Codice, '') AS ScontrinoCodRegCassa,
+    ISNULL(D.CodTipo, 0) AS DocRifCodTipo, ISNULL(D.Numero, 0) AS DocRifNumero, ISNULL(D.Data, '19000101') AS DocRifData,
+    ISNULL(D.IDClienteFattDest, -1) AS DocRifIDClienteFattDest, '' AS DocRifClienteFattInfoExport,
+    D.ClienteDest_Nominativo AS DocRifClienteFattDestNominativo, D.ClienteDest_Indirizzo AS DocRifClienteFattDestIndirizzo,
+    D.ClienteDest_Citta AS DocRifClienteFattDestCitta, D.ClienteDest_Provincia AS DocRifClienteFattDestProv,
+    D.ClienteDest_CAP AS DocRifClienteFattDestCAP, 'IT' AS DocRifClienteFattDestSiglaNazione, '' AS DocRifClienteFattDestInfoExport
+FROM DocVendRiga R
+LEFT JOIN AliquotaIVA A ON A.IDAliquotaIVA = (SELECT TOP 1 IDAliquotaIVA FROM AliquotaIVA WHERE Aliquota = R.AliquotaIVA ORDER BY IDAliquotaIVA)
+LEFT JOIN UnitaMisura U ON U.IDUnitaMisura = R.IDUnitaMisura LEFT JOIN Scontrino S ON S.IDScontrino = R.IDScontrino
+LEFT JOIN RegistratoreCassa RG ON RG.IDRegCassa = S.IDRegCassa LEFT JOIN DocVendTestata D ON D.IDDocVendTestata = R.IDDocVendTestataRif;
+GO
+ALTER VIEW viewDocRifatRiga AS
+SELECT R.*, R.Imponibile + R.Imposta AS Totale, CAST(0 AS smallint) AS ArtCompostoRigaRifCodTipo, A.FatturaPA_Natura AS FatturaPA_CodNatura,
+    U.Sigla AS SiglaUnitaMisura, ISNULL(U.Imballo, 0) AS UnitaMisuraFLImballo
+FROM DocRifatRiga R
+LEFT JOIN AliquotaIVA A ON A.IDAliquotaIVA = (SELECT TOP 1 IDAliquotaIVA FROM AliquotaIVA WHERE Aliquota = R.AliquotaIVA ORDER BY IDAliquotaIVA)
+LEFT JOIN UnitaMisura U ON U.IDUnitaMisura = R.IDUnitaMisura;
+GO

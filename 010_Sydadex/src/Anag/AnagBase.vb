@@ -29,11 +29,11 @@ Namespace Anag
         End Sub
 
         ''' <summary>
-        ''' Righe della vista: Fields Nothing = tutti i campi (con i campi chiave come chiave primaria),
-        ''' Top 0 = tutte le righe.
+        ''' Righe della vista: Fields Nothing = tutti i campi (con i campi chiave come chiave primaria,
+        ''' anche quando Fields li comprende tutti: ExportContabilita cerca per Codice), Top 0 = tutte le righe.
         ''' </summary>
         Public Function ItemList(Optional Fields As String() = Nothing, Optional WhereCondition As String = Nothing, Optional FieldOrderBy As String = Nothing, Optional Top As Integer = 0, Optional Transaction As SqlTransaction = Nothing) As DataTable
-            Return _MSSqlServer.GetDataTable(SelectSQL(If(Fields Is Nothing, "*", String.Join(", ", Fields)), WhereCondition, FieldOrderBy, Top), _DBConn, If(Fields Is Nothing, _KeyFields, Nothing), 360, Transaction)
+            Return _MSSqlServer.GetDataTable(SelectSQL(If(Fields Is Nothing, "*", String.Join(", ", Fields)), WhereCondition, FieldOrderBy, Top), _DBConn, If(Fields Is Nothing OrElse (_KeyFields IsNot Nothing AndAlso _KeyFields.All(Function(K) Fields.Contains(K))), _KeyFields, Nothing), 360, Transaction)
         End Function
 
         ''' <summary>Righe da inviare alle casse; le classi derivate la restringono ai loro stati.</summary>

@@ -12,7 +12,7 @@ Namespace Anag
 
         Public Structure Produttore
             Dim ID As Integer, Codice, Descrizione, Indirizzo, Citta, CAP As String
-            Dim Referente1_Nominativo, Referente1_Titolo, Referente1_NumTelUff, Referente1_NumTelCell, Referente1_NumTelFax, Referente1_IndEMail, Referente2_Nominativo, Referente2_Titolo, Referente2_NumTelUff, Referente2_NumTelCell, Referente2_NumTelFax, Referente2_IndEMail, Referente3_Nominativo, Referente3_Titolo, Referente3_NumTelUff, Referente3_NumTelCell, Referente3_NumTelFax, Referente3_IndEMail, Referente4_Nominativo, Referente4_Titolo, Referente4_NumTelUff, Referente4_NumTelCell, Referente4_NumTelFax, Referente4_IndEMail As String
+            Dim Referente1_Nominativo, Referente1_Titolo, Referente1_NumTelUff, Referente1_NumTelCell, Referente1_NumTelFax, Referente1_IndEMail, Referente2_Nominativo, Referente2_Titolo, Referente2_NumTelUff, Referente2_NumTelCell, Referente2_NumTelFax, Referente2_IndEMail, Referente3_Nominativo, Referente3_Titolo, Referente3_NumTelUff, Referente3_NumTelCell, Referente3_NumTelFax, Referente3_IndEMail, Referente4_Nominativo, Referente4_Titolo, Referente4_NumTelUff, Referente4_NumTelCell, Referente4_NumTelFax, Referente4_IndEMail, Referente5_Nominativo, Referente5_Titolo, Referente5_NumTelUff, Referente5_NumTelCell, Referente5_NumTelFax, Referente5_IndEMail As String
 
             Public Sub SetDefault()
                 ID = -1 : Codice = "" : Descrizione = "" : Indirizzo = "" : Citta = "" : CAP = ""
@@ -20,6 +20,7 @@ Namespace Anag
                 Referente2_Nominativo = "" : Referente2_Titolo = "" : Referente2_NumTelUff = "" : Referente2_NumTelCell = "" : Referente2_NumTelFax = "" : Referente2_IndEMail = ""
                 Referente3_Nominativo = "" : Referente3_Titolo = "" : Referente3_NumTelUff = "" : Referente3_NumTelCell = "" : Referente3_NumTelFax = "" : Referente3_IndEMail = ""
                 Referente4_Nominativo = "" : Referente4_Titolo = "" : Referente4_NumTelUff = "" : Referente4_NumTelCell = "" : Referente4_NumTelFax = "" : Referente4_IndEMail = ""
+                Referente5_Nominativo = "" : Referente5_Titolo = "" : Referente5_NumTelUff = "" : Referente5_NumTelCell = "" : Referente5_NumTelFax = "" : Referente5_IndEMail = ""
             End Sub
         End Structure
 

@@ -725,8 +725,9 @@ Namespace Base
 
         Public Enum ClienteFatt_FatturaPA_Tipo As Short
             SoggettoConPartitaIVA = 0
-            PrivatoConCF = 1
-            PrivatoSenzaCF = 2
+            ' 2: FatturaPA_Export also tests this type as the literal 2 (versione FPA12)
+            PrivatoConCF = 2
+            PrivatoSenzaCF = 1
             AziendaFuoriUE = 3
         End Enum
 
@@ -1066,15 +1067,15 @@ Namespace Base
             IT = 1
         End Enum
 
-        ' Giorni di attivazione dell'offerta (Wincor: Giorno1 = lunedì).
+        ' Giorni di attivazione dell'offerta (Wincor: Giorno1 = lunedì): i bit di CodGGAttivazione, come GiorniSettimana.
         Public Enum OffertaTestata_CodGGAttivazione As Short
             Giorno1 = 1
             Giorno2 = 2
-            Giorno3 = 3
-            Giorno4 = 4
-            Giorno5 = 5
-            Giorno6 = 6
-            Giorno7 = 7
+            Giorno3 = 4
+            Giorno4 = 8
+            Giorno5 = 16
+            Giorno6 = 32
+            Giorno7 = 64
         End Enum
 
         Public Enum PagamentiBase_Tipo As Short
@@ -1131,8 +1132,12 @@ Namespace Base
             TeldarioProfimaxParam1 = 2
         End Enum
 
+        ' FatturaPA_Export writes the member name (RF01..RF19, the FatturaPA codes). RF14, the margin scheme for
+        ' second-hand goods, is SysEVO's RegimeMargine.
         Public Enum PuntoVendita_FatturaPA_RegimeFiscale As Short
-            RegimeMargine = 1
+            RF01 = 1 : RF02 = 2 : RF04 = 4 : RF05 = 5 : RF06 = 6 : RF07 = 7 : RF08 = 8 : RF09 = 9 : RF10 = 10
+            RF11 = 11 : RF12 = 12 : RF13 = 13 : RF14 = 14 : RF15 = 15 : RF16 = 16 : RF17 = 17 : RF18 = 18 : RF19 = 19
+            RegimeMargine = 14
         End Enum
 
         ' Versione del tracciato TPVariazioni (0: the other price layout of ExportTPVariazioni).

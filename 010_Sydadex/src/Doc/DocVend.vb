@@ -211,8 +211,9 @@ Namespace Doc
             SetFlag("FLExpClienteFatt", "IDDocVendTestata = @p0", ID)
         End Sub
 
+        ''' <summary>Info FatturaPA inviata al punto vendita: toglie FLEsportaInfoFatturaPA (ExportInfoFatturePACentralizzazione seleziona = 1).</summary>
         Public Sub SetEsportaInfoFatturaPAFlag(ID As Long)
-            SetFlag("FatturaPA_FLInfoEsportate", "IDDocVendTestata = @p0", ID)
+            SetColumns(ID, {"FLEsportaInfoFatturaPA"}, False)
         End Sub
 
         ''' <summary>Dati di trasmissione e del cliente ricevuti dalla sede (record 82).</summary>

@@ -16,6 +16,12 @@ Namespace [Shared]
             Return Result
         End Function
 
+        ''' <summary>Il campo all'indice dato, Nothing se la riga ne ha meno.</summary>
+        <Runtime.CompilerServices.Extension>
+        Public Function ElementAtOrNull(Values As String(), Index As Integer) As String
+            Return Values.ElementAtOrDefault(Index)
+        End Function
+
     End Module
 
 End Namespace

@@ -1,0 +1,23 @@
+using FluentValidation;
+
+namespace CymeLia
+{
+    internal class EDrawerTransValidator : AbstractValidator<EDrawerTrans>
+    {
+        public EDrawerTransValidator()
+        {
+            RuleFor(t => t.codpv).NotEmpty();
+            RuleFor(t => t.inizio).NotEmpty();
+            RuleFor(t => t.fine).NotEmpty();
+        }
+    }
+
+    internal class ClearEDrawerTransParamsValidator : AbstractValidator<ClearEDrawerTransParams>
+    {
+        public ClearEDrawerTransParamsValidator()
+        {
+            RuleFor(p => p.codPV).NotEmpty();
+            RuleFor(p => p.data).NotEmpty();
+        }
+    }
+}
