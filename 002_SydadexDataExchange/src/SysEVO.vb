@@ -687,7 +687,7 @@ Partial Public Class SysEVO
 
             ' Under the margin regime a tiny non-zero rate replaces the real one. The VAT
             ' value then stays effectively zero but is not exactly zero.
-            If PuntoVendita.FatturaPA_RegimeFiscale = PuntoVendita_FatturaPA_RegimeFiscale.RegimeMargine Then
+            If PuntoVendita.FatturaPA_RegimeFiscale = PuntoVendita_FatturaPA_RegimeFiscale.RF14 Then
                 dblValIva = 0.00000002 'tricamuffa per dire alla procedura di non inserire l'iva sullo scontrino.
             Else
                 dblValIva = CDbl(drArt("AliquotaIVA"))

@@ -1132,12 +1132,11 @@ Namespace Base
             TeldarioProfimaxParam1 = 2
         End Enum
 
-        ' FatturaPA_Export writes the member name (RF01..RF19, the FatturaPA codes). RF14, the margin scheme for
-        ' second-hand goods, is SysEVO's RegimeMargine.
+        ' FatturaPA_Export writes the member name (RF01..RF19, the FatturaPA codes), so no member has an alias;
+        ' RF14 is the margin scheme for second-hand goods that SysEVO tests.
         Public Enum PuntoVendita_FatturaPA_RegimeFiscale As Short
             RF01 = 1 : RF02 = 2 : RF04 = 4 : RF05 = 5 : RF06 = 6 : RF07 = 7 : RF08 = 8 : RF09 = 9 : RF10 = 10
             RF11 = 11 : RF12 = 12 : RF13 = 13 : RF14 = 14 : RF15 = 15 : RF16 = 16 : RF17 = 17 : RF18 = 18 : RF19 = 19
-            RegimeMargine = 14
         End Enum
 
         ' Versione del tracciato TPVariazioni (0: the other price layout of ExportTPVariazioni).
