@@ -392,7 +392,7 @@ CREATE TABLE Provenienza (IDProvenienza int IDENTITY PRIMARY KEY, Codice nvarcha
 GO
 CREATE VIEW viewProvenienza AS SELECT * FROM Provenienza;
 GO
-CREATE TABLE Produttore (IDProduttore int IDENTITY PRIMARY KEY, Codice nvarchar(50) NOT NULL DEFAULT '', Descrizione nvarchar(100) NOT NULL DEFAULT '', Indirizzo nvarchar(100) NOT NULL DEFAULT '', Citta nvarchar(100) NOT NULL DEFAULT '', CAP nvarchar(50) NOT NULL DEFAULT '', Referente1_Nominativo nvarchar(100) NOT NULL DEFAULT '', Referente1_Titolo nvarchar(100) NOT NULL DEFAULT '', Referente1_NumTelUff nvarchar(100) NOT NULL DEFAULT '', Referente1_NumTelCell nvarchar(100) NOT NULL DEFAULT '', Referente1_NumTelFax nvarchar(100) NOT NULL DEFAULT '', Referente1_IndEMail nvarchar(100) NOT NULL DEFAULT '', Referente2_Nominativo nvarchar(100) NOT NULL DEFAULT '', Referente2_Titolo nvarchar(100) NOT NULL DEFAULT '', Referente2_NumTelUff nvarchar(100) NOT NULL DEFAULT '', Referente2_NumTelCell nvarchar(100) NOT NULL DEFAULT '', Referente2_NumTelFax nvarchar(100) NOT NULL DEFAULT '', Referente2_IndEMail nvarchar(100) NOT NULL DEFAULT '', Referente3_Nominativo nvarchar(100) NOT NULL DEFAULT '', Referente3_Titolo nvarchar(100) NOT NULL DEFAULT '', Referente3_NumTelUff nvarchar(100) NOT NULL DEFAULT '', Referente3_NumTelCell nvarchar(100) NOT NULL DEFAULT '', Referente3_NumTelFax nvarchar(100) NOT NULL DEFAULT '', Referente3_IndEMail nvarchar(100) NOT NULL DEFAULT '', Referente4_Nominativo nvarchar(100) NOT NULL DEFAULT '', Referente4_Titolo nvarchar(100) NOT NULL DEFAULT '', Referente4_NumTelUff nvarchar(100) NOT NULL DEFAULT '', Referente4_NumTelCell nvarchar(100) NOT NULL DEFAULT '', Referente4_NumTelFax nvarchar(100) NOT NULL DEFAULT '', Referente4_IndEMail nvarchar(100) NOT NULL DEFAULT '');
+CREATE TABLE Produttore (IDProduttore int IDENTITY PRIMARY KEY, Codice nvarchar(50) NOT NULL DEFAULT '', Descrizione nvarchar(100) NOT NULL DEFAULT '', Indirizzo nvarchar(100) NOT NULL DEFAULT '', Citta nvarchar(100) NOT NULL DEFAULT '', CAP nvarchar(50) NOT NULL DEFAULT '', Referente1_Nominativo nvarchar(100) NOT NULL DEFAULT '', Referente1_Titolo nvarchar(100) NOT NULL DEFAULT '', Referente1_NumTelUff nvarchar(100) NOT NULL DEFAULT '', Referente1_NumTelCell nvarchar(100) NOT NULL DEFAULT '', Referente1_NumTelFax nvarchar(100) NOT NULL DEFAULT '', Referente1_IndEMail nvarchar(100) NOT NULL DEFAULT '', Referente2_Nominativo nvarchar(100) NOT NULL DEFAULT '', Referente2_Titolo nvarchar(100) NOT NULL DEFAULT '', Referente2_NumTelUff nvarchar(100) NOT NULL DEFAULT '', Referente2_NumTelCell nvarchar(100) NOT NULL DEFAULT '', Referente2_NumTelFax nvarchar(100) NOT NULL DEFAULT '', Referente2_IndEMail nvarchar(100) NOT NULL DEFAULT '', Referente3_Nominativo nvarchar(100) NOT NULL DEFAULT '', Referente3_Titolo nvarchar(100) NOT NULL DEFAULT '', Referente3_NumTelUff nvarchar(100) NOT NULL DEFAULT '', Referente3_NumTelCell nvarchar(100) NOT NULL DEFAULT '', Referente3_NumTelFax nvarchar(100) NOT NULL DEFAULT '', Referente3_IndEMail nvarchar(100) NOT NULL DEFAULT '', Referente4_Nominativo nvarchar(100) NOT NULL DEFAULT '', Referente4_Titolo nvarchar(100) NOT NULL DEFAULT '', Referente4_NumTelUff nvarchar(100) NOT NULL DEFAULT '', Referente4_NumTelCell nvarchar(100) NOT NULL DEFAULT '', Referente4_NumTelFax nvarchar(100) NOT NULL DEFAULT '', Referente4_IndEMail nvarchar(100) NOT NULL DEFAULT '', Referente5_Nominativo nvarchar(100) NOT NULL DEFAULT '', Referente5_Titolo nvarchar(100) NOT NULL DEFAULT '', Referente5_NumTelUff nvarchar(100) NOT NULL DEFAULT '', Referente5_NumTelCell nvarchar(100) NOT NULL DEFAULT '', Referente5_NumTelFax nvarchar(100) NOT NULL DEFAULT '', Referente5_IndEMail nvarchar(100) NOT NULL DEFAULT '');
 GO
 CREATE VIEW viewProduttore AS SELECT * FROM Produttore;
 GO
@@ -420,7 +420,8 @@ CREATE TABLE RegistratoreCassa (IDRegCassa int IDENTITY PRIMARY KEY, IDPV int NO
 GO
 CREATE VIEW viewRegistratoreCassa AS SELECT * FROM RegistratoreCassa;
 GO
-CREATE TABLE TenderRegCassa (IDTenderRegCassa int IDENTITY PRIMARY KEY, IDPV int NOT NULL DEFAULT -1, Codice nvarchar(50) NOT NULL DEFAULT '', Descrizione nvarchar(100) NOT NULL DEFAULT '');
+-- Payment flags of the tenders, read per receipt row by ExportContabilita through viewScontrinoDettaglio.
+CREATE TABLE TenderRegCassa (IDTenderRegCassa int IDENTITY PRIMARY KEY, IDPV int NOT NULL DEFAULT -1, Codice nvarchar(50) NOT NULL DEFAULT '', Descrizione nvarchar(100) NOT NULL DEFAULT '', FLElettronico bit NOT NULL DEFAULT 0, FLBuonoPasto bit NOT NULL DEFAULT 0, FLBuonoPastoElettronico bit NOT NULL DEFAULT 0, FLBuonoSconto bit NOT NULL DEFAULT 0);
 GO
 CREATE VIEW viewTenderRegCassa AS SELECT * FROM TenderRegCassa;
 GO
@@ -440,7 +441,8 @@ CREATE TABLE ClusterPrezzi (IDClusterPrezzi int IDENTITY PRIMARY KEY, Codice nva
 GO
 CREATE VIEW viewClusterPrezzi AS SELECT * FROM ClusterPrezzi;
 GO
-CREATE TABLE PuntoVendita (IDPV int IDENTITY PRIMARY KEY, IDClusterPrezzi int NOT NULL DEFAULT -1, Codice nvarchar(100) NOT NULL DEFAULT '', Descrizione nvarchar(100) NOT NULL DEFAULT '', RagioneSociale nvarchar(100) NOT NULL DEFAULT '', Indirizzo nvarchar(100) NOT NULL DEFAULT '', Citta nvarchar(100) NOT NULL DEFAULT '', CAP nvarchar(100) NOT NULL DEFAULT '', Provincia nvarchar(100) NOT NULL DEFAULT '', PartitaIVA nvarchar(100) NOT NULL DEFAULT '', CodiceFiscale nvarchar(100) NOT NULL DEFAULT '', IndirizzoEMail nvarchar(100) NOT NULL DEFAULT '', IndirizzoSede nvarchar(100) NOT NULL DEFAULT '', CittaSede nvarchar(100) NOT NULL DEFAULT '', CAPSede nvarchar(100) NOT NULL DEFAULT '', ProvinciaSede nvarchar(100) NOT NULL DEFAULT '', SiglaNazioneSede nvarchar(100) NOT NULL DEFAULT '', FatturaPA_SiglaNazione nvarchar(100) NOT NULL DEFAULT '', CittaRegistroImprese nvarchar(100) NOT NULL DEFAULT '', NumRegistrazioneCCIAA nvarchar(100) NOT NULL DEFAULT '', DocVendSuffissoDDT nvarchar(100) NOT NULL DEFAULT '', DocVendSuffissoFattAcc nvarchar(100) NOT NULL DEFAULT '', DataAttivazione datetime NULL, DataDisattivazione datetime NULL, UltimaDataImportDocVend datetime NULL, CapitaleSociale decimal(18,4) NOT NULL DEFAULT 0, FLDeposito bit NOT NULL DEFAULT 0, FLMagEsterno bit NOT NULL DEFAULT 0, CorrispettiviVentilazioneIVA bit NOT NULL DEFAULT 0, FatturaPA_FLAbilitaExport bit NOT NULL DEFAULT 0, CodModelloCasse smallint NOT NULL DEFAULT 0, CodModelloBilance smallint NOT NULL DEFAULT 0, CodModelloEtichette smallint NOT NULL DEFAULT 0, FatturaPA_RegimeFiscale smallint NOT NULL DEFAULT 0, TPVariazioniCodVersione smallint NOT NULL DEFAULT 0, FatturaPA_ProgressivoInvio int NOT NULL DEFAULT 0);
+-- A store with no e-invoice transmission counter of its own holds -1 (FatturaPA_Export then uses the shared one).
+CREATE TABLE PuntoVendita (IDPV int IDENTITY PRIMARY KEY, IDClusterPrezzi int NOT NULL DEFAULT -1, Codice nvarchar(100) NOT NULL DEFAULT '', Descrizione nvarchar(100) NOT NULL DEFAULT '', RagioneSociale nvarchar(100) NOT NULL DEFAULT '', Indirizzo nvarchar(100) NOT NULL DEFAULT '', Citta nvarchar(100) NOT NULL DEFAULT '', CAP nvarchar(100) NOT NULL DEFAULT '', Provincia nvarchar(100) NOT NULL DEFAULT '', PartitaIVA nvarchar(100) NOT NULL DEFAULT '', CodiceFiscale nvarchar(100) NOT NULL DEFAULT '', IndirizzoEMail nvarchar(100) NOT NULL DEFAULT '', IndirizzoSede nvarchar(100) NOT NULL DEFAULT '', CittaSede nvarchar(100) NOT NULL DEFAULT '', CAPSede nvarchar(100) NOT NULL DEFAULT '', ProvinciaSede nvarchar(100) NOT NULL DEFAULT '', SiglaNazioneSede nvarchar(100) NOT NULL DEFAULT '', FatturaPA_SiglaNazione nvarchar(100) NOT NULL DEFAULT '', CittaRegistroImprese nvarchar(100) NOT NULL DEFAULT '', NumRegistrazioneCCIAA nvarchar(100) NOT NULL DEFAULT '', DocVendSuffissoDDT nvarchar(100) NOT NULL DEFAULT '', DocVendSuffissoFattAcc nvarchar(100) NOT NULL DEFAULT '', DataAttivazione datetime NULL, DataDisattivazione datetime NULL, UltimaDataImportDocVend datetime NULL, CapitaleSociale decimal(18,4) NOT NULL DEFAULT 0, FLDeposito bit NOT NULL DEFAULT 0, FLMagEsterno bit NOT NULL DEFAULT 0, CorrispettiviVentilazioneIVA bit NOT NULL DEFAULT 0, FatturaPA_FLAbilitaExport bit NOT NULL DEFAULT 0, CodModelloCasse smallint NOT NULL DEFAULT 0, CodModelloBilance smallint NOT NULL DEFAULT 0, CodModelloEtichette smallint NOT NULL DEFAULT 0, FatturaPA_RegimeFiscale smallint NOT NULL DEFAULT 0, TPVariazioniCodVersione smallint NOT NULL DEFAULT 0, FatturaPA_ProgressivoInvio int NOT NULL DEFAULT -1);
 GO
 CREATE VIEW viewPuntoVendita AS SELECT * FROM PuntoVendita;
 GO
@@ -496,11 +498,6 @@ CREATE TABLE DestinazioneMerce (IDDestinazioneMerce int IDENTITY PRIMARY KEY, Co
 GO
 CREATE VIEW viewDestinazioneMerce AS SELECT * FROM DestinazioneMerce;
 GO
--- A store with no e-invoice transmission counter of its own holds -1 (FatturaPA_Export then uses the shared one).
-DECLARE @c sysname = (SELECT name FROM sys.default_constraints WHERE parent_object_id = OBJECT_ID('PuntoVendita') AND COL_NAME(parent_object_id, parent_column_id) = 'FatturaPA_ProgressivoInvio');
-EXEC('ALTER TABLE PuntoVendita DROP CONSTRAINT ' + @c);
-ALTER TABLE PuntoVendita ADD DEFAULT -1 FOR FatturaPA_ProgressivoInvio;
-GO
 -- Payment types (Sydadex.Base.Enumerati.PagamentiBase_Tipo) and the text the EDI invoice export writes for them.
 INSERT INTO PagamentoBase (CodTipo, Descrizione) VALUES (1, 'RIMESSA DIRETTA'), (2, 'RI.BA.'), (3, 'BONIFICO'), (4, 'ASSEGNO'), (5, 'CARTA DI CREDITO');
 GO
@@ -508,6 +505,7 @@ GO
 -- Sydadex.Doc: documents, receipts, inventories, received e-invoices, cash-drawer transactions.
 -- The data classes read the views and write the tables with parameterised SQL; views add the codes
 -- of the registry rows (PV, supplier, customer, register...). TimeStampCol is only a row version.
+-- Sydadex.Doc: columns the export records (ExportTracciatiBase) read from the document views, never NULL.
 CREATE TABLE Scontrino (
     IDScontrino bigint IDENTITY PRIMARY KEY, IDPV int NOT NULL, IDRegCassa int NOT NULL DEFAULT -1,
     IDOperatoreRegCassa int NOT NULL DEFAULT -1, CodTipo smallint NOT NULL, CodStato smallint NOT NULL,
@@ -529,14 +527,10 @@ SELECT S.*, P.Codice AS CodPV, R.Codice AS CodRegCassa, O.Codice AS CodOperatore
 FROM Scontrino S LEFT JOIN PuntoVendita P ON P.IDPV = S.IDPV LEFT JOIN RegistratoreCassa R ON R.IDRegCassa = S.IDRegCassa
 LEFT JOIN OperatoreRegCassa O ON O.IDOperatoreRegCassa = S.IDOperatoreRegCassa;
 GO
--- Payment flags of the tenders, read per receipt row by ExportContabilita through viewScontrinoDettaglio.
-ALTER TABLE TenderRegCassa ADD FLElettronico bit NOT NULL DEFAULT 0, FLBuonoPasto bit NOT NULL DEFAULT 0,
-    FLBuonoPastoElettronico bit NOT NULL DEFAULT 0, FLBuonoSconto bit NOT NULL DEFAULT 0;
-GO
 -- Tender rows hold the IDTenderRegCassa in Codice; the FLTender.../TenderFL... columns are that tender's flags.
 CREATE VIEW viewScontrinoDettaglio AS
-SELECT D.*, RC.Codice AS CodRepartoCassa, RC.Descrizione AS DescrRepartoCassa, RF.Codice AS CodRaccoltaFidelity,
-    ISNULL(T.FLElettronico, 0) AS FLTenderElettronico, ISNULL(T.FLBuonoPasto, 0) AS FLTenderBuonoPasto,
+SELECT D.*, ISNULL(RC.Codice, 0) AS CodRepartoCassa, RC.Descrizione AS DescrRepartoCassa, RF.Codice AS CodRaccoltaFidelity,
+    ISNULL(T.Codice, '') AS CodTender, ISNULL(T.FLElettronico, 0) AS FLTenderElettronico, ISNULL(T.FLBuonoPasto, 0) AS FLTenderBuonoPasto,
     ISNULL(T.FLBuonoPastoElettronico, 0) AS FLTenderBuonoPastoElettronico, ISNULL(T.FLBuonoSconto, 0) AS TenderFLBuonoSconto
 FROM ScontrinoDettaglio D LEFT JOIN RepartoCassa RC ON RC.IDRepartoCassa = D.IDRepartoCassa
 LEFT JOIN RaccoltaFid RF ON RF.IDRaccoltaFid = D.IDRaccoltaFid
@@ -575,7 +569,11 @@ SELECT T.*, P.Codice AS CodPV, F.Codice AS CodForn, FC.Codice AS CodFornCeDi
 FROM DocAcqTestata T LEFT JOIN PuntoVendita P ON P.IDPV = T.IDPV LEFT JOIN Fornitore F ON F.IDFornitore = T.IDFornitore
 LEFT JOIN Fornitore FC ON FC.IDFornitore = T.IDFornitoreCeDi;
 GO
-CREATE VIEW viewDocAcqRiga AS SELECT * FROM DocAcqRiga;
+CREATE VIEW viewDocAcqRiga AS
+SELECT R.*, ISNULL(U.Sigla, '') AS SiglaUnitaMisura, ISNULL(UA.Sigla, '') AS SiglaUnitaMisuraAcq, ISNULL(F.Codice, '') AS DocAcqRifCodForn,
+    ISNULL(D.CodTipo, 0) AS DocAcqRifCodTipo, ISNULL(D.Numero, '') AS DocAcqRifNumero, ISNULL(D.Data, '19000101') AS DocAcqRifData
+FROM DocAcqRiga R LEFT JOIN UnitaMisura U ON U.IDUnitaMisura = R.IDUnitaMisura LEFT JOIN UnitaMisura UA ON UA.IDUnitaMisura = R.IDUnitaMisuraAcq
+LEFT JOIN DocAcqTestata D ON D.IDDocAcqTestata = R.IDDocAcqTestataRif LEFT JOIN Fornitore F ON F.IDFornitore = D.IDFornitore;
 GO
 
 CREATE TABLE DocVendTestata (
@@ -603,7 +601,9 @@ CREATE TABLE DocVendTestata (
     FatturaPA_CodStatoTrasm smallint NOT NULL DEFAULT 0, FatturaPA_ProgressivoInvio nvarchar(10) NULL,
     FatturaPA_ProgressivoPortale nvarchar(50) NULL, FatturaPA_IdentificativoSDI nvarchar(50) NULL, FatturaPA_NoteTrasm nvarchar(max) NULL,
     FatturaPA_FLInfoEsportate bit NOT NULL DEFAULT 0, FatturaPA_Causale nvarchar(max) NULL, FLEsportato bit NOT NULL DEFAULT 0,
-    FLExpClienteFatt bit NOT NULL DEFAULT 0, Nota nvarchar(max) NULL, TimeStampCol rowversion);
+    FLExpClienteFatt bit NOT NULL DEFAULT 0, Nota nvarchar(max) NULL, TimeStampCol rowversion,
+    -- Invoices whose FatturaPA info is to be sent to their store (ExportInfoFatturePACentralizzazione, record 82); cleared once sent.
+    FLEsportaInfoFatturaPA bit NOT NULL DEFAULT 0);
 CREATE TABLE DocRifatTestata (
     IDDocRifatTestata bigint IDENTITY PRIMARY KEY, IDPV int NOT NULL, CodTipo smallint NOT NULL, Numero bigint NOT NULL,
     Suffisso nvarchar(10) NOT NULL DEFAULT '', Data datetime NOT NULL, IDFornitore int NOT NULL DEFAULT -1,
@@ -627,7 +627,7 @@ SELECT T.IDDocVendTestata, T.IDPV, T.CodTipo, T.CodStato, T.Numero, T.Suffisso, 
     T.FatturaPA_ProgressivoPortale, T.FatturaPA_IdentificativoSDI, T.FatturaPA_NoteTrasm, T.FatturaPA_FLInfoEsportate, T.FLEsportato,
     T.FLExpClienteFatt, T.Nota, T.TimeStampCol, P.Codice AS CodPV, C.Codice AS CodClienteFatt, '' AS CodClienteFattModPag, '' AS CodVettore,
     PR.Codice AS CodPVRitiro, N.Sigla AS Cliente_SiglaNazione, NPA.Sigla AS Cliente_FatturaPA_SiglaNazione,
-    CAST(0 AS bit) AS Cliente_FLPrezziNettoIVA, T.FatturaPA_Causale, '' AS DescrForn, T.Imponibile + T.Imposta AS Totale,
+    CAST(0 AS bit) AS Cliente_FLPrezziNettoIVA, T.FatturaPA_Causale, '' AS DescrForn, T.Imponibile + T.Imposta AS Totale, T.FLEsportaInfoFatturaPA,
     T.SubTotCostoAggVal - T.SubTotScontoVal AS ValCostiScontiSubTot,
     (SELECT TOP 1 FatturaPA_Natura FROM AliquotaIVA WHERE Aliquota = T.SpeseTrasportoIVA ORDER BY IDAliquotaIVA) AS SpeseTrasportoCodNaturaIVA
 FROM DocVendTestata T LEFT JOIN PuntoVendita P ON P.IDPV = T.IDPV LEFT JOIN ClienteFatt C ON C.IDClienteFatt = T.IDClienteFatt
@@ -639,7 +639,7 @@ SELECT -R.IDDocRifatTestata, R.IDPV, R.CodTipo, 0, R.Numero, R.Suffisso, R.Data,
     '', '', '', '', '', '', '', 0, 0, 0, '', NULL, NULL, 0, 0, R.Imponibile, R.Imposta, 0, 0, 0, 0, 0, 0, 0, 0, 0, 0, 0, -1, '', '', 0,
     R.FatturaPA_CodStatoTrasm, R.FatturaPA_ProgressivoInvio, R.FatturaPA_ProgressivoPortale, R.FatturaPA_IdentificativoSDI,
     R.FatturaPA_NoteTrasm, 0, 0, 0, R.Nota, R.TimeStampCol, P.Codice, F.Codice, '', '', '', 'IT', 'IT', CAST(0 AS bit), R.Nota, F.Descrizione,
-    R.Imponibile + R.Imposta, 0, NULL
+    R.Imponibile + R.Imposta, 0, 0, NULL
 FROM DocRifatTestata R LEFT JOIN PuntoVendita P ON P.IDPV = R.IDPV LEFT JOIN Fornitore F ON F.IDFornitore = R.IDFornitore;
 GO
 CREATE VIEW viewDocRifatTestata AS SELECT * FROM DocRifatTestata;
@@ -654,7 +654,8 @@ CREATE TABLE DocVendRiga (
     CodAliquotaIVA nvarchar(20) NULL, Imponibile decimal(18,4) NOT NULL DEFAULT 0, Imposta decimal(18,4) NOT NULL DEFAULT 0,
     ValVentilazione decimal(18,4) NOT NULL DEFAULT 0, CodOmaggio smallint NOT NULL DEFAULT 0, CodTipoVendArt smallint NOT NULL DEFAULT 0,
     IDScontrino bigint NOT NULL DEFAULT -1, IDDocVendTestataRif bigint NOT NULL DEFAULT -1, NumRigaRif int NOT NULL DEFAULT 0,
-    IDLotto bigint NOT NULL DEFAULT -1, Nota nvarchar(max) NULL, TimeStampCol rowversion, PRIMARY KEY (IDDocVendTestata, NumRiga));
+    IDLotto bigint NOT NULL DEFAULT -1, Nota nvarchar(max) NULL, TimeStampCol rowversion, ArtCompostoNumRigaRif int NOT NULL DEFAULT -1,
+    PRIMARY KEY (IDDocVendTestata, NumRiga));
 CREATE TABLE DocRifatRiga (
     IDDocRifatTestata bigint NOT NULL, NumRiga int NOT NULL, CodTipo smallint NOT NULL, IDArt int NOT NULL DEFAULT -1,
     CodArt nvarchar(50) NULL, Descrizione nvarchar(200) NULL, IDUnitaMisura int NOT NULL DEFAULT -1, Quantita int NOT NULL DEFAULT 0,
@@ -671,28 +672,34 @@ CREATE TABLE ClienteFattEstrattoConto (IDMovimento bigint IDENTITY PRIMARY KEY, 
     CodTipoMovimento smallint NOT NULL, Importo decimal(18,4) NOT NULL, IDDocVendTestata bigint NOT NULL, NumRiga int NOT NULL);
 GO
 -- Rows with their VAT, unit, receipt and referenced document (DocRif...: the DDT the row comes from and its destination).
+-- LogicaGestDoc's goods total reads Totale and ArtCompostoRigaRifCodTipo: the CodTipo of the row ArtCompostoNumRigaRif, the
+-- composite article a row belongs to (0: none; re-invoices hold no composite articles).
 CREATE VIEW viewDocVendRiga AS
-SELECT R.*, R.Imponibile + R.Imposta AS Totale, A.Descrizione AS DescrAliquotaIVA, A.FatturaPA_Natura AS FatturaPA_CodNatura,
-    U.Sigla AS SiglaUnitaMisura, ISNULL(U.Imballo, 0) AS UnitaMisuraFLImballo,
-    S.CodTipo AS ScontrinoCodTipo, S.Inizio AS ScontrinoInizio, S.NumFiscale AS ScontrinoNumFiscale,
-    D.CodTipo AS DocRifCodTipo, D.Numero AS DocRifNumero, D.Data AS DocRifData, D.IDClienteFattDest AS DocRifIDClienteFattDest,
-    '' AS DocRifClienteFattInfoExport, D.ClienteDest_Nominativo AS DocRifClienteFattDestNominativo,
-    D.ClienteDest_Indirizzo AS DocRifClienteFattDestIndirizzo, D.ClienteDest_Citta AS DocRifClienteFattDestCitta,
-    D.ClienteDest_Provincia AS DocRifClienteFattDestProv, D.ClienteDest_CAP AS DocRifClienteFattDestCAP,
-    'IT' AS DocRifClienteFattDestSiglaNazione, '' AS DocRifClienteFattDestInfoExport
+SELECT R.*, R.Imponibile + R.Imposta AS Totale,
+    ISNULL((SELECT C.CodTipo FROM DocVendRiga C WHERE C.IDDocVendTestata = R.IDDocVendTestata AND C.NumRiga = R.ArtCompostoNumRigaRif), 0) AS ArtCompostoRigaRifCodTipo, A.Descrizione AS DescrAliquotaIVA, A.FatturaPA_Natura AS FatturaPA_CodNatura,
+    ISNULL(U.Sigla, '') AS SiglaUnitaMisura, ISNULL(U.Imballo, 0) AS UnitaMisuraFLImballo,
+    ISNULL(S.CodTipo, 0) AS ScontrinoCodTipo, ISNULL(S.Inizio, '19000101') AS ScontrinoInizio, ISNULL(S.NumFiscale, 0) AS ScontrinoNumFiscale,
+    ISNULL(S.NumTransazione, 0) AS ScontrinoNumTransazione, ISNULL(RG.Codice, '') AS ScontrinoCodRegCassa,
+    ISNULL(D.CodTipo, 0) AS DocRifCodTipo, ISNULL(D.Numero, 0) AS DocRifNumero, ISNULL(D.Data, '19000101') AS DocRifData,
+    ISNULL(D.IDClienteFattDest, -1) AS DocRifIDClienteFattDest, '' AS DocRifClienteFattInfoExport,
+    D.ClienteDest_Nominativo AS DocRifClienteFattDestNominativo, D.ClienteDest_Indirizzo AS DocRifClienteFattDestIndirizzo,
+    D.ClienteDest_Citta AS DocRifClienteFattDestCitta, D.ClienteDest_Provincia AS DocRifClienteFattDestProv,
+    D.ClienteDest_CAP AS DocRifClienteFattDestCAP, 'IT' AS DocRifClienteFattDestSiglaNazione, '' AS DocRifClienteFattDestInfoExport
 FROM DocVendRiga R
 LEFT JOIN AliquotaIVA A ON A.IDAliquotaIVA = (SELECT TOP 1 IDAliquotaIVA FROM AliquotaIVA WHERE Aliquota = R.AliquotaIVA ORDER BY IDAliquotaIVA)
 LEFT JOIN UnitaMisura U ON U.IDUnitaMisura = R.IDUnitaMisura LEFT JOIN Scontrino S ON S.IDScontrino = R.IDScontrino
-LEFT JOIN DocVendTestata D ON D.IDDocVendTestata = R.IDDocVendTestataRif;
+LEFT JOIN RegistratoreCassa RG ON RG.IDRegCassa = S.IDRegCassa LEFT JOIN DocVendTestata D ON D.IDDocVendTestata = R.IDDocVendTestataRif;
 GO
 CREATE VIEW viewDocRifatRiga AS
-SELECT R.*, A.FatturaPA_Natura AS FatturaPA_CodNatura, U.Sigla AS SiglaUnitaMisura, ISNULL(U.Imballo, 0) AS UnitaMisuraFLImballo
+SELECT R.*, R.Imponibile + R.Imposta AS Totale, CAST(0 AS smallint) AS ArtCompostoRigaRifCodTipo, A.FatturaPA_Natura AS FatturaPA_CodNatura,
+    U.Sigla AS SiglaUnitaMisura, ISNULL(U.Imballo, 0) AS UnitaMisuraFLImballo
 FROM DocRifatRiga R
 LEFT JOIN AliquotaIVA A ON A.IDAliquotaIVA = (SELECT TOP 1 IDAliquotaIVA FROM AliquotaIVA WHERE Aliquota = R.AliquotaIVA ORDER BY IDAliquotaIVA)
 LEFT JOIN UnitaMisura U ON U.IDUnitaMisura = R.IDUnitaMisura;
 GO
 CREATE VIEW viewDocVendRiepilogoIVA AS
-SELECT R.*, A.Aliquota, A.Descrizione AS DescrAliquotaIVA FROM DocVendRiepilogoIVA R JOIN AliquotaIVA A ON A.IDAliquotaIVA = R.IDAliquotaIVA;
+SELECT R.*, A.Codice AS CodAliquota, A.Aliquota, A.Descrizione AS DescrAliquotaIVA
+FROM DocVendRiepilogoIVA R JOIN AliquotaIVA A ON A.IDAliquotaIVA = R.IDAliquotaIVA;
 GO
 CREATE VIEW viewDocRifatRiepilogoIVA AS
 SELECT R.*, A.Aliquota, A.Descrizione AS DescrAliquotaIVA FROM DocRifatRiepilogoIVA R JOIN AliquotaIVA A ON A.IDAliquotaIVA = R.IDAliquotaIVA;
@@ -714,7 +721,9 @@ CREATE VIEW viewDocTrasfMerciTestata AS
 SELECT T.*, PS.Codice AS CodPVSorg, PD.Codice AS CodPVDest
 FROM DocTrasfMerciTestata T LEFT JOIN PuntoVendita PS ON PS.IDPV = T.IDPVSorg LEFT JOIN PuntoVendita PD ON PD.IDPV = T.IDPVDest;
 GO
-CREATE VIEW viewDocTrasfMerciRiga AS SELECT * FROM DocTrasfMerciRiga;
+-- Sydadex.Doc: unit and article codes the TPDocPV export records read from the row views.
+CREATE VIEW viewDocTrasfMerciRiga AS
+SELECT R.*, ISNULL(U.Sigla, '') AS SiglaUnitaMisura FROM DocTrasfMerciRiga R LEFT JOIN UnitaMisura U ON U.IDUnitaMisura = R.IDUnitaMisura;
 GO
 
 CREATE TABLE Inventario (IDInventario bigint IDENTITY PRIMARY KEY, IDPV int NOT NULL, CodTipo smallint NOT NULL, CodStato smallint NOT NULL,
@@ -729,8 +738,6 @@ GO
 CREATE VIEW viewInventario AS SELECT I.*, P.Codice AS CodPV FROM Inventario I LEFT JOIN PuntoVendita P ON P.IDPV = I.IDPV;
 GO
 CREATE VIEW viewInventarioLista AS SELECT * FROM InventarioLista;
-GO
-CREATE VIEW viewInventarioListaArticolo AS SELECT * FROM InventarioListaArticolo;
 GO
 
 CREATE TABLE FatturaPA (IDFatturaPA bigint IDENTITY PRIMARY KEY, CodTipo smallint NOT NULL, Numero nvarchar(50) NOT NULL, Data datetime NOT NULL,
@@ -778,41 +785,6 @@ CREATE TABLE EDrawerTransDetail (IDEDrawerTrans bigint NOT NULL, Tipo smallint N
     Qta00500 int NOT NULL DEFAULT 0, Qta01000 int NOT NULL DEFAULT 0, Qta02000 int NOT NULL DEFAULT 0, Qta05000 int NOT NULL DEFAULT 0,
     Qta10000 int NOT NULL DEFAULT 0, Qta20000 int NOT NULL DEFAULT 0, Qta50000 int NOT NULL DEFAULT 0,
     ValTotale decimal(18,4) NOT NULL DEFAULT 0, PRIMARY KEY (IDEDrawerTrans, Tipo));
-GO
-
--- Sydadex.Doc: columns the export records (ExportTracciatiBase) read from the document views, never NULL.
-ALTER VIEW viewScontrinoDettaglio AS
-SELECT D.*, ISNULL(RC.Codice, 0) AS CodRepartoCassa, RC.Descrizione AS DescrRepartoCassa, RF.Codice AS CodRaccoltaFidelity,
-    ISNULL(T.Codice, '') AS CodTender, ISNULL(T.FLElettronico, 0) AS FLTenderElettronico, ISNULL(T.FLBuonoPasto, 0) AS FLTenderBuonoPasto,
-    ISNULL(T.FLBuonoPastoElettronico, 0) AS FLTenderBuonoPastoElettronico, ISNULL(T.FLBuonoSconto, 0) AS TenderFLBuonoSconto
-FROM ScontrinoDettaglio D LEFT JOIN RepartoCassa RC ON RC.IDRepartoCassa = D.IDRepartoCassa
-LEFT JOIN RaccoltaFid RF ON RF.IDRaccoltaFid = D.IDRaccoltaFid
-LEFT JOIN TenderRegCassa T ON T.IDTenderRegCassa = TRY_CAST(D.Codice AS int) AND D.CodTipo = 6;
-GO
-ALTER VIEW viewDocAcqRiga AS
-SELECT R.*, ISNULL(U.Sigla, '') AS SiglaUnitaMisura, ISNULL(UA.Sigla, '') AS SiglaUnitaMisuraAcq, ISNULL(F.Codice, '') AS DocAcqRifCodForn,
-    ISNULL(D.CodTipo, 0) AS DocAcqRifCodTipo, ISNULL(D.Numero, '') AS DocAcqRifNumero, ISNULL(D.Data, '19000101') AS DocAcqRifData
-FROM DocAcqRiga R LEFT JOIN UnitaMisura U ON U.IDUnitaMisura = R.IDUnitaMisura LEFT JOIN UnitaMisura UA ON UA.IDUnitaMisura = R.IDUnitaMisuraAcq
-LEFT JOIN DocAcqTestata D ON D.IDDocAcqTestata = R.IDDocAcqTestataRif LEFT JOIN Fornitore F ON F.IDFornitore = D.IDFornitore;
-GO
-ALTER VIEW viewDocVendRiga AS
-SELECT R.*, R.Imponibile + R.Imposta AS Totale, A.Descrizione AS DescrAliquotaIVA, A.FatturaPA_Natura AS FatturaPA_CodNatura,
-    ISNULL(U.Sigla, '') AS SiglaUnitaMisura, ISNULL(U.Imballo, 0) AS UnitaMisuraFLImballo,
-    ISNULL(S.CodTipo, 0) AS ScontrinoCodTipo, ISNULL(S.Inizio, '19000101') AS ScontrinoInizio, ISNULL(S.NumFiscale, 0) AS ScontrinoNumFiscale,
-    ISNULL(S.NumTransazione, 0) AS ScontrinoNumTransazione, ISNULL(RG.Codice, '') AS ScontrinoCodRegCassa,
-    ISNULL(D.CodTipo, 0) AS DocRifCodTipo, ISNULL(D.Numero, 0) AS DocRifNumero, ISNULL(D.Data, '19000101') AS DocRifData,
-    ISNULL(D.IDClienteFattDest, -1) AS DocRifIDClienteFattDest, '' AS DocRifClienteFattInfoExport,
-    D.ClienteDest_Nominativo AS DocRifClienteFattDestNominativo, D.ClienteDest_Indirizzo AS DocRifClienteFattDestIndirizzo,
-    D.ClienteDest_Citta AS DocRifClienteFattDestCitta, D.ClienteDest_Provincia AS DocRifClienteFattDestProv,
-    D.ClienteDest_CAP AS DocRifClienteFattDestCAP, 'IT' AS DocRifClienteFattDestSiglaNazione, '' AS DocRifClienteFattDestInfoExport
-FROM DocVendRiga R
-LEFT JOIN AliquotaIVA A ON A.IDAliquotaIVA = (SELECT TOP 1 IDAliquotaIVA FROM AliquotaIVA WHERE Aliquota = R.AliquotaIVA ORDER BY IDAliquotaIVA)
-LEFT JOIN UnitaMisura U ON U.IDUnitaMisura = R.IDUnitaMisura LEFT JOIN Scontrino S ON S.IDScontrino = R.IDScontrino
-LEFT JOIN RegistratoreCassa RG ON RG.IDRegCassa = S.IDRegCassa LEFT JOIN DocVendTestata D ON D.IDDocVendTestata = R.IDDocVendTestataRif;
-GO
-ALTER VIEW viewDocVendRiepilogoIVA AS
-SELECT R.*, A.Codice AS CodAliquota, A.Aliquota, A.Descrizione AS DescrAliquotaIVA
-FROM DocVendRiepilogoIVA R JOIN AliquotaIVA A ON A.IDAliquotaIVA = R.IDAliquotaIVA;
 GO
 
 -- Sydadex.Anag.Articoli: articles and their details (010_Sydadex/src/Anag/Articoli). Each table has an
@@ -974,16 +946,9 @@ FROM Articolo_StoricoLotti l JOIN Articolo a ON a.IDArt = l.IDArt
 GO
 
 -- Sydadex.Doc: unit and article codes the TPDocPV export records read from the row views.
-ALTER VIEW viewDocTrasfMerciRiga AS
-SELECT R.*, ISNULL(U.Sigla, '') AS SiglaUnitaMisura FROM DocTrasfMerciRiga R LEFT JOIN UnitaMisura U ON U.IDUnitaMisura = R.IDUnitaMisura;
-GO
-ALTER VIEW viewInventarioListaArticolo AS
+CREATE VIEW viewInventarioListaArticolo AS
 SELECT L.*, ISNULL(A.Codice, '') AS CodArt, ISNULL(U.Sigla, '') AS SiglaUnitaMisuraConf
 FROM InventarioListaArticolo L LEFT JOIN Articolo A ON A.IDArt = L.IDArt LEFT JOIN UnitaMisura U ON U.IDUnitaMisura = L.IDUnitaMisuraConf;
-GO
-ALTER TABLE Produttore ADD Referente5_Nominativo nvarchar(100) NOT NULL DEFAULT '', Referente5_Titolo nvarchar(100) NOT NULL DEFAULT '', Referente5_NumTelUff nvarchar(100) NOT NULL DEFAULT '', Referente5_NumTelCell nvarchar(100) NOT NULL DEFAULT '', Referente5_NumTelFax nvarchar(100) NOT NULL DEFAULT '', Referente5_IndEMail nvarchar(100) NOT NULL DEFAULT '';
-GO
-EXEC sp_refreshview 'viewProduttore';
 GO
 
 -- 002 accounting exports, reports, sync queue, centralisation, Il Conto. A receipt's sale rows are
@@ -1186,65 +1151,4 @@ CREATE PROCEDURE uspInsVendPluBilancia @IDPV int, @Data datetime, @IDBancoBilanc
     @Quantita decimal(18,4), @NumPezzi int, @Importo decimal(18,4), @CodiceCassa nvarchar(50), @CodTipoArt smallint AS
 INSERT INTO VendPluBilancia (IDPV, Data, IDBancoBilancia, CodPLU, IDArt, Quantita, NumPezzi, Importo, CodiceCassa, CodTipoArt)
 VALUES (@IDPV, @Data, @IDBancoBilancia, @CodPLU, @IDArt, @Quantita, @NumPezzi, @Importo, @CodiceCassa, @CodTipoArt);
-GO
-
--- Invoices whose FatturaPA info is to be sent to their store (ExportInfoFatturePACentralizzazione, record 82); cleared once sent.
-ALTER TABLE DocVendTestata ADD FLEsportaInfoFatturaPA bit NOT NULL DEFAULT 0;
-GO
-ALTER VIEW viewDocVendTestata AS
-SELECT T.IDDocVendTestata, T.IDPV, T.CodTipo, T.CodStato, T.Numero, T.Suffisso, T.Data, T.DataMov, T.IDClienteFatt, T.IDClienteFattDest,
-    T.IDSchemaPagClienteFatt, T.IDVettore, T.IDPVRitiro, T.Cliente_Nominativo, T.Cliente_Cognome, T.Cliente_Indirizzo, T.Cliente_Citta,
-    T.Cliente_Provincia, T.Cliente_CAP, T.Cliente_IDNazione, T.Cliente_PartitaIVA, T.Cliente_CodiceFiscale, T.Cliente_IndirizzoEMail,
-    T.Cliente_Telefono, T.Cliente_FatturaPA_CodTipo, T.Cliente_FatturaPA_IDNazione, T.Cliente_FatturaPA_Codice,
-    T.Cliente_FatturaPA_CodEsigibilitaIVA, T.Cliente_FatturaPA_IndirizzoPEC, T.ClienteDest_Nominativo, T.ClienteDest_Indirizzo,
-    T.ClienteDest_Citta, T.ClienteDest_Provincia, T.ClienteDest_CAP, T.ClienteDest_IndirizzoEMail, T.ClienteDest_Telefono,
-    T.CodAspettoBeni, T.CodTipoPorto, T.CodTipoTrasporto, T.CausaleTrasporto, T.DataTrasporto, T.DataConsegna, T.NumColli, T.Peso,
-    T.Imponibile, T.Imposta, T.Acconto, T.SubTotCostoAggPerc, T.SubTotCostoAggVal, T.SubTotScontoPerc, T.SubTotScontoVal,
-    T.SpeseTrasportoPerc, T.SpeseTrasportoVal, T.SpeseTrasportoIVA, T.CodPagato, T.FLIsDocRif, T.FLIsDocEComm, T.ECommIDOrdine,
-    T.ECommIDCarrello, T.ECommTrackingCode, T.ECommEsportato, T.FatturaPA_CodStatoTrasm, T.FatturaPA_ProgressivoInvio,
-    T.FatturaPA_ProgressivoPortale, T.FatturaPA_IdentificativoSDI, T.FatturaPA_NoteTrasm, T.FatturaPA_FLInfoEsportate, T.FLEsportato,
-    T.FLExpClienteFatt, T.Nota, T.TimeStampCol, P.Codice AS CodPV, C.Codice AS CodClienteFatt, '' AS CodClienteFattModPag, '' AS CodVettore,
-    PR.Codice AS CodPVRitiro, N.Sigla AS Cliente_SiglaNazione, NPA.Sigla AS Cliente_FatturaPA_SiglaNazione,
-    CAST(0 AS bit) AS Cliente_FLPrezziNettoIVA, T.FatturaPA_Causale, '' AS DescrForn, T.Imponibile + T.Imposta AS Totale, T.FLEsportaInfoFatturaPA,
-    T.SubTotCostoAggVal - T.SubTotScontoVal AS ValCostiScontiSubTot,
-    (SELECT TOP 1 FatturaPA_Natura FROM AliquotaIVA WHERE Aliquota = T.SpeseTrasportoIVA ORDER BY IDAliquotaIVA) AS SpeseTrasportoCodNaturaIVA
-FROM DocVendTestata T LEFT JOIN PuntoVendita P ON P.IDPV = T.IDPV LEFT JOIN ClienteFatt C ON C.IDClienteFatt = T.IDClienteFatt
-LEFT JOIN PuntoVendita PR ON PR.IDPV = T.IDPVRitiro LEFT JOIN Nazione N ON N.IDNazione = T.Cliente_IDNazione
-LEFT JOIN Nazione NPA ON NPA.IDNazione = T.Cliente_FatturaPA_IDNazione
-UNION ALL
-SELECT -R.IDDocRifatTestata, R.IDPV, R.CodTipo, 0, R.Numero, R.Suffisso, R.Data, R.Data, -1, -1, -1, -1, -1,
-    F.RagioneSociale, '', F.Indirizzo, F.Citta, '', F.CAP, -1, F.PartitaIVA, F.CodiceFiscale, '', '', 0, -1, '', 0, '',
-    '', '', '', '', '', '', '', 0, 0, 0, '', NULL, NULL, 0, 0, R.Imponibile, R.Imposta, 0, 0, 0, 0, 0, 0, 0, 0, 0, 0, 0, -1, '', '', 0,
-    R.FatturaPA_CodStatoTrasm, R.FatturaPA_ProgressivoInvio, R.FatturaPA_ProgressivoPortale, R.FatturaPA_IdentificativoSDI,
-    R.FatturaPA_NoteTrasm, 0, 0, 0, R.Nota, R.TimeStampCol, P.Codice, F.Codice, '', '', '', 'IT', 'IT', CAST(0 AS bit), R.Nota, F.Descrizione,
-    R.Imponibile + R.Imposta, 0, 0, NULL
-FROM DocRifatTestata R LEFT JOIN PuntoVendita P ON P.IDPV = R.IDPV LEFT JOIN Fornitore F ON F.IDFornitore = R.IDFornitore;
-GO
-
--- LogicaGestDoc's goods total reads Totale and ArtCompostoRigaRifCodTipo: the CodTipo of the row ArtCompostoNumRigaRif, the
--- composite article a row belongs to (0: none; re-invoices hold no composite articles).
-ALTER TABLE DocVendRiga ADD ArtCompostoNumRigaRif int NOT NULL DEFAULT -1;
-GO
-ALTER VIEW viewDocVendRiga AS
-SELECT R.*, R.Imponibile + R.Imposta AS Totale,
-    ISNULL((SELECT C.CodTipo FROM DocVendRiga C WHERE C.IDDocVendTestata = R.IDDocVendTestata AND C.NumRiga = R.ArtCompostoNumRigaRif), 0) AS ArtCompostoRigaRifCodTipo, A.Descrizione AS DescrAliquotaIVA, A.FatturaPA_Natura AS FatturaPA_CodNatura,
-    ISNULL(U.Sigla, '') AS SiglaUnitaMisura, ISNULL(U.Imballo, 0) AS UnitaMisuraFLImballo,
-    ISNULL(S.CodTipo, 0) AS ScontrinoCodTipo, ISNULL(S.Inizio, '19000101') AS ScontrinoInizio, ISNULL(S.NumFiscale, 0) AS ScontrinoNumFiscale,
-    ISNULL(S.NumTransazione, 0) AS ScontrinoNumTransazione, ISNULL(RG.Codice, '') AS ScontrinoCodRegCassa,
-    ISNULL(D.CodTipo, 0) AS DocRifCodTipo, ISNULL(D.Numero, 0) AS DocRifNumero, ISNULL(D.Data, '19000101') AS DocRifData,
-    ISNULL(D.IDClienteFattDest, -1) AS DocRifIDClienteFattDest, '' AS DocRifClienteFattInfoExport,
-    D.ClienteDest_Nominativo AS DocRifClienteFattDestNominativo, D.ClienteDest_Indirizzo AS DocRifClienteFattDestIndirizzo,
-    D.ClienteDest_Citta AS DocRifClienteFattDestCitta, D.ClienteDest_Provincia AS DocRifClienteFattDestProv,
-    D.ClienteDest_CAP AS DocRifClienteFattDestCAP, 'IT' AS DocRifClienteFattDestSiglaNazione, '' AS DocRifClienteFattDestInfoExport
-FROM DocVendRiga R
-LEFT JOIN AliquotaIVA A ON A.IDAliquotaIVA = (SELECT TOP 1 IDAliquotaIVA FROM AliquotaIVA WHERE Aliquota = R.AliquotaIVA ORDER BY IDAliquotaIVA)
-LEFT JOIN UnitaMisura U ON U.IDUnitaMisura = R.IDUnitaMisura LEFT JOIN Scontrino S ON S.IDScontrino = R.IDScontrino
-LEFT JOIN RegistratoreCassa RG ON RG.IDRegCassa = S.IDRegCassa LEFT JOIN DocVendTestata D ON D.IDDocVendTestata = R.IDDocVendTestataRif;
-GO
-ALTER VIEW viewDocRifatRiga AS
-SELECT R.*, R.Imponibile + R.Imposta AS Totale, CAST(0 AS smallint) AS ArtCompostoRigaRifCodTipo, A.FatturaPA_Natura AS FatturaPA_CodNatura,
-    U.Sigla AS SiglaUnitaMisura, ISNULL(U.Imballo, 0) AS UnitaMisuraFLImballo
-FROM DocRifatRiga R
-LEFT JOIN AliquotaIVA A ON A.IDAliquotaIVA = (SELECT TOP 1 IDAliquotaIVA FROM AliquotaIVA WHERE Aliquota = R.AliquotaIVA ORDER BY IDAliquotaIVA)
-LEFT JOIN UnitaMisura U ON U.IDUnitaMisura = R.IDUnitaMisura;
 GO
