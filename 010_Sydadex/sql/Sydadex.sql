@@ -24,8 +24,6 @@ CREATE TABLE OffertaTestata (
     DataStampaAnticipataEtichette datetime NULL,
     TimeStampCol rowversion);
 GO
-CREATE VIEW viewOffertaTestata AS SELECT * FROM OffertaTestata;
-GO
 
 CREATE TABLE OffertaDettaglio (
     IDOffertaDettaglio bigint IDENTITY PRIMARY KEY,
@@ -61,7 +59,8 @@ CREATE VIEW viewOffertaDettaglio AS
 SELECT d.IDOffertaDettaglio, d.IDOffertaTestata, d.CodTipo, d.CodStato, d.CodTipoEntitaAnag, d.IDEntitaAnag, d.DataInizio, d.DataFine,
        d.PrezzoVend, d.CodTipoValAtt, d.ValAtt, d.ValAttStep, d.SogliaAtt, d.SogliaSubtotale, d.ValRicompensa, d.CodOffertaCassa, d.CodiceMIX,
        d.ValAtt2, d.ValRicompensa2, d.ValAtt3, d.ValRicompensa3, d.ValAtt4, d.ValRicompensa4, d.FLCalcolaValOffSuNetto, d.FLEscludiArtConSconto,
-       d.FLEscludiRepCassaConSconto, d.FLEscludiArtNonScontabili, d.Nota, d.TimeStampCol, t.Codice, t.Descrizione
+       d.FLEscludiRepCassaConSconto, d.FLEscludiArtNonScontabili, d.Nota, d.TimeStampCol, t.Codice, t.Descrizione,
+       CASE WHEN d.CodTipoEntitaAnag = 1 THEN d.IDEntitaAnag ELSE -1 END AS IDArt -- 1: Articolo
 FROM OffertaDettaglio d JOIN OffertaTestata t ON t.IDOffertaTestata = d.IDOffertaTestata;
 GO
 
@@ -347,6 +346,12 @@ CREATE TABLE AccumulatoreFid (IDTessFid int NOT NULL, IDRaccoltaFid int NOT NULL
 CREATE TABLE TessFidMov (IDTessFidMov bigint IDENTITY PRIMARY KEY, IDTessFid int NOT NULL, IDRaccoltaFid int NOT NULL DEFAULT -1,
     IDPV int NOT NULL DEFAULT -1, Data datetime NOT NULL, Punti int NOT NULL DEFAULT 0, FLExport bit NOT NULL DEFAULT 0);
 GO
+-- Offer headers with the codes of their collection and card category (the till exports write them).
+CREATE VIEW viewOffertaTestata AS
+SELECT t.*, rf.Codice AS CodRaccoltaFid, ctf.Codice AS CodCategoriaTessFid
+FROM OffertaTestata t LEFT JOIN RaccoltaFid rf ON rf.IDRaccoltaFid = t.IDRaccoltaFid
+     LEFT JOIN CategoriaTessFid ctf ON ctf.IDCategoriaTessFid = t.IDCategoriaTessFid;
+GO
 
 -- Sydadex.Contabilita: payment schemes of invoiced customers (with their instalments and the due dates of each
 -- sales document) and of suppliers (FLDefault: scheme of suppliers without one; FLNoteCredito: scheme of credit notes).
@@ -404,7 +409,7 @@ CREATE TABLE UnitaMisura (IDUnitaMisura int IDENTITY PRIMARY KEY, Codice nvarcha
 GO
 CREATE VIEW viewUnitaMisura AS SELECT * FROM UnitaMisura;
 GO
-CREATE TABLE AliquotaIVA (IDAliquotaIVA int IDENTITY PRIMARY KEY, Codice nvarchar(50) NOT NULL DEFAULT '', Descrizione nvarchar(100) NOT NULL DEFAULT '', Aliquota decimal(18,4) NOT NULL DEFAULT 0, FatturaPA_Natura smallint NOT NULL DEFAULT 0, FLDefault bit NOT NULL DEFAULT 0);
+CREATE TABLE AliquotaIVA (IDAliquotaIVA int IDENTITY PRIMARY KEY, Codice nvarchar(50) NOT NULL DEFAULT '', Descrizione nvarchar(100) NOT NULL DEFAULT '', Aliquota decimal(18,4) NOT NULL DEFAULT 0, FatturaPA_Natura smallint NOT NULL DEFAULT 0, FatturaPA_RifNormativo nvarchar(100) NOT NULL DEFAULT '', FLDefault bit NOT NULL DEFAULT 0);
 GO
 CREATE VIEW viewAliquotaIVA AS SELECT * FROM AliquotaIVA;
 GO
@@ -645,6 +650,8 @@ GO
 CREATE VIEW viewDocRifatTestata AS SELECT * FROM DocRifatTestata;
 GO
 
+CREATE TABLE Articolo_StoricoLotti (IDArtStoricoLotto bigint IDENTITY PRIMARY KEY, Codice nvarchar(50) NOT NULL, IDArt int NOT NULL,
+    CodTipo smallint NULL, Data datetime NULL, DataScadenza datetime NULL, CodTipoDoc smallint NULL, IDDoc bigint NULL);
 CREATE TABLE DocVendRiga (
     IDDocVendTestata bigint NOT NULL, NumRiga int NOT NULL, CodTipo smallint NOT NULL, IDArt int NOT NULL DEFAULT -1,
     CodArt nvarchar(50) NULL, Descrizione nvarchar(200) NULL, IDUnitaMisura int NOT NULL DEFAULT -1, Quantita int NOT NULL DEFAULT 0,
@@ -684,11 +691,13 @@ SELECT R.*, R.Imponibile + R.Imposta AS Totale,
     ISNULL(D.IDClienteFattDest, -1) AS DocRifIDClienteFattDest, '' AS DocRifClienteFattInfoExport,
     D.ClienteDest_Nominativo AS DocRifClienteFattDestNominativo, D.ClienteDest_Indirizzo AS DocRifClienteFattDestIndirizzo,
     D.ClienteDest_Citta AS DocRifClienteFattDestCitta, D.ClienteDest_Provincia AS DocRifClienteFattDestProv,
-    D.ClienteDest_CAP AS DocRifClienteFattDestCAP, 'IT' AS DocRifClienteFattDestSiglaNazione, '' AS DocRifClienteFattDestInfoExport
+    D.ClienteDest_CAP AS DocRifClienteFattDestCAP, 'IT' AS DocRifClienteFattDestSiglaNazione, '' AS DocRifClienteFattDestInfoExport,
+    ISNULL(L.Codice, '') AS Lotto, ISNULL(L.Data, '19000101') AS DataLotto, ISNULL(L.DataScadenza, '19000101') AS DataScadenzaLotto
 FROM DocVendRiga R
 LEFT JOIN AliquotaIVA A ON A.IDAliquotaIVA = (SELECT TOP 1 IDAliquotaIVA FROM AliquotaIVA WHERE Aliquota = R.AliquotaIVA ORDER BY IDAliquotaIVA)
 LEFT JOIN UnitaMisura U ON U.IDUnitaMisura = R.IDUnitaMisura LEFT JOIN Scontrino S ON S.IDScontrino = R.IDScontrino
-LEFT JOIN RegistratoreCassa RG ON RG.IDRegCassa = S.IDRegCassa LEFT JOIN DocVendTestata D ON D.IDDocVendTestata = R.IDDocVendTestataRif;
+LEFT JOIN RegistratoreCassa RG ON RG.IDRegCassa = S.IDRegCassa LEFT JOIN DocVendTestata D ON D.IDDocVendTestata = R.IDDocVendTestataRif
+LEFT JOIN Articolo_StoricoLotti L ON L.IDArtStoricoLotto = R.IDLotto;
 GO
 CREATE VIEW viewDocRifatRiga AS
 SELECT R.*, R.Imponibile + R.Imposta AS Totale, CAST(0 AS smallint) AS ArtCompostoRigaRifCodTipo, A.FatturaPA_Natura AS FatturaPA_CodNatura,
@@ -698,11 +707,12 @@ LEFT JOIN AliquotaIVA A ON A.IDAliquotaIVA = (SELECT TOP 1 IDAliquotaIVA FROM Al
 LEFT JOIN UnitaMisura U ON U.IDUnitaMisura = R.IDUnitaMisura;
 GO
 CREATE VIEW viewDocVendRiepilogoIVA AS
-SELECT R.*, A.Codice AS CodAliquota, A.Aliquota, A.Descrizione AS DescrAliquotaIVA
+SELECT R.*, A.Codice AS CodAliquota, A.Aliquota, A.Descrizione AS DescrAliquotaIVA, A.FatturaPA_Natura AS FatturaPA_CodNatura, A.FatturaPA_RifNormativo
 FROM DocVendRiepilogoIVA R JOIN AliquotaIVA A ON A.IDAliquotaIVA = R.IDAliquotaIVA;
 GO
 CREATE VIEW viewDocRifatRiepilogoIVA AS
-SELECT R.*, A.Aliquota, A.Descrizione AS DescrAliquotaIVA FROM DocRifatRiepilogoIVA R JOIN AliquotaIVA A ON A.IDAliquotaIVA = R.IDAliquotaIVA;
+SELECT R.*, A.Aliquota, A.Descrizione AS DescrAliquotaIVA, A.FatturaPA_Natura AS FatturaPA_CodNatura, A.FatturaPA_RifNormativo
+FROM DocRifatRiepilogoIVA R JOIN AliquotaIVA A ON A.IDAliquotaIVA = R.IDAliquotaIVA;
 GO
 
 CREATE TABLE DocTrasfMerciTestata (
@@ -806,13 +816,14 @@ CREATE TABLE Articolo (IDArt int IDENTITY PRIMARY KEY, Codice nvarchar(50) NOT N
     OpzioniVendita_ScontiSubtotale bit NULL, OpzioniVendita_ResoConsentito bit NULL, OpzioniVendita_FinalizzaScontrino bit NULL,
     OpzioniVendita_ObbligoCodiceAccessorio bit NULL, OpzioniVendita_EseguiScript nvarchar(260) NULL, EComm_FLAttivo bit NULL,
     EComm_Descrizione nvarchar(100) NULL, EComm_DescrEstesa nvarchar(max) NULL, EComm_QtaSaleWarning decimal(18,4) NULL,
-    EComm_QtaSaleRemove decimal(18,4) NULL, EComm_DataUltimoUpdMov datetime NULL, QtaGiacenza decimal(18,4) NOT NULL DEFAULT 0,
+    EComm_QtaSaleRemove decimal(18,4) NULL, EComm_DataUltimoUpdMov datetime NULL, QtaGiacenza decimal(18,4) NOT NULL DEFAULT 0, QtaImpegnata decimal(18,4) NOT NULL DEFAULT 0,
     QtaMisuraGiacenza decimal(18,4) NOT NULL DEFAULT 0,
     IDLayoutEtichetta AS IDLayoutEtichettaStandard); -- IDLayoutEtichetta: the shelf-label layout VarArt filters on
 CREATE TABLE Articolo_CodiciCassa (IDArtCodCassa int IDENTITY PRIMARY KEY, IDArt int NOT NULL, Codice nvarchar(50) NOT NULL UNIQUE,
     CodTipo smallint NULL, CodStato smallint NULL, Descrizione nvarchar(100) NULL, NumPezzi int NULL, Prezzo decimal(18,4) NULL,
     ScontoVal decimal(18,4) NULL, ScontoPerc decimal(18,4) NULL, CostoPunti int NULL, DataUltimaVendita datetime NULL,
-    IDCategoriaTessFid int NULL, IDRaccoltaFid int NULL, IDLayoutEtichettaStandard int NULL, IDLayoutEtichettaOfferta int NULL);
+    IDCategoriaTessFid int NULL, IDRaccoltaFid int NULL, IDLayoutEtichettaStandard int NULL, IDLayoutEtichettaOfferta int NULL,
+    CodOffertaCassa smallint NOT NULL DEFAULT -1);
 CREATE TABLE Articolo_CodiciBilancia (IDArtCodBilancia int IDENTITY PRIMARY KEY, IDArt int NOT NULL, IDArtCodCassa int NULL,
     IDBancoBilancia int NOT NULL, Codice nvarchar(20) NOT NULL, CodStato smallint NULL, CodTipo smallint NULL, Descrizione nvarchar(100) NULL,
     CodTasto smallint NULL, CodLayout smallint NULL, Prezzo decimal(18,4) NULL, ScontoVal decimal(18,4) NULL, Tara decimal(18,4) NULL,
@@ -852,13 +863,11 @@ CREATE TABLE Articolo_PuntoVendita_HoReCaArtComposto (IDArtPVHoReCaArtComposto b
     CodSottoMenu tinyint NULL, NumRiga int NULL, CodTipoEntitaAnag smallint NULL, IDEntitaAnag int NULL);
 CREATE TABLE Articolo_DateScadenza (IDArtDataScadenza bigint IDENTITY PRIMARY KEY, IDPV int NOT NULL, IDArt int NOT NULL, Data datetime NOT NULL,
     Esaurito bit NULL, DataEsaurito datetime NULL, DataIns datetime NULL, Cancellato bit NOT NULL DEFAULT 0, FLEsportato bit NOT NULL DEFAULT 0);
-CREATE TABLE Articolo_StoricoLotti (IDArtStoricoLotto bigint IDENTITY PRIMARY KEY, Codice nvarchar(50) NOT NULL, IDArt int NOT NULL,
-    CodTipo smallint NULL, Data datetime NULL, DataScadenza datetime NULL, CodTipoDoc smallint NULL, IDDoc bigint NULL);
 CREATE TABLE Articolo_ECommImg (IDArtECommImg bigint IDENTITY PRIMARY KEY, IDArt int NOT NULL, PathImmagine nvarchar(260) NULL);
 CREATE TABLE Articolo_CodiciAlt (IDArt int NOT NULL, IDArtTipoCodAlt int NOT NULL, Codice nvarchar(50) NOT NULL, PRIMARY KEY (IDArt, IDArtTipoCodAlt));
 GO
 CREATE VIEW viewArticolo AS
-SELECT a.*, iva.Codice AS CodAliquotaIVA, iva.Aliquota AS AliquotaIVA, rc.Codice AS CodRepartoCassa, rc.Descrizione AS DescrRepartoCassa,
+SELECT a.*, iva.Codice AS CodAliquotaIVA, iva.Aliquota AS AliquotaIVA, iva.FatturaPA_Natura AS CodNaturaAliquotaIVA, rc.Codice AS CodRepartoCassa, rc.Descrizione AS DescrRepartoCassa,
        umc.Codice AS CodUnitaMisuraConf, umc.Sigla AS SiglaUnitaMisuraConf, umc.Sigla AS SiglaUnitaMisura, umc.Sigla AS UnitaMisuraConf,
        umc.Sigla AS UnitaMisuraConfRef, CAST(1 AS decimal(18,4)) AS CoefConvUnitaMisuraConfRef, -- the pack unit is its own reference unit
        uma.Codice AS CodUnitaMisuraAcq, uma.Sigla AS SiglaUnitaMisuraAcq, cat.Codice AS CodCategoria, cl.Codice AS CodClasse,
@@ -877,14 +886,15 @@ FROM Articolo a LEFT JOIN AliquotaIVA iva ON iva.IDAliquotaIVA = a.IDAliquotaIVA
 GO
 CREATE VIEW viewArticolo_CodiciCassa AS
 SELECT t.*, a.Codice AS CodArt, a.Descrizione AS DescrArt, a.CodStato AS CodStatoArt, iva.Aliquota AS AliquotaIVA, rc.Codice AS CodRepCassa,
-       rf.Codice AS CodRaccoltaFid, ctf.Codice AS CodCategoriaTessFid, ls.Codice AS CodiceLayoutEtichettaStandard, lo.Codice AS CodiceLayoutEtichettaOfferta
+       rf.Codice AS CodRaccoltaFid, rf.DataInizio AS RaccoltaFidelity_DataInizio, rf.DataFine AS RaccoltaFidelity_DataFine,
+       rf.DataFineRitiroPremi AS RaccoltaFidelity_DataFineRitiroPremi, ctf.Codice AS CodCategoriaTessFid, ls.Codice AS CodiceLayoutEtichettaStandard, lo.Codice AS CodiceLayoutEtichettaOfferta
 FROM Articolo_CodiciCassa t JOIN Articolo a ON a.IDArt = t.IDArt LEFT JOIN AliquotaIVA iva ON iva.IDAliquotaIVA = a.IDAliquotaIVA
      LEFT JOIN RepartoCassa rc ON rc.IDRepartoCassa = a.IDRepartoCassa LEFT JOIN RaccoltaFid rf ON rf.IDRaccoltaFid = t.IDRaccoltaFid
      LEFT JOIN CategoriaTessFid ctf ON ctf.IDCategoriaTessFid = t.IDCategoriaTessFid
      LEFT JOIN Etichetta_Layout ls ON ls.IDLayoutEtichetta = t.IDLayoutEtichettaStandard LEFT JOIN Etichetta_Layout lo ON lo.IDLayoutEtichetta = t.IDLayoutEtichettaOfferta;
 GO
 CREATE VIEW viewArticolo_CodiciBilancia AS
-SELECT t.*, a.Codice AS CodArt, a.CodStato AS CodStatoArt, cc.Codice AS ArtCodiceCassa, bb.Codice AS NumBancoBilancia
+SELECT t.*, a.Codice AS CodArt, a.CodStato AS CodStatoArt, cc.Codice AS ArtCodiceCassa, bb.Codice AS NumBancoBilancia, bb.Descrizione AS DescrBancoBilancia
 FROM Articolo_CodiciBilancia t JOIN Articolo a ON a.IDArt = t.IDArt LEFT JOIN Articolo_CodiciCassa cc ON cc.IDArtCodCassa = t.IDArtCodCassa
      LEFT JOIN BancoBilancia bb ON bb.IDBancoBilancia = t.IDBancoBilancia;
 GO

@@ -25,7 +25,7 @@ Namespace Doc
         Public Sub AssignRow2Forn(ByRef Riga As DocAcqRighe.DocAcqRiga)
             Dim Cmd As New SqlCommand("SELECT TOP 1 F.IDFornitore, F.CodArtForn, F.PezziCartone, P.IDDepositoForn FROM Fornitore_Articoli F " &
                                       "JOIN Fornitore_PuntoVendita_Articoli P ON P.IDArtForn = F.IDArtForn " &
-                                      "WHERE F.IDArt = @p0 AND P.IDPV = @p1 AND P.Ordinabile = 1 ORDER BY F.IDArtForn DESC", _DBConn)
+                                      "WHERE F.IDArt = @p0 AND P.IDPV = @p1 AND P.FLOrdinabile = 1 ORDER BY F.IDArtForn DESC", _DBConn)
             Cmd.Parameters.AddWithValue("@p0", Riga.IDArt)
             Cmd.Parameters.AddWithValue("@p1", _IDPV)
             Dim Dt = MSSqlServer.FillTable(Cmd, Nothing)
