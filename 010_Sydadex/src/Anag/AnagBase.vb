@@ -57,6 +57,22 @@ Namespace Anag
             _DBConn = Nothing
         End Sub
 
+        ''' <summary>Valori della colonna IDField delle righe che soddisfano la condizione, convertiti con ToID.</summary>
+        Protected Function IDList(Of TID)(IDField As String, ToID As Func(Of Object, TID), WhereCondition As String, FieldOrderBy As String, Top As Integer) As Collection(Of TID)
+            Dim IDs As New Collection(Of TID)
+            For Each Row As DataRow In ItemList({IDField}, WhereCondition, FieldOrderBy, Top).Rows
+                IDs.Add(ToID(Row(0)))
+            Next
+            Return IDs
+        End Function
+
+        ''' <summary>Valore di una colonna convertito nel tipo del campo (enum dal numero; Object com'è).</summary>
+        Protected Shared Function ToFieldType(V As Object, FT As Type) As Object
+            If FT.IsEnum Then Return [Enum].ToObject(FT, V)
+            If FT Is GetType(Object) Then Return V
+            Return Convert.ChangeType(V, FT)
+        End Function
+
     End Class
 
     ''' <summary>Tabella con ID Int64 (identity).</summary>
@@ -71,11 +87,7 @@ Namespace Anag
         End Sub
 
         Public Function GetItemIDs(Optional WhereCondition As String = Nothing, Optional FieldOrderBy As String = Nothing, Optional Top As Integer = 0) As Collection(Of Long)
-            Dim IDs As New Collection(Of Long)
-            For Each Row As DataRow In ItemList({_IDField}, WhereCondition, FieldOrderBy, Top).Rows
-                IDs.Add(CLng(Row(0)))
-            Next
-            Return IDs
+            Return IDList(Of Long)(_IDField, Function(V) CLng(V), WhereCondition, FieldOrderBy, Top)
         End Function
 
     End Class
@@ -126,11 +138,7 @@ Namespace Anag
         End Function
 
         Public Function GetItemIDs(Optional WhereCondition As String = Nothing, Optional FieldOrderBy As String = Nothing, Optional Top As Integer = 0) As Collection(Of Integer)
-            Dim IDs As New Collection(Of Integer)
-            For Each Row As DataRow In ItemList({_IDField}, WhereCondition, FieldOrderBy, Top).Rows
-                IDs.Add(CInt(Row(0)))
-            Next
-            Return IDs
+            Return IDList(Of Integer)(_IDField, Function(V) CInt(V), WhereCondition, FieldOrderBy, Top)
         End Function
 
     End Class

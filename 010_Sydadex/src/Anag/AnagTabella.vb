@@ -73,12 +73,6 @@ Namespace Anag
             Return DirectCast(Boxed, T)
         End Function
 
-        Private Shared Function ToFieldType(V As Object, FT As Type) As Object
-            If FT.IsEnum Then Return [Enum].ToObject(FT, V)
-            If FT Is GetType(Object) Then Return V
-            Return Convert.ChangeType(V, FT)
-        End Function
-
         ''' <summary>Inserisce la struttura (tutti i campi tranne ID e Skip) e ne restituisce il nuovo ID.</summary>
         Protected Function Insert(Item As Object, ParamArray Skip As String()) As Long
             Dim Fs = ItemFields(Item, Skip)

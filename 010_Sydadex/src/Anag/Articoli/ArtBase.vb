@@ -45,11 +45,7 @@ Namespace Anag.Articoli
         End Function
 
         Public Function GetItemIDs(Optional WhereCondition As String = Nothing, Optional FieldOrderBy As String = Nothing, Optional Top As Integer = 0) As Collection(Of TID)
-            Dim IDs As New Collection(Of TID)
-            For Each Row As DataRow In ItemList({_IDField}, WhereCondition, FieldOrderBy, Top).Rows
-                IDs.Add(ToID(Row(0)))
-            Next
-            Return IDs
+            Return IDList(Of TID)(_IDField, AddressOf ToID, WhereCondition, FieldOrderBy, Top)
         End Function
 
         ''' <summary>Tabella vuota con le colonne della vista.</summary>
@@ -62,7 +58,7 @@ Namespace Anag.Articoli
             Dim Item As ValueType = NewItem()
             For Each F In _Fields
                 Dim Col = ColumnOf(F)
-                If Row.Table.Columns.Contains(Col) AndAlso Not IsDBNull(Row(Col)) Then F.SetValue(Item, FieldValue(Row(Col), F.FieldType))
+                If Row.Table.Columns.Contains(Col) AndAlso Not IsDBNull(Row(Col)) Then F.SetValue(Item, ToFieldType(Row(Col), F.FieldType))
             Next
             Return CType(Item, T)
         End Function
@@ -71,7 +67,7 @@ Namespace Anag.Articoli
             Dim Fs = WriteFields(), Boxed As ValueType = Item
             Dim ID = Scalar($"INSERT INTO {_TableName} ({String.Join(", ", Fs.Select(AddressOf ColumnOf))}) VALUES ({String.Join(", ", Fs.Select(Function(F, i) "@P" & i))}); SELECT SCOPE_IDENTITY()", Fs.Select(Function(F) F.GetValue(Boxed)).ToArray())
             Dim IDF = _Fields.First(Function(F) F.Name = "ID")
-            IDF.SetValue(Boxed, FieldValue(ID, IDF.FieldType))
+            IDF.SetValue(Boxed, ToFieldType(ID, IDF.FieldType))
             Item = CType(Boxed, T)
         End Sub
 
@@ -128,12 +124,6 @@ Namespace Anag.Articoli
         Private Function WriteFields() As FieldInfo()
             If _TableCols Is Nothing Then _TableCols = (From C As DataColumn In Query($"SELECT TOP 0 * FROM {_TableName}").Columns Select C.ColumnName).ToList()
             Return _Fields.Where(Function(F) F.Name <> "ID" AndAlso _TableCols.Contains(ColumnOf(F), StringComparer.OrdinalIgnoreCase)).ToArray()
-        End Function
-
-        Private Shared Function FieldValue(Value As Object, FieldType As Type) As Object
-            If FieldType.IsEnum Then Return [Enum].ToObject(FieldType, Value)
-            If FieldType Is GetType(Object) Then Return Value
-            Return Convert.ChangeType(Value, FieldType)
         End Function
 
         Private Shared Function DBValue(Value As Object) As Object

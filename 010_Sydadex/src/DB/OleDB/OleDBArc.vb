@@ -7,14 +7,7 @@ Namespace DB.OleDB
 
         ''' <summary>Apre una connessione dalla stringa di connessione completa.</summary>
         Public Shared Function OpenDBConn(ByVal ConnectionString As String) As OleDbConnection
-            Dim Conn As New OleDbConnection(ConnectionString)
-            Try
-                Conn.Open()
-            Catch
-                Conn.Dispose()
-                Throw
-            End Try
-            Return Conn
+            Return SqlServer.MSSqlServer.Opened(New OleDbConnection(ConnectionString))
         End Function
 
         ''' <summary>Apre il file con il provider dato; Extra sono altre proprietà "Nome=Valore;" (es. la password).</summary>

@@ -7,14 +7,7 @@ Namespace DB.SQLite
 
         ''' <summary>Apre il database; il file viene creato se non esiste.</summary>
         Public Function OpenDBConn(ByVal DBFullFileName As String) As SqliteConnection
-            Dim Conn As New SqliteConnection(New SqliteConnectionStringBuilder With {.DataSource = DBFullFileName}.ToString())
-            Try
-                Conn.Open()
-            Catch
-                Conn.Dispose()
-                Throw
-            End Try
-            Return Conn
+            Return SqlServer.MSSqlServer.Opened(New SqliteConnection(New SqliteConnectionStringBuilder With {.DataSource = DBFullFileName}.ToString()))
         End Function
 
         ''' <summary>Primo valore della prima riga; Nothing se non ci sono righe.</summary>

@@ -93,7 +93,11 @@ Namespace DB.SqlServer
         ''' <summary>Apre una connessione; CmdTimeout vale per i comandi di questa istanza senza timeout proprio.</summary>
         Public Function OpenDBConn(Params As DBParams, Optional ConnTimeout As Integer = 15, Optional CmdTimeout As Integer = 30) As SqlConnection
             _CmdTimeout = CmdTimeout
-            Dim Conn As New SqlConnection(ConnectionString(Params, ConnTimeout))
+            Return Opened(New SqlConnection(ConnectionString(Params, ConnTimeout)))
+        End Function
+
+        ''' <summary>La connessione aperta; se l'apertura fallisce la chiude e rilancia l'errore.</summary>
+        Friend Shared Function Opened(Of T As Common.DbConnection)(Conn As T) As T
             Try
                 Conn.Open()
             Catch
