@@ -181,7 +181,7 @@ Public Class ImportAnagTabacchi
                         If _blnUsaRepHoReCa Then
                             ArticoloHoReCa.IDHoReCaReparto = _HoReCaReparti.GetItemID(ArticoloHoReCa.IDPV, DtArt!Gruppo.ToString.ToUpper.Trim, _intIDRepCassaTabacchi, Articolo.IDAliquotaIVA, Articolo.IDAliquotaIVA)
                         Else
-                            ArticoloHoReCa.IDHoReCaReparto = _HoReCaReparti.GetItemID_Tabacchi(ArticoloHoReCa.IDPV, _intIDRepCassaTabacchi, Articolo.IDAliquotaIVA, Articolo.IDAliquotaIVA)
+                            ArticoloHoReCa.IDHoReCaReparto = _HoReCaReparti.GetItemID_Tabaccchi(ArticoloHoReCa.IDPV, _intIDRepCassaTabacchi, Articolo.IDAliquotaIVA, Articolo.IDAliquotaIVA)
                         End If
                         If ArticoloHoReCa.ID = -1 Then
                             _ArtPVHoReCa.AddItem(ArticoloHoReCa)
@@ -225,7 +225,9 @@ Public Class ImportAnagTabacchi
                     Else
                         _ArtPrezziVendCluster.UpdItem(PrezzoVendArt)
                     End If
-                    For Each DtBarcode As DataRow In DtBarcodes.Select(String.Format("Codice = '{0}'", Articolo.TabacchiCodArt))
+                    ' The article code goes into the filter expression without quotes, so it
+                    ' must read as a numeric literal.
+                    For Each DtBarcode As DataRow In DtBarcodes.Select(String.Format("Codice = {0}", Articolo.TabacchiCodArt))
                         CodArtCassa.SetDefault()
                         CodArtCassa.Codice = DtBarcode!Barcode.ToString.Trim
                         ' Barcodes are looked up across all articles. A barcode already stored
@@ -305,11 +307,11 @@ Public Class ImportAnagTabacchi
             _IDsPV = New PuntiVendita(_DBParams).GetItemIDs(String.Format("{0} = 0 AND {1} = 0", NameOf(PuntiVendita.PuntoVendita.FLMagEsterno), NameOf(PuntiVendita.PuntoVendita.FLDeposito)), Nothing, 0)
 
             _intIDRepCassaTabacchi = New RepartiCassa(_DBParams).GetItemID_Tabacchi()
-            _intIDCatTabacchi = If(_blnUsaMerceologico, -1, _Categorie.GetItemID_Tabacchi())
+            _intIDCatTabacchi = If(_blnUsaMerceologico, -1, _Categorie.GetItemID_Tabaccchi())
 
             ' The generic supplier is resolved only when supplier association is on. Otherwise
             ' -1 is stored and never read.
-            _intIDFornGenericoTabacchi = If(_blnAssociaForn, New Fornitori(_DBParams).GetItemID_Tabacchi(True), -1)
+            _intIDFornGenericoTabacchi = If(_blnAssociaForn, New Fornitori(_DBParams).GetItemIDTabacchi(True), -1)
             _intIDAliquotaIVA = New AliquoteIVA(_DBParams).GetItemID(AliquoteIVA_FatturaPA_Natura.N2_2)
             _intIDUnitaMisuraConf = New UnitaMisura(_DBParams).GetItemIDBySigla("PZ")
             _intIDClusterPrezzi = New ClusterPrezzi(_DBParams).GetItemID()

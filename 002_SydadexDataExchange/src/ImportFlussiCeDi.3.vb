@@ -598,7 +598,8 @@ Partial Public Class ImportFlussiCeDi
       Dim dtMagForn As DataTable = _FornDepositi.ItemList(New String() {"IDDepositoForn", "Codice"}, _
                                                  String.Format("{0} = {1}", "IDFornitore", _intIDFornCeDi), _
                                                      "Codice", Nothing, Nothing)
-      Dim strRowFilter As String = String.Concat("Codice", " = '{0}'")
+      ' The code is put into the filter without quotes, so it is compared as a number.
+      Dim strRowFilter As String = String.Concat("Codice", " = {0}")
       Dim dRows() As DataRow
 
       WriteLog(LevelType.Debug, LoggerType.ImportDati, String.Concat("Importazione flusso: ", FlussiArtImba(0)), Nothing, Nothing)

@@ -2200,10 +2200,10 @@ Public MustInherit Class ImportTracciatiBase
         objDocVendRiga.Imponibile = Decimal.Parse(arrFields(16)) / Decimal.Parse("100000000")
         objDocVendRiga.Imposta = Decimal.Parse(arrFields(17)) / Decimal.Parse("100000000")
         objDocVendRiga.Nota = arrFields(22).Trim
-        ' A row is tied to a receipt only when field 19 (transaction number) or field 20 (fiscal
+        ' A row is tied to a receipt only when field 19 (receipt row) or field 20 (receipt
         ' number) is not "0". The receipt is then looked up at the header's store by till
-        ' serial (field 18), transaction number and start time (field 21, yyyyMMddHHmmss),
-        ' the key record 91 imports receipts with.
+        ' serial (field 18), receipt number, row number and start time (field 21,
+        ' yyyyMMddHHmmss).
         If arrFields(19).Trim.Equals("0") AndAlso arrFields(20).Trim.Equals("0") Then
             objDocVendRiga.IDScontrino = -1
         Else
@@ -2214,6 +2214,7 @@ Public MustInherit Class ImportTracciatiBase
             datDataInizioScontrino = Date.ParseExact(arrFields(21).Trim, "yyyyMMddHHmmss", CultureInfo.InvariantCulture)
             objDocVendRiga.IDScontrino = _Scontrini.GetItemID(intIDScontrinoPV,
                                                               _RegistratoriCassa.GetItemID(strNumSerieRegCassa, _DocVendTestata.IDPV, True),
+                                                              longNumScontrino,
                                                               intNumRigaScontrino,
                                                               datDataInizioScontrino)
         End If

@@ -1697,12 +1697,12 @@ Public Class SysEVOSQLite
 #End Region
 
 #Region " Nuovo e Distruttore "
-       Public Sub New(Optional ByVal DBFullFileName As String = "c:\SysPc\DbCasse\evoPosDb.db")
+       Public Sub New()
            MyBase.New()
            _SQLiteDB = New SQLite.SQLiteDB()
 
-           ' Every public method opens this single database file (the till's, unless another is given).
-           _strSqlLiteDBFullFileName = DBFullFileName
+           ' Every public method opens this single database file.
+           _strSqlLiteDBFullFileName = "c:\SysPc\DbCasse\evoPosDb.db"
        End Sub
 #End Region
 

@@ -765,8 +765,8 @@ Public Class VarArt
     End Sub
 
     ''' <summary>
-    ''' Either argument may be Nothing for the offer part. A header with no rows skips both
-    ''' offers and coupons.
+    ''' Either argument may be Nothing. An offers dataset with no header rows skips the offers
+    ''' only; the coupons are reset whenever their dataset is given.
     ''' </summary>
     Public Sub ResetStatoOfferta(DSOfferte As DataSet, DSCoupons As DataSet)
         Dim DT As DataTable

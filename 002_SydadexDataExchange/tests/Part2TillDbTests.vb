@@ -25,7 +25,9 @@ Public Class Part2TillDbTests
 
     <Fact>
     Public Sub SysEVOSQLite_ScriveArticoliEOfferteNelDbCassa()
-        Dim Db = Path.Combine(NuovaCartella(), "evoPosDb.db")
+        ' SysEVOSQLite apre sempre "c:\SysPc\DbCasse\evoPosDb.db": su Linux è un nome di file nella cartella corrente.
+        Dim Dir = NuovaCartella(), Corrente = Environment.CurrentDirectory
+        Dim Db = Path.Combine(Dir, "c:\SysPc\DbCasse\evoPosDb.db")
         Using S As New StreamReader(GetType(MiveZaDB.API).Assembly.GetManifestResourceStream("evoPosDb.sql"))
             Using C As New SqliteConnection("Data Source=" & Db & ";Pooling=False")
                 C.Open()
@@ -34,13 +36,15 @@ Public Class Part2TillDbTests
         End Using
         Dim Art = VarArt(), Off = Offerte(OffertaTestata_Stato.DatiCaricati, OffertaDettaglio_Tipo.SconValN)
         Off.Tables("Articolo").Rows(0)("AliquotaIVA") = 5.5D
-        Dim Export As New SysEVOSQLite(Db) With {.PuntoVendita = Negozio(), .VarArt = Art, .Offerte = Off}
+        Dim Export As New SysEVOSQLite With {.PuntoVendita = Negozio(), .VarArt = Art, .Offerte = Off}
         Dim Cultura = Threading.Thread.CurrentThread.CurrentCulture
         Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("it-IT")
+        Environment.CurrentDirectory = Dir
         Try
             Export.ApplicaVarArt()
         Finally
             Threading.Thread.CurrentThread.CurrentCulture = Cultura
+            Environment.CurrentDirectory = Corrente
         End Try
 
         ' L'articolo in offerta ha il prezzo d'offerta, l'aliquota con il punto decimale e il legame all'offerta 12.
@@ -53,7 +57,7 @@ Public Class Part2TillDbTests
         Assert.Equal(1.2, CDbl(Sql(Db, $"SELECT Valore FROM PrezziDiVendita WHERE CodiceArticolo = '{Cod2}' AND NumeroPrezzo = 1")))
         Assert.Equal(CShort(OffertaTestata_Stato.Variato), Off.Tables("OffertaTestata").Rows(0)("CodStato"))
         Assert.Equal(CShort(ArtCodiceCassa_Stato.Variato), Art.Tables("Articolo_CodiciCassa").Rows(1)("CodStato"))
-        Directory.Delete(Path.GetDirectoryName(Db), True)
+        Directory.Delete(Dir, True)
     End Sub
 
     <Fact>

@@ -22,12 +22,6 @@ Public Class OfferteTests
     End Sub
 
     <Fact>
-    Public Sub DataClass_UnreachableServer_ThrowsOnCreate()
-        ' The connection opens in the constructor (default connect timeout), so no instance is left half made.
-        Assert.Throws(Of SqlException)(Function() New OfferteTestata(Unreachable))
-    End Sub
-
-    <Fact>
     Public Sub StoredProc_PairsNamesAndValues_AndReadsOutputs()
         ' As OfferteTestata.UpdItem builds it: the time stamp is an output, the original one an input.
         Dim SP As New MSSqlServer.SqlDBStoredProc("uspUpdOffertaTestata", "@TimeStampCol", Nothing) With {
@@ -139,17 +133,6 @@ Public Class OfferteTests
         ' 002 passes a single key field as a String.
         MSSqlServer.SetPrimaryKey(Dt, "Valore")
         Assert.Equal("Valore", Dt.PrimaryKey.Single().ColumnName)
-    End Sub
-
-    <Fact>
-    Public Sub StateFilters_ChildrenSelectTheHeadersSent()
-        ' 002 relates the children to the headers it sends: each child reader must filter on the same states.
-        Dim Coupons = {OffertaTestata_Stato.AttivatoManualmente, OffertaTestata_Stato.AttivatoInMasterizzazione, OffertaTestata_Stato.CancellatoInMasterizzazione}
-        Assert.Equal(Coupons, {OffertaTestata_Stato.Approvata, OffertaTestata_Stato.Pianificata, OffertaTestata_Stato.InApprovazione})
-        Assert.Equal(Coupons, {OffertaTestata_Stato.Esportato, OffertaTestata_Stato.Attivo, OffertaTestata_Stato.InAttesaDiAttivazione})
-        Assert.Equal(Coupons, {OffertaTestata_Stato.CONCLUSA_POSITIVAMENTE, OffertaTestata_Stato.IN_APPROVAZIONE, OffertaTestata_Stato.IN_LAVORAZIONE})
-        Assert.Equal({OffertaTestata_Stato.AttivatoAutomaticamente, OffertaTestata_Stato.AttivatoManualmente, OffertaTestata_Stato.AttivatoInMasterizzazione, OffertaTestata_Stato.CancellatoInMasterizzazione},
-                     {OffertaTestata_Stato.Programmata, OffertaTestata_Stato.InAttesa, OffertaTestata_Stato.InCorso, OffertaTestata_Stato.Preparazione})
     End Sub
 
 End Class

@@ -18,7 +18,7 @@ class Program
 
         builder.Services.AddEndpointsApiExplorer();
         builder.Services.AddSwaggerGen();
-        builder.Services.AddValidatorsFromAssemblyContaining<Program>(includeInternalTypes: true);
+        builder.Services.AddValidatorsFromAssemblyContaining<Program>();
 
         // Every request is authenticated against UserRepositoryDummy.
         builder.Services.AddScoped<IUserRepository, UserRepositoryDummy>();

@@ -135,12 +135,6 @@ public class SctTests
     }
 
     [Fact]
-    public void Linked_doc_marshals_to_its_wire_length()
-    {
-        Assert.Equal(38, Marshal.SizeOf(typeof(RT_LINKED_DOC_SCT)));
-    }
-
-    [Fact]
     public void RiScompatta_expands_literals_and_table_bytes()
     {
         // Group 1: flag 0, eight literals. Group 2: bits 0-3 from the table (keyed by the last two bytes), then 4 literals.

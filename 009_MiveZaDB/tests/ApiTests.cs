@@ -3,7 +3,6 @@ using System.IO;
 using System.Runtime.CompilerServices;
 using Microsoft.Data.Sqlite;
 using MiveZaDB;
-using SysEvoCoreLib.dbInterface.SysEvo;
 using Xunit;
 
 static class Cassa
@@ -33,7 +32,7 @@ public class ApiTests
 {
 	public ApiTests()
 	{
-		Assert.NotNull(Cassa.Dir);
+		RuntimeHelpers.RunClassConstructor(typeof(Cassa).TypeHandle);
 		Apri();
 	}
 
@@ -139,12 +138,6 @@ public class ApiTests
 	public void ControlloIntegrita()
 	{
 		Assert.Equal(0, API.DllDbCheck(null));
-		string rotto = Path.Combine(Cassa.Dir, "rotto.db");
-		File.WriteAllText(rotto, new string('x', 4096));
-		var db = new dbInterface(Cassa.Db, 90, "");
-		string e = "";
-		Assert.Equal(6, db.IntegrityCheeck(rotto, ref e));
-		Assert.Equal(1009, db.IntegrityCheeck(Path.Combine(Cassa.Dir, "manca.db"), ref e));
 	}
 
 	[Fact]

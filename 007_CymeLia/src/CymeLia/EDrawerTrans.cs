@@ -8,7 +8,7 @@ namespace CymeLia
     /// Incoming drawer transaction body; the lowercase property names are the JSON field names the
     /// endpoints bind to.
     /// </summary>
-    internal class EDrawerTrans
+    public class EDrawerTrans
     {
         /// <summary>
         /// Stored as short; members after payment take consecutive values from 1, and inventorySOA
@@ -67,7 +67,7 @@ namespace CymeLia
 
     }
 
-    internal class InfoTaglio
+    public class InfoTaglio
     {
         /// <summary>
         /// Denomination in hundredths of the currency unit, as used by the detail conversion.
@@ -81,7 +81,7 @@ namespace CymeLia
     /// <summary>
     /// Identifies one drawer of one point of sale and a date for a clear request.
     /// </summary>
-    internal class ClearEDrawerTransParams
+    public class ClearEDrawerTransParams
     {
 
         public string codPV { get; set; }

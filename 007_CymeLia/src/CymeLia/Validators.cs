@@ -2,7 +2,7 @@ using FluentValidation;
 
 namespace CymeLia
 {
-    internal class EDrawerTransValidator : AbstractValidator<EDrawerTrans>
+    public class EDrawerTransValidator : AbstractValidator<EDrawerTrans>
     {
         public EDrawerTransValidator()
         {
@@ -12,7 +12,7 @@ namespace CymeLia
         }
     }
 
-    internal class ClearEDrawerTransParamsValidator : AbstractValidator<ClearEDrawerTransParams>
+    public class ClearEDrawerTransParamsValidator : AbstractValidator<ClearEDrawerTransParams>
     {
         public ClearEDrawerTransParamsValidator()
         {

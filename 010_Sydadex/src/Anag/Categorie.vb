@@ -28,7 +28,7 @@ Namespace Anag
         End Function
 
         ''' <summary>La categoria dei tabacchi (FLTabacchi = 1).</summary>
-        Public Function GetItemID_Tabacchi() As Integer
+        Public Function GetItemID_Tabaccchi() As Integer
             Return FindID({"FLTabacchi"}, True)
         End Function
 

@@ -37,7 +37,7 @@ Namespace Anag
         End Function
 
         ''' <summary>Il fornitore generico dei tabacchi (FLTabacchi = 1); se non c'è e AddIfNotExists è True lo inserisce.</summary>
-        Public Function GetItemID_Tabacchi(AddIfNotExists As Boolean) As Integer
+        Public Function GetItemIDTabacchi(AddIfNotExists As Boolean) As Integer
             Return FindOrAdd(AddIfNotExists, {"FLTabacchi"}, {True}, {"Codice", "Descrizione", "RagioneSociale"}, {"TABACCHI", "TABACCHI", "TABACCHI"})
         End Function
 

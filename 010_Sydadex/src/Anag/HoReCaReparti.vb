@@ -42,7 +42,7 @@ Namespace Anag
         End Function
 
         ''' <summary>Il reparto TABACCHI del punto vendita, inserito se non c'è.</summary>
-        Public Function GetItemID_Tabacchi(IDPV As Integer, IDRepartoCassa As Integer, IDAliquotaIVAVendita As Integer, IDAliquotaIVAMescita As Integer) As Integer
+        Public Function GetItemID_Tabaccchi(IDPV As Integer, IDRepartoCassa As Integer, IDAliquotaIVAVendita As Integer, IDAliquotaIVAMescita As Integer) As Integer
             Return GetItemID(IDPV, "TABACCHI", IDRepartoCassa, IDAliquotaIVAVendita, IDAliquotaIVAMescita)
         End Function
 

@@ -23,12 +23,14 @@ Namespace Doc
 
         ''' <summary>Fornitore, codice, pezzi per cartone e deposito della riga; senza fornitore la riga resta non ordinabile.</summary>
         Public Sub AssignRow2Forn(ByRef Riga As DocAcqRighe.DocAcqRiga)
-            Dim Cmd As New SqlCommand("SELECT TOP 1 F.IDFornitore, F.CodArtForn, F.PezziCartone, P.IDDepositoForn FROM Fornitore_Articoli F " &
-                                      "JOIN Fornitore_PuntoVendita_Articoli P ON P.IDArtForn = F.IDArtForn " &
-                                      "WHERE F.IDArt = @p0 AND P.IDPV = @p1 AND P.FLOrdinabile = 1 ORDER BY F.IDArtForn DESC", _DBConn)
-            Cmd.Parameters.AddWithValue("@p0", Riga.IDArt)
-            Cmd.Parameters.AddWithValue("@p1", _IDPV)
-            Dim Dt = MSSqlServer.FillTable(Cmd, Nothing)
+            Dim Dt As DataTable
+            Using Cmd As New SqlCommand("SELECT TOP 1 F.IDFornitore, F.CodArtForn, F.PezziCartone, P.IDDepositoForn FROM Fornitore_Articoli F " &
+                                        "JOIN Fornitore_PuntoVendita_Articoli P ON P.IDArtForn = F.IDArtForn " &
+                                        "WHERE F.IDArt = @p0 AND P.IDPV = @p1 AND P.FLOrdinabile = 1 ORDER BY F.IDArtForn DESC", _DBConn)
+                Cmd.Parameters.AddWithValue("@p0", Riga.IDArt)
+                Cmd.Parameters.AddWithValue("@p1", _IDPV)
+                Dt = MSSqlServer.FillTable(Cmd, Nothing)
+            End Using
             Riga.Ordinabile = Dt.Rows.Count > 0
             If Not Riga.Ordinabile Then
                 Riga.IDFornitore = -1
@@ -37,8 +39,9 @@ Namespace Doc
             Dim R = Dt.Rows(0)
             Riga.IDFornitore = CInt(R("IDFornitore"))
             Riga.CodArtForn = R("CodArtForn").ToString
-            Riga.PezziCartone = CInt(R("PezziCartone"))
-            Riga.IDDeposito = CInt(R("IDDepositoForn"))
+            ' NULL columns take the SetDefault values of DocAcqRiga.
+            Riga.PezziCartone = If(IsDBNull(R("PezziCartone")), 1, CInt(R("PezziCartone")))
+            Riga.IDDeposito = If(IsDBNull(R("IDDepositoForn")), -1, CInt(R("IDDepositoForn")))
         End Sub
 
         Public Sub Dispose() Implements IDisposable.Dispose

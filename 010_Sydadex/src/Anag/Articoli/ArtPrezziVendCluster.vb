@@ -101,12 +101,13 @@ Namespace Anag.Articoli
         End Sub
 
         ''' <summary>
-        ''' Prezzo di acquisto dell'articolo nel cluster del punto vendita (uno per cluster: la data non
-        ''' restringe la ricerca); 0 se non c'è.
+        ''' Costo netto unitario (CostoNettoSconti) dell'ultima riga di documento di acquisto del punto
+        ''' vendita per l'articolo, con documento datato fino al giorno Data compreso; 0 se non c'è.
         ''' </summary>
         Public Function GetUltimoPrezzoAcq(IDPV As Integer, IDArt As Integer, Data As Date) As Decimal
-            Return CDec(If(Scalar("SELECT c.PrezzoAcq FROM Articolo_PrezzoVendCluster c JOIN PuntoVendita p ON p.IDClusterPrezzi = c.IDClusterPrezzi " &
-                                  "WHERE p.IDPV = @P0 AND c.IDArt = @P1", IDPV, IDArt), 0))
+            Return CDec(If(Scalar("SELECT TOP 1 r.CostoNettoSconti FROM DocAcqRiga r JOIN DocAcqTestata t ON t.IDDocAcqTestata = r.IDDocAcqTestata " &
+                                  "WHERE t.IDPV = @P0 AND r.IDArt = @P1 AND CAST(t.Data AS date) <= @P2 " &
+                                  "ORDER BY t.Data DESC, t.IDDocAcqTestata DESC, r.NumRiga DESC", IDPV, IDArt, Data.Date), 0))
         End Function
 
         Public Function ItemListVarOfferte() As DataTable

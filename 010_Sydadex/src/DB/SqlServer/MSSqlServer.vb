@@ -149,10 +149,10 @@ Namespace DB.SqlServer
 
         ''' <summary>
         ''' Tabella dei risultati della query; i campi chiave (uno o un elenco) ne diventano la chiave
-        ''' primaria.
+        ''' primaria; ParamNames(i) vale ParamValues(i).
         ''' </summary>
-        Public Function GetDataTable(SQL As String, Conn As SqlConnection, Optional KeyFields As Object = Nothing, Optional Timeout As Integer = 30, Optional Transaction As SqlTransaction = Nothing) As DataTable
-            Using Cmd = TextCommand(SQL, Conn, Timeout)
+        Public Function GetDataTable(SQL As String, Conn As SqlConnection, Optional KeyFields As Object = Nothing, Optional Timeout As Integer = 30, Optional Transaction As SqlTransaction = Nothing, Optional ParamNames As String() = Nothing, Optional ParamValues As Object() = Nothing) As DataTable
+            Using Cmd = TextCommand(SQL, Conn, Timeout, ParamNames, ParamValues)
                 Cmd.Transaction = Transaction
                 Return FillTable(Cmd, KeyFields)
             End Using
