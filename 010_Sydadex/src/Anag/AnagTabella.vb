@@ -56,7 +56,7 @@ Namespace Anag
 
         ''' <summary>La struttura letta dalla riga con questo ID; Item (già a SetDefault) se non c'è.</summary>
         Protected Function Read(Of T As Structure)(Item As T, ID As Long) As T
-            Dim Dt = _MSSqlServer.GetDataTable($"SELECT * FROM {_ViewName} WHERE {_IDField} = @ID", _DBConn, Timeout:=360, ParamNames:={"@ID"}, ParamValues:={ID})
+            Dim Dt = _MSSqlServer.GetDataTable(SelectSQL("*", $"{_IDField} = @ID", Nothing, 0), _DBConn, Timeout:=360, ParamNames:={"@ID"}, ParamValues:={ID})
             Return If(Dt.Rows.Count = 0, Item, DataRow2Item(Item, Dt.Rows(0)))
         End Function
 

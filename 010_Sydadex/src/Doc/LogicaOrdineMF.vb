@@ -23,14 +23,10 @@ Namespace Doc
 
         ''' <summary>Fornitore, codice, pezzi per cartone e deposito della riga; senza fornitore la riga resta non ordinabile.</summary>
         Public Sub AssignRow2Forn(ByRef Riga As DocAcqRighe.DocAcqRiga)
-            Dim Dt As DataTable
-            Using Cmd As New SqlCommand("SELECT TOP 1 F.IDFornitore, F.CodArtForn, F.PezziCartone, P.IDDepositoForn FROM Fornitore_Articoli F " &
-                                        "JOIN Fornitore_PuntoVendita_Articoli P ON P.IDArtForn = F.IDArtForn " &
-                                        "WHERE F.IDArt = @p0 AND P.IDPV = @p1 AND P.FLOrdinabile = 1 ORDER BY F.IDArtForn DESC", _DBConn)
-                Cmd.Parameters.AddWithValue("@p0", Riga.IDArt)
-                Cmd.Parameters.AddWithValue("@p1", _IDPV)
-                Dt = MSSqlServer.FillTable(Cmd, Nothing)
-            End Using
+            Dim Dt = New MSSqlServer().GetDataTable("SELECT TOP 1 F.IDFornitore, F.CodArtForn, F.PezziCartone, P.IDDepositoForn FROM Fornitore_Articoli F " &
+                                                    "JOIN Fornitore_PuntoVendita_Articoli P ON P.IDArtForn = F.IDArtForn " &
+                                                    "WHERE F.IDArt = @p0 AND P.IDPV = @p1 AND P.FLOrdinabile = 1 ORDER BY F.IDArtForn DESC", _DBConn,
+                                                    ParamNames:={"@p0", "@p1"}, ParamValues:={Riga.IDArt, _IDPV})
             Riga.Ordinabile = Dt.Rows.Count > 0
             If Not Riga.Ordinabile Then
                 Riga.IDFornitore = -1
@@ -39,7 +35,7 @@ Namespace Doc
             Dim R = Dt.Rows(0)
             Riga.IDFornitore = CInt(R("IDFornitore"))
             Riga.CodArtForn = R("CodArtForn").ToString
-            ' NULL columns take the SetDefault values of DocAcqRiga.
+            ' Una colonna NULL dà il valore di SetDefault di DocAcqRiga.
             Riga.PezziCartone = If(IsDBNull(R("PezziCartone")), 1, CInt(R("PezziCartone")))
             Riga.IDDeposito = If(IsDBNull(R("IDDepositoForn")), -1, CInt(R("IDDepositoForn")))
         End Sub

@@ -13,7 +13,7 @@ Namespace Anag.Articoli
         ''' <summary>Codici del tipo dato, per IDArt.</summary>
         Public Function ItemHashList(IDArtTipoCodAlt As Integer) As Hashtable
             Dim List As New Hashtable
-            For Each Row As DataRow In _MSSqlServer.GetDataTable($"SELECT IDArt, Codice FROM {_ViewName} WHERE IDArtTipoCodAlt = @Tipo", _DBConn, Timeout:=360, ParamNames:={"@Tipo"}, ParamValues:={IDArtTipoCodAlt}).Rows
+            For Each Row As DataRow In _MSSqlServer.GetDataTable(SelectSQL("IDArt, Codice", "IDArtTipoCodAlt = @Tipo", Nothing, 0), _DBConn, Timeout:=360, ParamNames:={"@Tipo"}, ParamValues:={IDArtTipoCodAlt}).Rows
                 List(CInt(Row("IDArt"))) = Row("Codice").ToString.Trim
             Next
             Return List
