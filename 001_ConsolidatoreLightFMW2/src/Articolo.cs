@@ -139,9 +139,9 @@ namespace ConsolidatoreLightFMW2
             int coeffArrot = ConsolidatoreLightFMW2.CommonDefine.PRECISIONE_ARROTONDAMENTI;
             // Example: qty 1.5 gives 1.50 - 1 = 0.5, which exceeds EPSILON, so 2 decimals are
             // used. Then amount 2.40 * 1.5 = 3.60. With qty 3 the difference is 0 and the
-            // precision stays at 9. A negative fractional qty such as -1.5 gives -0.5, which is
-            // not above EPSILON, so it also keeps 9.
-            if (Math.Round(dati.vdQty, 2, MidpointRounding.AwayFromZero) - integerQta > CommonDefine.EPSILON)
+            // precision stays at 9. A negative fractional qty such as -1.5 gives -0.5, whose
+            // magnitude exceeds EPSILON, so it also uses 2.
+            if (Math.Abs(Math.Round(dati.vdQty, 2, MidpointRounding.AwayFromZero) - integerQta) > CommonDefine.EPSILON)
                 coeffArrot = 2;
             // AwayFromZero makes a midpoint round up in magnitude, e.g. 1.005 goes toward 1.01
             // rather than to the even digit. The double representation of the product can still
@@ -852,7 +852,7 @@ namespace ConsolidatoreLightFMW2
 
         /// <summary>
         /// Returns the basket quantity at the same position as the offer code in
-        /// LegameOfferteInQuantita. It returns 0 when the code is absent.
+        /// LegameOfferteInQuantita, or else in LegameOfferteInAmmontare. It returns 0 when the code is absent.
         /// </summary>
         public double QtaNelPaniere(int CodiceOfferta)
         {
@@ -867,7 +867,7 @@ namespace ConsolidatoreLightFMW2
                 }
                 else
                 {
-                    index = this.LegameOfferteInQuantita.IndexOf(CodiceOfferta);
+                    index = this.LegameOfferteInAmmontare.IndexOf(CodiceOfferta);
                     if (index >= 0)
                     {
                         wRis = this.PezziPaniere[index];
