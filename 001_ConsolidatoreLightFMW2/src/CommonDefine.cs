@@ -84,7 +84,7 @@ namespace ConsolidatoreLightFMW2
             decimal Ris;
             Ris = 0;
             decimal pow = (decimal)Math.Pow(10, digit);
-            if (int.Parse((d * pow).ToString().Substring(digit, 1)) <= 5)
+            if ((int)Math.Truncate(Math.Abs(d * pow - Math.Truncate(d * pow)) * 10) <= 5)
             {
               
 
