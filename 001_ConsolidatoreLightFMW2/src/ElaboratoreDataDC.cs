@@ -836,7 +836,7 @@ namespace ConsolidatoreLightFMW2
                                 // N receipts and training receipts flip the sign of every drawer
                                 // amount and quantity through this factor.
                                 if (vcBuf2[0] == Convert.ToByte('N') || item.vHeader_sct.vcTranstag == Convert.ToByte(Tipi_sct.Training_sct)) { MoltiplicatoreResi = -1; }
-                                if (item.vHeader_sct.vcTranstag == Convert.ToByte(Tipi_sct.Training_sct)) { ScontrinoTraining = true; }
+                                ScontrinoTraining = (item.vHeader_sct.vcTranstag == Convert.ToByte(Tipi_sct.Training_sct));
                                 TipoGenerico = (Tipi_sct)item.vHeader_sct.vcTranstag;
 
                                 ProgressivoItem = 0;
@@ -1087,7 +1087,7 @@ namespace ConsolidatoreLightFMW2
                                                                 if (itemCollegato.vModifier_sct.vulItemPointer == 0)
                                                                 { UscitoDalLoop = true; }
                                                                 else
-                                                                { Posizione = itemCollegato.vModifier_sct.vulItemPointer; }
+                                                                { Posizione = Convert.ToUInt32(itemCollegato.vModifier_sct.vulItemPointer + PosInizioScontrino); }
                                                                 break;
                                                             }
                                                             catch (Exception exp)
@@ -1595,19 +1595,19 @@ namespace ConsolidatoreLightFMW2
                                                 elencoDescrizioniSplittate.Add("EPS");
 
                                                 // Segments are joined with "!" and cut into 199-char
-                                                // buffers once the running length exceeds 200.
+                                                // buffers once the running length exceeds 199.
                                                 // Example: segments of 150 and 60 characters flush
                                                 // the first one alone before the second is appended.
                                                 StringBuilder stringaAppoggio = new StringBuilder(String.Empty, 199);
                                                 int accumulatore = 0;
                                                 foreach (string item1 in elencoDescrizioniSplittate)
                                                 {
-                                                    accumulatore += item1.Length;
-                                                    if (accumulatore > 200)
+                                                    accumulatore += item1.Length + 1;
+                                                    if (accumulatore > 199)
                                                     {
                                                         item.vEvoPromo_sct.BufferDati = stringaAppoggio.ToString().PadRight(199, ' ').ToCharArray();
                                                         stringaAppoggio.Remove(0, stringaAppoggio.Length);
-                                                        accumulatore = 0;
+                                                        accumulatore = item1.Length + 1;
                                                         if (RisultatoOperazione == RisultatiConsolidatore.STORE_OK)
                                                         {
                                                             switch (TipoGenerico)
