@@ -93,10 +93,10 @@ namespace ConsolidatoreLightFMW2
                                 }
                                 for (int j = 0; j < QtaInUnionePan.Count; j++)
                                 {
-                                    // Integer division spreads the threshold evenly over the
-                                    // distinct codes. For example, 5 over 2 codes gives 2 each,
-                                    // times the number of triggers, and any remainder is lost.
-                                    QtaInUnionePan[j].QtaNecessaria = ((int)offerta.vdSogliaPluNum / QtaInUnionePan.Count) * offerta.vsNumeroScatti;
+                                    // Integer division spreads the piece count evenly over the
+                                    // distinct codes, with at least one piece per code. For
+                                    // example, 5 over 2 codes gives 2 each, and any remainder is lost.
+                                    QtaInUnionePan[j].QtaNecessaria = Math.Max(1, somma / QtaInUnionePan.Count);
                                 }
                                 ValoreAcquista = 0;
                                 for (int i1 = 0; i1 < QtaInUnionePan.Count; i1++)
@@ -132,7 +132,7 @@ namespace ConsolidatoreLightFMW2
                                         {
                                             Aggiungi = true;
                                         }
-                                        else if (_ElencoArticoli[j].LegameOfferteInQuantita.IndexOf(offerta.vsCodice) >= 0)
+                                        else if (_ElencoArticoli[j].LegameOfferteInAmmontare.IndexOf(offerta.vsCodice) >= 0)
                                         {
                                             Aggiungi = true;
                                         }
@@ -667,17 +667,17 @@ namespace ConsolidatoreLightFMW2
                         }
                         TOTXvaloreTransazioneMaggiore -= ValoreSconto;
                         ElencoScontabili[i].PrezzoNettoDiVendita = (double)TOTXvaloreTransazioneMaggiore;
-                        ElencoScontabili[i].ValoreTotaleScontiAutomatici = (double)((decimal)ElencoScontabili[i].ValoreTotaleScontiAutomatici + ValoreSpalmare);
+                        ElencoScontabili[i].ValoreTotaleScontiAutomatici = (double)((decimal)ElencoScontabili[i].ValoreTotaleScontiAutomatici + ValoreSconto);
                         if (promo.PromoFidelity)
                         {
-                            ElencoScontabili[i].ValoreTotaleScontiFidelity = (double)((decimal)ElencoScontabili[i].ValoreTotaleScontiFidelity + ValoreSpalmare);
+                            ElencoScontabili[i].ValoreTotaleScontiFidelity = (double)((decimal)ElencoScontabili[i].ValoreTotaleScontiFidelity + ValoreSconto);
                         }
                         if (promo.Tipo == 13 || promo.Tipo == 14 || promo.Tipo == 15 || promo.Tipo == 16)
                         {
-                            ElencoScontabili[i].ValoreTotaleScontiAlSubtotale = (double)(System.Math.Round((decimal)System.Math.Round(ElencoScontabili[i].ValoreTotaleScontiAlSubtotale, 2) + ValoreSpalmare, 2));
+                            ElencoScontabili[i].ValoreTotaleScontiAlSubtotale = (double)(System.Math.Round((decimal)System.Math.Round(ElencoScontabili[i].ValoreTotaleScontiAlSubtotale, 2) + ValoreSconto, 2));
                             if (promo.PromoFidelity)
                             {
-                                ElencoScontabili[i].ValoreTotaleScontiFidelityOldStile = (double)((decimal)ElencoScontabili[i].ValoreTotaleScontiFidelityOldStile + ValoreSpalmare);
+                                ElencoScontabili[i].ValoreTotaleScontiFidelityOldStile = (double)((decimal)ElencoScontabili[i].ValoreTotaleScontiFidelityOldStile + ValoreSconto);
                             }
                         }
                         else
@@ -688,12 +688,12 @@ namespace ConsolidatoreLightFMW2
                                 if (promo.PromoFidelity)
                                 {
                                     ElencoScontabili[i].NumeroScontiFidelityOldStile += 1;
-                                    ElencoScontabili[i].ValoreTotaleScontiFidelityOldStile = (double)((decimal)ElencoScontabili[i].ValoreTotaleScontiFidelityOldStile + ValoreSpalmare);
+                                    ElencoScontabili[i].ValoreTotaleScontiFidelityOldStile = (double)((decimal)ElencoScontabili[i].ValoreTotaleScontiFidelityOldStile + ValoreSconto);
                                 }
                                 else
                                 {
                                     ElencoScontabili[i].NumeroScontiAutomaticiOldStile += 1;
-                                    ElencoScontabili[i].ValoreTotaleScontiAutomaticiOldStile = (double)((decimal)ElencoScontabili[i].ValoreTotaleScontiAutomaticiOldStile + ValoreSpalmare);
+                                    ElencoScontabili[i].ValoreTotaleScontiAutomaticiOldStile = (double)((decimal)ElencoScontabili[i].ValoreTotaleScontiAutomaticiOldStile + ValoreSconto);
                                 }
                             }
                         }
@@ -702,7 +702,7 @@ namespace ConsolidatoreLightFMW2
                         {
                             ElencoScontabili[i].ElencoEvoPromoApplicate.Add(promo.Codice, 0);
                         }
-                        ElencoScontabili[i].ElencoEvoPromoApplicate[promo.Codice] += ValoreSpalmare;
+                        ElencoScontabili[i].ElencoEvoPromoApplicate[promo.Codice] += ValoreSconto;
                         ValoreSpalmare -= ValoreSconto;
                     }
                 }
@@ -899,7 +899,7 @@ namespace ConsolidatoreLightFMW2
                     {
                         if (promo.PromoFidelity)
                         {
-                            ElencoScontabili[MaggiorePrezzoVenditaNettoScontato].ValoreTotaleScontiFidelityOldStile = (double)((decimal)ElencoScontabili[MaggiorePrezzoVenditaNettoScontato].ValoreTotaleScontiFidelityOldStile + ValoreSpalmare);
+                            ElencoScontabili[MaggiorePrezzoVenditaNettoScontato].ValoreTotaleScontiFidelityOldStile = ElencoScontabili[MaggiorePrezzoVenditaNettoScontato].ValoreTotaleScontiFidelity;
                         }
                         else
                         {
