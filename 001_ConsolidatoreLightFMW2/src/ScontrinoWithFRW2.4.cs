@@ -607,9 +607,9 @@ namespace ConsolidatoreLightFMW2
                     }
                 }
                 TotValoreScontiSpalmati = Math.Round(TotValoreScontiSpalmati, 2);
-                // Only a spread total above the expected total is reported here. A shortfall
-                // returns 0.
-                if ((TotValoreScontiSpalmati - valoreTotaleSconti) > 0)
+                // Any difference between the spread total and the expected total is reported
+                // here, a shortfall included.
+                if ((TotValoreScontiSpalmati - valoreTotaleSconti) != 0)
                 {
                     Ret = -1;
                     _ElencoErrori.Add("SpalmaOffertPercEmergenza - Non tutti gli sconti sono stati spalmati\r\n Totale Sconti:" + valoreTotaleSconti.ToString("#0.00") +
