@@ -648,7 +648,7 @@ namespace ConsolidatoreLightFMW2
                                         vArt_i.PrezzoNettoDiVendita = (double)((decimal)Math.Round(vArt_i.PrezzoNettoDiVendita, 2) + prezzo_applicato);
                                         if (vArt_i.CodicePlu.Length <= 7)
                                         {
-                                            vArt_i.ValoreTotaleScontiAutomatici = (double)((decimal)Math.Round(vArt_i.PrezzoNettoDiVendita, 2) + ((decimal)-1 * prezzo_applicato));
+                                            vArt_i.ValoreTotaleScontiAutomatici = (double)((decimal)Math.Round(vArt_i.ValoreTotaleScontiAutomatici, 2) + ((decimal)-1 * prezzo_applicato));
                                         }
                                         else
                                         {
