@@ -81,10 +81,9 @@ namespace ConsolidatoreLightFMW2
                         {
                             case Tipi_modificatore.MaggiorazioneAmmontareArticolo:
                             case Tipi_modificatore.MaggiorazionePercentualeArticolo:
-                                // Surcharge value is based on ValoreScontiMauali, not on the
-                                // current surcharge value, so the previous surcharge is not
-                                // accumulated.
-                                artSct.ValoreMaggiorazioniManuali = (double)((decimal)Math.Round(artSct.ValoreScontiMauali, 2) + sctRig);
+                                // Surcharge value is based on the current surcharge value, so
+                                // the previous surcharge is accumulated.
+                                artSct.ValoreMaggiorazioniManuali = (double)((decimal)Math.Round(artSct.ValoreMaggiorazioniManuali, 2) + sctRig);
                                 artSct.NumeroMaggiorazioniManualiApplicate += Convert.ToInt32(Rig.vdQty);
                                 break;
                             default:
@@ -133,7 +132,7 @@ namespace ConsolidatoreLightFMW2
                             {
                                 case Tipi_modificatore.MaggiorazioneAmmontareArticolo:
                                 case Tipi_modificatore.MaggiorazionePercentualeArticolo:
-                                    resoSct.ValoreMaggiorazioniManuali = (double)((decimal)Math.Round(resoSct.ValoreScontiMauali, 2) + -1 * sctRig);
+                                    resoSct.ValoreMaggiorazioniManuali = (double)((decimal)Math.Round(resoSct.ValoreMaggiorazioniManuali, 2) + -1 * sctRig);
                                     resoSct.NumeroMaggiorazioniManualiApplicate += Convert.ToInt32(Rig.vdQty);
                                     break;
                                 default:
@@ -167,7 +166,7 @@ namespace ConsolidatoreLightFMW2
                                 {
                                     case Tipi_modificatore.MaggiorazioneAmmontareArticolo:
                                     case Tipi_modificatore.MaggiorazionePercentualeArticolo:
-                                        resoSct.ValoreMaggiorazioniManuali = (double)((decimal)Math.Round(resoSct.ValoreScontiMauali, 2) + sctRig);
+                                        resoSct.ValoreMaggiorazioniManuali = (double)((decimal)Math.Round(resoSct.ValoreMaggiorazioniManuali, 2) + sctRig);
                                         resoSct.NumeroMaggiorazioniManualiApplicate += Convert.ToInt32(Rig.vdQty);
                                         break;
                                     default:
@@ -181,9 +180,9 @@ namespace ConsolidatoreLightFMW2
                     }
                 }
 
-                // Only an excess of spread amounts over the expected total is reported; a
-                // shortfall leaves Ret at 0.
-                if (dScontiSpalmati -totaleModificatori > 0)
+                // Any difference between spread amounts and the expected total is reported,
+                // whether an excess or a shortfall.
+                if (dScontiSpalmati -totaleModificatori != 0)
                 {
                     Ret = -1;
                     _ElencoErrori.Add("SpalmaModificatoriSuArticolo - Non tutti gli sconti sono stati spalmati\r\n Totale Sconti:" + totaleModificatori.ToString("#0.00") + "\r\nTotale sconti spalmati: " + dScontiSpalmati.ToString("#0.00"));
@@ -819,7 +818,7 @@ namespace ConsolidatoreLightFMW2
                         if (Reparto == a.Reparto.Trim())
                         {
                             Rep.Codice = a.Reparto;
-                            Rep.Descrizione = a.Descrizione;
+                            Rep.Descrizione = a.DescrizioneReparto;
                             Rep.QuantitaArticoli += a.Quantita;
                             Rep.ValoreNetto += a.PrezzoNettoDiVendita;
                         }
