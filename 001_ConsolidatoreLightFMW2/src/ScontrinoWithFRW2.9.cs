@@ -276,9 +276,9 @@ namespace ConsolidatoreLightFMW2
                     {
                         Articolo tmpArt = null;
 
-                        // A deposit not linked to an item with a preset of zero or less (a deposit
-                        // coming in) is booked at VAT 0.
-                        if (itemVuoti.vulPrevItemPointer == 0 && itemVuoti.vdPreset <= 0)
+                        // A valid deposit not linked to an item with a preset of zero or less (a
+                        // deposit coming in) is booked at VAT 0.
+                        if (itemVuoti.vulPrevItemPointer == 0 && itemVuoti.vdPreset <= 0 && itemVuoti.fcValid == 'V')
                         {
                             decimal thisVuoto = (decimal)Math.Round(0d, 8);
                             if (!diffOffertePerIvaArticolo.ContainsKey(thisVuoto))
