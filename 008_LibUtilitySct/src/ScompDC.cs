@@ -27,8 +27,8 @@ namespace LibUtilitySct
             Int64 vlIndExtract = 0;
 
             m_vlLenDcCompatto = 0;
-            pcTable.Initialize();
-            m_acBuffOut.Initialize();
+            Array.Clear(pcTable, 0, pcTable.Length);
+            Array.Clear(m_acBuffOut, 0, m_acBuffOut.Length);
             pcRoof = pcFloor = 0;
             pucOperatore = 0;
 
