@@ -80,6 +80,7 @@ public class ConsolidatoreTests
         Assert.Equal(2, o.vsNumeroScatti);
         Assert.Equal(0, s.RepartoConsolidato("10", out r, out msg));
         Assert.Equal(Tuple.Create(2.0, 5.0), Tuple.Create(r.QuantitaArticoli, r.ValoreNetto));
+        Assert.Equal(a.DescrizioneReparto, r.Descrizione);
         Assert.Equal(new[] { "8001", "8002" }, s.ElencoArticoliCompatto.Select(x => x.CodicePlu));
         Assert.Equal(2, s.ElencoArticoliCompatto[0].Quantita);
         Assert.Single(s.ElencoOfferteCompatto);
@@ -125,6 +126,23 @@ public class ConsolidatoreTests
         Assert.Equal(new[] { 2.0, 12.2 }, Nets(s));
         Assert.Equal(1u, s.ElencoModificatori[0].vulPrevItemPointer);
         Assert.Empty(s.ElencoErrori);
+    }
+
+    [Fact]
+    public void Linked_modifier_chains_are_followed_from_the_start_of_their_receipt()
+    {
+        // A return after a sale: the first surcharge points at the second, 338 bytes into the return receipt.
+        var dc = Cons(Cat(Sale(101), Header(102, transtag: 7), Plu("8001", 2.5, 4, link: 248, tag: 4), Modifier(2, 0.3, next: 338),
+            Modifier(2, 0.2), Tender(-3), Trailer(-3, 1)));
+        var r = dc.ElencoScontrini.Last();
+        Assert.Equal(new[] { 1u, 1u }, r.ElencoModificatori.Select(m => m.vulPrevItemPointer));
+        Assert.Equal(-0.5, r.ElencoResi.Single().ValoreMaggiorazioniManuali, 9);
+        // A sale with a linked document after a training receipt: its modifier is not shifted past the linked document.
+        dc = Cons(Cat(Header(101, transtag: 21), Plu("8001", 2.5, 4), Tender(2.5), Trailer(2.5, 1),
+            Header(102), LinkedDoc(), Plu("8001", 2.5, 4, link: 286), Modifier(12, -0.5), Tender(2), Trailer(2, 1)));
+        var s = dc.ElencoScontrini.Last();
+        Assert.Equal(new[] { 2.0 }, Nets(s));
+        Assert.Equal(s.ElencoArticoli[0].ProgressivoNelloScontrino, (int)s.ElencoModificatori.Single().vulPrevItemPointer);
     }
 
     [Fact]

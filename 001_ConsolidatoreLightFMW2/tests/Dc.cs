@@ -24,12 +24,13 @@ static class Dc
         b.At(100).Write(link); b.At(114).Write((byte)'1'); b.Text(116, "ART " + code); b.Text(137, rep); });
     public static byte[] Tender(double amount, string desc = "CONTANTI") => Rec(88, 1, 'V', b => {
         b.Text(3, "1"); b.At(20).Write(amount); b.Write(1.0); b.At(51).Write(new byte[] { 15, 11, 26, 9, 6, 0 }); b.At(58).Write(1.0); b.Text(66, desc); });
-    public static byte[] Modifier(short type, double result, string code = "SC", char selet = '0') => Rec(90, 2, 'V', b => {
-        b.Text(3, code); b.At(38).Write(result); b.At(46).Write(1.0); b.At(62).Write(type); b.Text(64, "MOD " + code); b.At(86).Write(new[] { (byte)'1', (byte)selet }); });
+    public static byte[] Modifier(short type, double result, string code = "SC", char selet = '0', uint next = 0) => Rec(90, 2, 'V', b => {
+        b.Text(3, code); b.At(38).Write(result); b.At(46).Write(1.0); b.At(54).Write(next); b.At(62).Write(type); b.Text(64, "MOD " + code); b.At(86).Write(new[] { (byte)'1', (byte)selet }); });
     public static byte[] Offer(short code, short effect, double amount) => Rec(112, 5, 'V', b => {
         b.Text(3, "OFFERTA " + code); b.At(24).Write((byte)'1'); b.At(28).Write(amount); b.At(44).Write(code); b.Write(effect); b.At(88).Write((short)1); b.Write((short)1); });
     public static byte[] EvoPromo(string code, byte index, short tipo, double valore, string dati) => Rec(255, 52, 'V', b => {
         b.Write(index); b.Write((byte)1); b.Text(5, code); b.At(26).Write(tipo); b.At(38).Write(valore); b.Text(54, dati); });
+    public static byte[] LinkedDoc() => Rec(38, 59, 'V', b => { });
     public static byte[] Vat(double rate, double taxable) => Rec(22, 24, 'V', b => { b.At(4).Write(rate); b.Write(taxable); });
     public static byte[] Trailer(double total, uint pieces, double change = 0) => Rec(40, 200, 'V', b => {
         b.Write(new byte[] { 15, 11, 26, 9, 7, 0, 0 }); b.Write(0.0); b.Write(total); b.Write(change); b.Write(pieces); });
