@@ -143,5 +143,10 @@ public class SctTests
         Array.Copy(input, s.m_pcBuffIn, input.Length);
         Assert.Equal(16, s.riScompatta(input.Length));
         Assert.Equal("abcabcabcabcXYZW", Encoding.ASCII.GetString(s.m_acBuffOut, 0, 16));
+        // A second buffer on the same instance starts from an empty table: its first byte, taken from the table, is 0.
+        input = new byte[] { 0x01 }.Concat(Encoding.ASCII.GetBytes("1234567")).ToArray();
+        Array.Copy(input, s.m_pcBuffIn, input.Length);
+        Assert.Equal(8, s.riScompatta(input.Length));
+        Assert.Equal("\01234567", Encoding.ASCII.GetString(s.m_acBuffOut, 0, 8));
     }
 }
