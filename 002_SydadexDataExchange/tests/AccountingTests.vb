@@ -10,7 +10,7 @@ Imports Sydadex.DataExchange
 Imports Xunit
 
 ' The jobs read SQL Server first; their record and XML builders are reached here as the jobs call them.
-Public Class Part5AccountingTests
+Public Class AccountingTests
 
     Private Shared Function Chiama(Obj As Object, Nome As String, ParamArray Args As Object()) As Object
         Return Obj.GetType().GetMethod(Nome, BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(Obj, Args)

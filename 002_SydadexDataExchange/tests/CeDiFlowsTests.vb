@@ -4,7 +4,7 @@ Imports Sydadex.Anag
 Imports Sydadex.Base.Enumerati
 Imports Xunit
 
-Public Class Part3CeDiFlowsTests
+Public Class CeDiFlowsTests
 
     ''' <summary>Tabella con tutte le colonne date (valore di default "0") e una riga per ciascun valore.</summary>
     Private Shared Function Tabella(Nome As String, Colonne As String, ParamArray Righe As Object()()) As DataTable

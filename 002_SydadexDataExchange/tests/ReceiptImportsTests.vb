@@ -89,7 +89,7 @@ Friend Module Dc
 
 End Module
 
-Public Class Part2ReceiptImportsTests
+Public Class ReceiptImportsTests
 
     Private Shared Function Righe(ds As dsScontrini) As dsScontrini.ScontrinoDettaglioRow()
         Return ds.ScontrinoDettaglio.OrderBy(Function(R) R.NumRiga).ToArray()

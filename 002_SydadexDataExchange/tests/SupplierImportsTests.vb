@@ -5,7 +5,7 @@ Imports Sydadex.Anag
 Imports Sydadex.DataExchange
 Imports Xunit
 
-Public Class Part4SupplierImportsTests
+Public Class SupplierImportsTests
 
     Private Shared Function Cartella() As String
         Return Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())).FullName

@@ -6,7 +6,7 @@ Imports Xunit
 
 ' Le casse System sul loro evoPosDb.db (schema di 009): SysEVO tramite MiveZaDB.API, SysEVOSQLite in SQL.
 ' API legge MiveZaDB.cfg al primo uso: la cartella della cassa è fissata prima.
-Public Class Part2TillDbTests
+Public Class TillDbTests
 
     Private Shared ReadOnly Cassa As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "cassa")
 

@@ -102,7 +102,7 @@ Friend Module DatiExport
 
 End Module
 
-Public Class Part2TillExportsTests
+Public Class TillExportsTests
 
     <Fact>
     Public Sub DitronNetPos_ScriveArticoliEOfferte()

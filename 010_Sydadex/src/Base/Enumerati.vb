@@ -64,7 +64,7 @@ Namespace Base
             PesoFisso = 2
             APesoFisso = 2
             TipoPesoFisso = 2
-            ' By volume ("LT"/"LTR"; AMetro takes LT in ImportTPTerm, PrezzoVariabile is "LT" in ImportFlussiCeDi.10)
+            ' By volume ("LT"/"LTR"; AMetro takes LT in ImportTPTerm, PrezzoVariabile is "LT" in ImportFlussiCeDi.OBLEREXCentroSud)
             Volume = 3
             ALitro = 3
             Litro = 3
@@ -459,7 +459,7 @@ Namespace Base
             NULL = -1
         End Enum
 
-        ' Stato articolo (Articolo.CodStato). 998 is the state ImportFlussiCeDi.8 writes for a new article not ready to sell.
+        ' Stato articolo (Articolo.CodStato). 998 is the state ImportFlussiCeDi.EvbeRexTPListini writes for a new article not ready to sell.
         Public Enum Articolo_CodStato As Short
             ' No state: GetDSVarArt's default (active, disabled and cancelled articles)
             None = -1
@@ -522,7 +522,7 @@ Namespace Base
             Tabacchi = 1
         End Enum
 
-        ' Tipo articolo-fornitore (importato da ImportFlussiCeDi.12; nessun membro nominato).
+        ' Tipo articolo-fornitore (importato da ImportFlussiCeDi.GALROTEC; nessun membro nominato).
         Public Enum Articolo_TipoArtForn As Short
             NonDefinito = 0
         End Enum
@@ -541,7 +541,7 @@ Namespace Base
             CodiceCassaEsportato = 0
             Eliminata = 0
             DaEliminare = 0
-            ' New code: the "new barcode" branch of each import (ImportFlussiCeDi.2/.4/.5/.6/.7/.9/.10/.13, document imports)
+            ' New code: the "new barcode" branch of each import (ImportFlussiCeDi.ElrilinArticoli/.RaltanixRenvivo/.Renvivo/.DradeNor/.EvbeRexArticoli/.Pelravio/.OBLEREXCentroSud/.OBLEREXCentroSudNew, document imports)
             Nuovo = 1
             AttesaAttivazioneLocale = 1
             CodiceAttivoDefinitivo = 1
@@ -594,7 +594,7 @@ Namespace Base
             Bilancia = 10
             Monouso_bil_prezzot_tipo_11_json = 11
             CodCassaOfferta = 12
-            ' Fidelity points collection code (Ditron, ImportFlussiCeDi.12)
+            ' Fidelity points collection code (Ditron, ImportFlussiCeDi.GALROTEC)
             RaccoltaFid = 13
             RaccoltaPunti = 13
             ProprioDaCoupons = 14
@@ -611,7 +611,7 @@ Namespace Base
         Public Enum ArtCodiceBilancia_Stato As Short
             ' Aligned: the state ResetCodStato restores, the mark the scale drivers give the codes they have
             ' sent (Bizerba Variato, Mettler/Omega DaEliminare, DaNonEsportare), ApplicaVarArt's applied state
-            ' (Eliminata) and OK (ImportFlussiCeDi.5)
+            ' (Eliminata) and OK (ImportFlussiCeDi.Renvivo)
             Allineato = 0
             Variato = 0
             DaNonEsportare = 0
@@ -743,7 +743,7 @@ Namespace Base
             Redenzione = 1
         End Enum
 
-        ' ID dell'unità di misura "confezione" (ImportDocAcqForn.2 gives 1 to every unit not by weight, volume or length).
+        ' ID dell'unità di misura "confezione" (ImportDocAcqForn.MaioranaGambardellaCrai gives 1 to every unit not by weight, volume or length).
         Public Enum CUMQta As Short
             Conf = 1
         End Enum
@@ -776,7 +776,7 @@ Namespace Base
             Campione = 2
         End Enum
 
-        ' The same column as DocAcqRiga_TipoOmaggio under the name ImportDocAcqForn.9 gives it.
+        ' The same column as DocAcqRiga_TipoOmaggio under the name ImportDocAcqForn.BavaSigmaCampaniaOveralGDO gives it.
         Public Enum DocAcqRiga_Omaggio As Short
             Normale = DocAcqRiga_TipoOmaggio.Normale
             Omaggio = DocAcqRiga_TipoOmaggio.Omaggio
@@ -999,7 +999,7 @@ Namespace Base
             SISACENTROSUD = 10
         End Enum
 
-        ' Tracciato dei documenti del fornitore (Fornitore.CodTipoFileDoc), in the order of ImportDocAcqForn.13's Select Case.
+        ' Tracciato dei documenti del fornitore (Fornitore.CodTipoFileDoc), in the order of ImportDocAcqForn.Execute's Select Case.
         Public Enum Fornitore_TipoFileDoc As Short
             DocNone = 0
             DocSAIS = 1

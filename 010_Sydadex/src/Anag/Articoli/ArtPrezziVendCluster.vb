@@ -13,7 +13,7 @@ Namespace Anag.Articoli
         ''' <summary>Esito del prezzo consigliato; ogni flusso usa i suoi nomi.</summary>
         Public Enum PrezzoVendConsigliatoCodApplicazione As Short
             Nessuna = 0
-            ' Prezzo consigliato applicato al prezzo di vendita (ImportFlussiCeDi.12/.13/.5/.6/.7/.8/.9)
+            ' Prezzo consigliato applicato al prezzo di vendita (ImportFlussiCeDi.GALROTEC/.OBLEREXCentroSudNew/.Renvivo/.DradeNor/.EvbeRexArticoli/.EvbeRexTPListini/.Pelravio)
             Applicato = 1
             Ceduta = 1
             ApplicatoAutomaticamenteAiPV = 1
