@@ -253,6 +253,7 @@ Public Class ImportAnagTabacchi
                         ' Supplier links are keyed by the generic tobacco supplier and the
                         ' supplier code, not by the article.
                         ArticoloForn.ID = _ArticoliForn.GetItemID(_intIDFornGenericoTabacchi, Articolo.TabacchiCodArtForn)
+                        If ArticoloForn.ID <> -1 Then ArticoloForn = _ArticoliForn.GetItem(ArticoloForn.ID)
                         If ArticoloForn.ID = -1 OrElse Not ArticoloForn.IDArt = Articolo.ID Then
                             ArticoloForn.IDFornitore = _intIDFornGenericoTabacchi
                             ArticoloForn.IDArt = Articolo.ID

@@ -107,7 +107,7 @@ Public Class ImportDatacollect
         Dim TimeOutSecondi As Integer = _Config.GetValInt32(Settings.Configurazioni.TipoConf.ImportDatacollect, Settings.Configurazioni.Conf_ImportDatacollect.TimeOutSecondiComandoEstraiDC)
         Dim WorkDirectory As String = _Config.GetValString(Settings.Configurazioni.TipoConf.ImportDatacollect, Settings.Configurazioni.Conf_ImportDatacollect.DirectoryWorkComandoEstraiDC)
 
-        Sydadex.Shared.Processes.ExecExtCmd(strPathFileBatExp, Nothing, AppWinStyle.MinimizedNoFocus, TimeOutSecondi * 60000, True, WorkDirectory)
+        Sydadex.Shared.Processes.ExecExtCmd(strPathFileBatExp, Nothing, AppWinStyle.MinimizedNoFocus, TimeOutSecondi * 1000, True, WorkDirectory)
 
     End Sub
 

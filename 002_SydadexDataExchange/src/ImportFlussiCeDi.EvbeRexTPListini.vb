@@ -68,7 +68,7 @@ Partial Public Class ImportFlussiCeDi
                         ' clears values left over from the previous record.
                         OffertaTestata_Rec.SetDefault()
 
-                        OffertaTestata_Rec.Codice = arrRecord.ElementAtOrNull(2).Trim()
+                        OffertaTestata_Rec.Codice = arrRecord.ElementAtOrNull(1).Trim()
                         OffertaTestata_Rec.ID = _OfferteTestata.GetItemID(OffertaTestata_Rec.Codice)
                         If OffertaTestata_Rec.ID <> -1 Then OffertaTestata_Rec = _OfferteTestata.GetItem(OffertaTestata_Rec.ID)
 

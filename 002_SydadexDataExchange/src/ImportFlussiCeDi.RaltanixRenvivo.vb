@@ -170,8 +170,8 @@ Partial Public Class ImportFlussiCeDi
     End Function
 
     ''' <summary>
-    ''' T file layout: columns 0-8 hold the supplier article code, 9-10 are ignored, and the
-    ''' barcode runs from column 11 to the end of the line. A missing file gives an empty table
+    ''' T file layout: columns 0-8 hold the supplier article code, column 9 is ignored, and the
+    ''' barcode runs from column 10 to the end of the line. A missing file gives an empty table
     ''' with both columns, so the lookups in Renvivo_Articoli find nothing.
     ''' </summary>
     Friend Function Renvivo_GetDataTableCodiciCassa(ByVal FileCodiciCassa As String) As DataTable
@@ -195,7 +195,7 @@ Partial Public Class ImportFlussiCeDi
                             If ThisLine.Length >= 18 Then
                                 ' Estrai info
                                 ThisCodArtForn = ThisLine.Substring(0, 9).Trim()
-                                ThisCodCassa = ThisLine.Substring(11, ThisLine.Length - 11).Trim()
+                                ThisCodCassa = ThisLine.Substring(10, ThisLine.Length - 10).Trim()
                                 ' Verifica validita' ean
                                 If Not eBarCode.IsUpcEanOK(ThisCodCassa) Then
                                     ThisCodCassa = String.Empty

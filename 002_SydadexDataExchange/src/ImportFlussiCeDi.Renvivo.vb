@@ -268,7 +268,10 @@ Partial Public Class ImportFlussiCeDi
 					curLine = objSR.ReadLine()
 
 					'Verifico se EOF
-					If curLine Is Nothing Then Exit Do
+					' At the end of the file a line without a code makes the change of code below
+					' write the last code's lines; the next read ends the loop.
+					If curLine Is Nothing AndAlso String.IsNullOrEmpty(stcLastCodBilancia) Then Exit Do
+					If curLine Is Nothing Then curLine = Space(9) & New String("-"c, 15)
 
 					'Verifico se la lunghezza della linea corrente è >= 15 (9 + 1 + 5 min info a seguire)
 					If (curLine.Trim().Length > 14) Then
@@ -280,8 +283,8 @@ Partial Public Class ImportFlussiCeDi
 						'----------------------
 						curCodBilancia = curLine.Substring(0, 9).TrimStart("0"c).Trim()
 
-						' The collected lines of the previous code are written only when the code
-						' changes.
+						' The collected lines of the previous code are written when the code
+						' changes, and for the last code at the end of the file.
 						If String.IsNullOrEmpty(stcLastCodBilancia) Then
 
 							stcLastCodBilancia = curCodBilancia

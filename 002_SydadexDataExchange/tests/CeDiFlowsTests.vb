@@ -25,10 +25,10 @@ Public Class CeDiFlowsTests
     <Fact>
     Public Sub Renvivo_CodiciCassa_TieneSoloEanValidiDiRigheLunghe()
         Dim F = Path.GetTempFileName()
-        File.WriteAllLines(F, {"000012345  8001234567897", "000012345  8001234567890", "000067890  8001234567903", "corta", ""})
+        File.WriteAllLines(F, {"000012345  8001234567897", "000012345  8001234567890", "000067890  8001234567903", "000054321 8001234567927", "corta", ""})
         Dim T = New ImportFlussiCeDi(Nothing).Renvivo_GetDataTableCodiciCassa(F)
         File.Delete(F)
-        Assert.Equal({"000012345|8001234567897", "000067890|8001234567903"},
+        Assert.Equal({"000012345|8001234567897", "000067890|8001234567903", "000054321|8001234567927"},
                      T.Rows.Cast(Of DataRow).Select(Function(r) $"{r("CodArtForn")}|{r("CodiceCassa")}"))
     End Sub
 
