@@ -1842,7 +1842,7 @@ namespace ConsolidatoreLightFMW2
                                         infoTag.QuantitaCassetto = item.vVuoti_sct.vdQty * MoltiplicatoreResi;
                                         // An empty linked to an article counts as a pickup with
                                         // amount preset × qty. A standalone one counts as a
-                                        // deposit with amount preset alone.
+                                        // deposit with the same amount.
                                         if (item.vVuoti_sct.vulPrevItemPointer != 0)
                                         {
                                             infoTag.NumPrelievoCassetto = (int)(item.vVuoti_sct.vdQty * MoltiplicatoreResi);
@@ -1851,7 +1851,7 @@ namespace ConsolidatoreLightFMW2
                                         else
                                         {
                                             infoTag.NumVersamentoCassetto = (int)(item.vVuoti_sct.vdQty * MoltiplicatoreResi);
-                                            infoTag.AmmontareCassetto = (item.vVuoti_sct.vdPreset) * MoltiplicatoreResi;
+                                            infoTag.AmmontareCassetto = (item.vVuoti_sct.vdPreset * item.vVuoti_sct.vdQty) * MoltiplicatoreResi;
                                         }
                                         //Azzera il montante se lo stato scontrino è annullato
                                         if (item.vVuoti_sct.fcValid != Convert.ToByte('V'))

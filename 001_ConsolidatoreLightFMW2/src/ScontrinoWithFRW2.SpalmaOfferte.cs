@@ -792,7 +792,7 @@ namespace ConsolidatoreLightFMW2
                             MaxImportoTotaleComplessivo_xRipartizione = TotaleVendibile;
                         }
                         // With nothing to spread over, all remaining offers are skipped, not just
-                        // this one. The final check then only flags an excess, not a shortfall.
+                        // this one. The final check then reports the shortfall.
                         if (MaxImportoTotaleComplessivo_xRipartizione == 0)
                             break;
                         for (int i = 0; i < _ElencoArticoli.Count; i++)
@@ -893,9 +893,8 @@ namespace ConsolidatoreLightFMW2
                     _ElencoArticoli[i].PrezzoNettoDiVendita = _ElencoArticoli[i].PozzoAppoggioCalcoli;
                 }
                 ValoreTotaleSpalmato = Math.Round(ValoreTotaleSpalmato, 9);
-                // Only spreading more than the expected total is reported as an error. A shortfall
-                // is not reported here.
-                if (ValoreTotaleSpalmato - TotaleSconti > 0)
+                // Spreading more or less than the expected total is reported as an error.
+                if (ValoreTotaleSpalmato - TotaleSconti != 0)
                 {
                     Result = -1;
                     _ElencoErrori.Add("SpalmaOfferteSubtotale - Non tutti gli sconti sono stati spalmati" + "\r\n" +

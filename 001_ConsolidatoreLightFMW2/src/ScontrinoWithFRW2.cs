@@ -370,9 +370,7 @@ namespace ConsolidatoreLightFMW2
                         TipoPlu.Descrizione = ItemArticolo.Descrizione;
                         TipoPlu.Quantita = ItemArticolo.Quantita;
                         TipoPlu.Reparto = ItemArticolo.Reparto;
-                        // The department description is filled with the department code, not the
-                        // item's department description.
-                        TipoPlu.DescrizioneReparto = ItemArticolo.Reparto;
+                        TipoPlu.DescrizioneReparto = ItemArticolo.DescrizioneReparto;
                         TipoPlu.PrezzoNettoDiVendita = ItemArticolo.PrezzoNettoDiVendita;
                         TipoPlu.PrezzoEffettivoPlu = Math.Round(TipoPlu.PrezzoNettoDiVendita / TipoPlu.Quantita, 9);
                         TipoPlu.Validita = ItemArticolo.Validita;

@@ -83,6 +83,7 @@ public class ConsolidatoreTests
         Assert.Equal(a.DescrizioneReparto, r.Descrizione);
         Assert.Equal(new[] { "8001", "8002" }, s.ElencoArticoliCompatto.Select(x => x.CodicePlu));
         Assert.Equal(2, s.ElencoArticoliCompatto[0].Quantita);
+        Assert.Equal(a.DescrizioneReparto, s.ElencoArticoliCompatto[0].DescrizioneReparto);
         Assert.Single(s.ElencoOfferteCompatto);
         Assert.Equal(new[] { "10", "20" }, s.ElencoReparti.Select(x => x.Codice));
         var evo = s.ElencoEvoPromoAccorpate.Single();
@@ -116,6 +117,18 @@ public class ConsolidatoreTests
         Assert.Empty(s.ElencoErrori);
         // Offer 1.47 in proportion to 2.50 and 12.20 (0.25, 1.22), then the 1.00 discount in proportion to the net prices (0.17, 0.83).
         Assert.Equal(new[] { 0.42, 2.05 }, s.ElencoArticoli.Select(a => Math.Round(a.ValoreTotaleScontiAlSubtotale, 2)));
+    }
+
+    [Fact]
+    public void Offers_are_spread_over_valid_lines_only_and_a_shortfall_is_reported()
+    {
+        // A percentage offer linked to no line falls back to all lines: the voided line in front takes no share.
+        var voided = Plu("8002", 12.2, 22); voided[2] = (byte)'A';
+        var s = One(Header(101), voided, Plu("8001", 2.5, 4), Offer(7, 10, -1), Tender(1.5), Trailer(1.5, 1));
+        Assert.Equal(new[] { 12.2, 1.5 }, Nets(s));
+        // A subtotal discount with no valid line to take it is not spread, and that is reported.
+        s = One(Header(101), voided, Offer(7, 1, -1), Tender(0), Trailer(0, 0));
+        Assert.Contains(s.ElencoErrori, e => e.StartsWith("SpalmaOfferteSubtotale - Non tutti gli sconti"));
     }
 
     [Fact]
@@ -169,6 +182,14 @@ public class ConsolidatoreTests
         Assert.Contains("R:\0", tags);
         Assert.Contains("N:2", tags);
         Assert.Contains("T:3", tags);
+    }
+
+    [Fact]
+    public void A_standalone_empty_books_preset_times_quantity_in_the_drawer()
+    {
+        // Six empties at -0.10 each, linked to no article.
+        var s = One(Header(101), Rec(66, 21, 'V', b => { b.Seek(28, SeekOrigin.Begin); b.Write(-0.1); b.Write(6.0); }), Tender(-0.6), Trailer(-0.6, 0));
+        Assert.Equal(-0.6, s.ElencoTagCassetto.Single(t => t.TagCassetto[0] == 'D').AmmontareCassetto, 9);
     }
 
     [Fact]
