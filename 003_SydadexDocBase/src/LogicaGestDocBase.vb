@@ -266,7 +266,7 @@ Public Class LogicaGestDocBase
         End If
 
         Dim strCodTipoRighe() As String = New String() {DocVendRiga_Tipo.Merce.ToString("D"), _
-                                                        DocVendRiga_Tipo.FreccGiuFine.ToString("D")}
+                                                        DocVendRiga_Tipo.FreccGiuInizio.ToString("D"), DocVendRiga_Tipo.FreccGiuFine.ToString("D")}
         Dim strFiltroRighe As String = String.Format("{0} IN ({1}) AND {2} <> 0", _
                                             "CodTipo", String.Join(",", strCodTipoRighe), _
                                             "Totale")
@@ -276,9 +276,6 @@ Public Class LogicaGestDocBase
 
         For Each drxRiga In Righe.Select(strFiltroRighe, "NumRiga")
 
-            ' Only Merce and FreccGiuFine rows with a non-zero Totale get a share here, while
-            ' ValoreMerce comes from the wider goods filter, so the shares need not add up to 1.
-            ' The final adjustment below absorbs whatever is left.
             decPercVentilazione = CDec(drxRiga("Totale")) / ValoreMerce
             ' Each share is rounded to 8 decimals. Example: 10 spread over three equal rows gives
             ' 3.33333333 each, which sums to 9.99999999, so the last row becomes 3.33333334.

@@ -119,6 +119,15 @@ Public Class LogicaGestDocBaseTests
     End Sub
 
     <Fact>
+    Public Sub Ventilazione_ComprendeLeRigheFrecciaInizioContateNelTotaleMerce()
+        Dim Righe = NuoveRighe()
+        AddMerce(Righe, 100D, 22D, 1D, DocVendRiga_Tipo.FreccGiuInizio)
+        AddMerce(Righe, 100D, 22D, 1D)
+        Logica.DocVend_ComputeTotali(Righe, 0D, 0D, 0D, 20D, 0D, 0D, 22D, True)
+        Assert.Equal({-10D, -10D}, Righe.Rows.Cast(Of DataRow).Select(Function(r) CDec(r("ValVentilazione"))))
+    End Sub
+
+    <Fact>
     Public Sub ComputeNumRiga_MassimoPiuUno()
         Dim Righe = NuoveRighe()
         Assert.Equal(1, Logica.DocVend_ComputeNumRiga(Righe))

@@ -146,7 +146,7 @@ Public Class Client
     Public Function Connect() As Boolean
         Try
             Dim FtpConfig As New FtpConfig With {
-                .DataConnectionType = If(_Params.PassiveMode, FtpDataConnectionType.PASV, FtpDataConnectionType.AutoPassive),
+                .DataConnectionType = If(_Params.PassiveMode, FtpDataConnectionType.PASV, FtpDataConnectionType.AutoActive),
                 .ConnectTimeout = _Params.TimeOut,
                 .RetryAttempts = _Params.NumRetry,
                 .LocalFileShareOption = IO.FileShare.None,

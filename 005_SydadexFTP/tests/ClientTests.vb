@@ -65,6 +65,18 @@ Public Class ClientTests
     End Sub
 
     <Fact>
+    Public Sub Download_PassiveModeFalse_ConnessioneAttiva()
+        ServerFile("a1.txt", "attivo")
+        Dim Dest = Path.Combine(Local, "a1.txt")
+        Using c = Server.NewClient(Passive:=False)
+            c.Connect()
+            Assert.True(c.Download("/a1.txt", Dest))
+        End Using
+        Assert.Equal("attivo", File.ReadAllText(Dest))
+        Assert.Contains(Server.ServerLog, Function(l) l.Contains("<- EPRT ") OrElse l.Contains("<- PORT "))
+    End Sub
+
+    <Fact>
     Public Sub UploadFiles_CaricaIFileDelPatternNellaCartella()
         For Each n In {"u1.dat", "u2.dat", "u3.txt"}
             File.WriteAllText(Path.Combine(Local, n), n)

@@ -16,7 +16,7 @@ Public Class FtpServer
         l.Start()
         Port = CType(l.LocalEndpoint, IPEndPoint).Port
         l.Stop()
-        Server = New Process With {.StartInfo = New ProcessStartInfo("/usr/bin/python3", $"-m pyftpdlib -i 127.0.0.1 -p {Port} -d ""{Root}"" -u u -P p -w") With {
+        Server = New Process With {.StartInfo = New ProcessStartInfo("/usr/bin/python3", $"-m pyftpdlib -i 127.0.0.1 -p {Port} -d ""{Root}"" -u u -P p -w -D") With {
             .UseShellExecute = False, .RedirectStandardError = True, .RedirectStandardOutput = True}}
         AddHandler Server.ErrorDataReceived, Sub(s, e) If e.Data IsNot Nothing Then ServerLog.Enqueue(e.Data)
         Server.Start()
@@ -33,9 +33,9 @@ Public Class FtpServer
         Next
     End Sub
 
-    Public Function NewClient(Optional Pwd As String = "p") As Sydadex.FTP.Client
+    Public Function NewClient(Optional Pwd As String = "p", Optional Passive As Boolean = True) As Sydadex.FTP.Client
         Return New Sydadex.FTP.Client(New Sydadex.FTP.Client.Params With {
-            .Address = "127.0.0.1", .Port = Port, .UserName = "u", .UserPwd = Pwd, .PassiveMode = True, .TimeOut = 5000, .NumRetry = 1})
+            .Address = "127.0.0.1", .Port = Port, .UserName = "u", .UserPwd = Pwd, .PassiveMode = Passive, .TimeOut = 5000, .NumRetry = 1})
     End Function
 
     Public Sub Dispose() Implements IDisposable.Dispose

@@ -21,12 +21,12 @@ Public Class Coupons
 
     ' <Summary> Check dati articolo prima di aggiornamento su DB
     Public Function CheckItem(ByRef Item As Coupon, ByVal CodRequired As Boolean) As CheckItemResult
-        ' With CodRequired False an empty code passes here, but the uniqueness test below
-        ' still runs on it.
+        ' With CodRequired False an empty code passes here, and the uniqueness test below
+        ' skips it.
         If CodRequired AndAlso String.IsNullOrEmpty(Item.Codice) Then Return CheckItemResult.CodiceObbligatorio
         ' Uniqueness is checked before the text fields, so a duplicate code is reported even
         ' when the descriptions are also empty.
-        If Not CheckUniqueItemCod(Item.Codice, Item.ID) Then Return CheckItemResult.CodiceNonUnivoco
+        If Not String.IsNullOrEmpty(Item.Codice) AndAlso Not CheckUniqueItemCod(Item.Codice, Item.ID) Then Return CheckItemResult.CodiceNonUnivoco
         If String.IsNullOrEmpty(Item.Descrizione) Then Return CheckItemResult.DescrizioneObbligatoria
         If String.IsNullOrEmpty(Item.DescrBreve) Then Return CheckItemResult.DescrBreveObbligatoria
         ' Zero counts as missing; SetDefault leaves it at zero, so a new coupon fails here

@@ -49,10 +49,6 @@ Public Class OfferteDettaglio
         Public TimeStamp As Object
         Public Codice As String
         Public Descrizione As String
-        ''' <summary>
-        ''' SogliaAtt and SogliaSubtotale are not reset here, so they keep their current values; on
-        ''' a record just set to Nothing they are 0.
-        ''' </summary>
         Public Sub SetDefault()
             ID = -1
             IDOffertaTestata = -1
@@ -67,6 +63,8 @@ Public Class OfferteDettaglio
             CodTipoValAtt = OffertaDettaglio_CodTipoValoreAttivazione.Quantita
             ValAtt = 1D
             ValAttStep = 1D
+            SogliaAtt = 0D
+            SogliaSubtotale = 0D
             ValRicompensa = 0D
             CodOffertaCasse = -1
             CodiceMIX = 0
