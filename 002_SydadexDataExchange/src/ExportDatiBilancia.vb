@@ -63,15 +63,14 @@ Public Class Mettler_WinShop
 
         Dim PrezzoVend As Decimal = GetPrezzoVendita(PrezziVenditaCluster, CDec(drArtPLUBilancia("Prezzo")), CDec(drArtPLUBilancia("ScontoVal")), PrezzoVendOff)
 
-        If PrezzoVend > 0 Then
+        If PrezzoVend >= 0 Then
             sb.Append("+")
         Else
             sb.Append("-")
         End If
 
         ' The price goes into cents, truncated rather than rounded, as seven digits, for
-        ' example 12.345 becomes "0001234". The sign above is "+" only for a price above zero,
-        ' so a price of exactly 0 is written with "-".
+        ' example 12.345 becomes "0001234".
         sb.Append(Math.Truncate(PrezzoVend * 100).ToString("0000000"))
 
         sb.Append("+0000000+0000000+0000000000000000000000000000000000+0000000")

@@ -1821,14 +1821,13 @@ Public Class ExportTPVariazioni
 
                         ' Tag price con il prezzo listino
                         For Each RowPrzListino In .Rows(I).GetChildRows("Articoli_PrezziVendita")
-                            ' The matching price row only decides whether a price element appears.
-                            ' The value itself is read from the article row's PrezzoVendIvato.
+                            ' The price is read from the first price row of the store's cluster.
                             ' With no row for the cluster, the item has no price element.
                             If CInt(RowPrzListino("IDClusterPrezzi")) = _PuntoVendita.IDClusterPrezzi Then
                                 ' Formatted with the invariant culture, so the decimal point is
                                 ' always '.'. Two decimals are always written, so 12.5 becomes
                                 ' "12.50" and 1234.567 becomes "1234.57".
-                                SWI.WriteElementString("price", CDec(.Rows(I)("PrezzoVendIvato")).ToString("##0.00", CultureInfo.InvariantCulture).Trim)
+                                SWI.WriteElementString("price", CDec(RowPrzListino("PrezzoVendIvato")).ToString("##0.00", CultureInfo.InvariantCulture).Trim)
                                 Exit For
                             End If
                         Next
@@ -2022,7 +2021,7 @@ Public Class ExportTPVariazioni
                                 For Each RowPrezzoVendita In RowArt.GetChildRows("Articoli_PrezziVendita")
                                     ' Five price columns are written for the first price row of
                                     ' the store's cluster. With no such row, the five columns are
-                                    ' missing and every later column shifts left.
+                                    ' written empty, so the later columns stay in place.
                                     If CInt(RowPrezzoVendita("IDClusterPrezzi")) = _PuntoVendita.IDClusterPrezzi Then
                                         .Append(CDec(RowPrezzoVendita("PrezzoVendIvato")).ToString("##0.00", CultureInfo.InvariantCulture) & ";")
                                         .Append(CDec(RowPrezzoVendita("PrezzoVendIvato2")).ToString("##0.00", CultureInfo.InvariantCulture) & ";")
@@ -2032,6 +2031,7 @@ Public Class ExportTPVariazioni
                                         Exit For
                                     End If
                                 Next
+                                If Not RowArt.GetChildRows("Articoli_PrezziVendita").Any(Function(R) CInt(R("IDClusterPrezzi")) = _PuntoVendita.IDClusterPrezzi) Then .Append(";;;;;")
 
                                 'Ultimo Cod Cassa
                                 .Append(RowArt("UltimoCodiceCassa").ToString.Trim & ";")
@@ -2474,7 +2474,7 @@ Public Class ExportTPVariazioni
                             End Select
                         Else
                             ' Coupon da non piu pubblicare
-                            RowCoupon("CodStato") = CInt(OffertaDettaglio_CodStato.DaNonEsportare).ToString("D")
+                            RowCoupon("CodStato") = CInt(OffertaTestata_Stato.DaNonEsportare).ToString("D")
                         End If
                     Next
                 End With

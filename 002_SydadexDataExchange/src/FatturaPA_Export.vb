@@ -1188,7 +1188,7 @@ Public Class FatturaPA_Export
 
             Else
                 ' EV_IT<PIVA>_<PROGRESSIVO5>.xml
-                strFileName = String.Format("EV_IT{0}_{1}.xml", PuntoVendita.PartitaIVA, ProgressivoInvio)
+                strFileName = String.Format("EV_IT{0}_{1}.xml", PuntoVendita.PartitaIVA, ProgressivoInvio.PadLeft(5, "0"c))
             End If
 
             'Faccio Backup del file XML anche in caso di Errore

@@ -99,6 +99,7 @@ Public Class FatturaPA_Import
 
                 FatturaPA.Divisa = _FatturaPA_Body.DatiGenerali.DatiGeneraliDocumento.Divisa
 
+                FatturaPA.ScontoPerc = String.Empty
                 For Each ScontoMaggiorazione In _FatturaPA_Body.DatiGenerali.DatiGeneraliDocumento.ScontoMaggiorazione
 
                     Select Case ScontoMaggiorazione.Tipo.ToUpper()

@@ -466,7 +466,7 @@ Public Class FatturaPA_Note_Import
 
 								' The body is built as "Data\Ora Ricezione: R" CRLF "Data
 								' Messa a Disposizione: D" CRLF CRLF "* description". The last
-								' line is added only when DataMessaADisposizione is present.
+								' line is added only when a description is present.
 								If Not String.IsNullOrEmpty(dataRicezione) Then mailBody = "Data\Ora Ricezione: " & dataRicezione
 
 								If Not String.IsNullOrEmpty(mailBody) Then mailBody &= vbCrLf
@@ -475,7 +475,7 @@ Public Class FatturaPA_Note_Import
 
 								If Not String.IsNullOrEmpty(mailBody) Then mailBody &= vbCrLf & vbCrLf
 
-								If Not String.IsNullOrEmpty(dataMADisp) Then mailBody &= "* " & descrErrore
+								If Not String.IsNullOrEmpty(descrErrore) Then mailBody &= "* " & descrErrore
 
 								If idFatt > 0 Then
 									oDocV.FatturaPA_SetWarningSDI(idFatt, identificativoSdi, mailBody)

@@ -429,9 +429,9 @@ Partial Friend Class ImportNetPosDC
                 ds.Punti = 0
                 ds.CodRaccoltaFid = String.Empty
                 ds.Importo = Decimal.Parse(fields(7).Trim, CultureInfo.InvariantCulture)
-                ' For these modifiers the sign decides the class: a negative amount is recorded as
-                ' MagPrezzo and zero or positive as SD.
-                If ds.Importo < 0 Then
+                ' For these modifiers the sign decides the class: a positive amount is recorded as
+                ' MagPrezzo and zero or negative (a discount) as SD.
+                If ds.Importo > 0 Then
                     ds.CodTipoOfferta = Short.Parse(OffertaDettaglio_Tipo.MagPrezzo.ToString("D"))
                 Else
                     ds.CodTipoOfferta = Short.Parse(OffertaDettaglio_Tipo.SD.ToString("D"))

@@ -69,6 +69,10 @@ Partial Friend Class ImportSystemDC
             GetInfoFromRecord_Vendita(Articolo)
         Next
 
+        For Each Reso As ConsolidatoreLightFMW2.Reso In Scontrino.ElencoResi
+            GetInfoFromRecord_Reso(Reso)
+        Next
+
         For Each Offerta As ConsolidatoreLightFMW2.InfoOffertaTradizionale In Scontrino.ElencoOfferte
             GetInfoFromRecord_Offerta(Offerta)
         Next
@@ -79,10 +83,6 @@ Partial Friend Class ImportSystemDC
 
         For Each Modificatore As ConsolidatoreLightFMW2.InfoModificatoreManuale In Scontrino.ElencoModificatori
             GetInfoFromRecord_Modificatore(Modificatore)
-        Next
-
-        For Each Reso As ConsolidatoreLightFMW2.Reso In Scontrino.ElencoResi
-            GetInfoFromRecord_Reso(Reso)
         Next
 
         For Each Pagamento As ConsolidatoreLightFMW2.InfoPagamento In Scontrino.ElencoPagamenti

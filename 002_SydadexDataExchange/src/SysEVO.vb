@@ -607,7 +607,7 @@ Partial Public Class SysEVO
 
             ' A checkout code of type offer carries its own offer code. A negative price on
             ' such a code is not a price. It becomes a subtotal value discount bound to the
-            ' fidelity card, valid from the collection start to the end of prize collection,
+            ' fidelity card, valid from the collection start to the collection end,
             ' and the article price becomes 0. Example: price -5 gives an offer with effect 5
             ' and a plu with price 0.
             If ArtCodCassaTipo = ArtCodiceCassa_Tipo.CodCassaOfferta Then
@@ -623,7 +623,7 @@ Partial Public Class SysEVO
                                   OffertaDettaglio_CodTipoValoreAttivazione.ValQty,
                                   String.Empty,
                                   CDate(drArtCodCassa("RaccoltaFidelity_DataInizio")),
-                                  CDate(drArtCodCassa("RaccoltaFidelity_DataFineRitiroPremi")),
+                                  CDate(drArtCodCassa("RaccoltaFidelity_DataFine")),
                                   1, 1, Math.Abs(.Prezzo), 0, 0, 0, 0, 0, 0, 0, 0)
                     ' Zeroing the price here also makes the Stato at 587 come out as OpzioneNO
                     ' for this code.

@@ -337,9 +337,9 @@ Public Class Wincor_Ugalaxy
 				Record.Append("00000000")						' QI max value numerico
 				Record.Append("99999999")						' QI min value numerico
 				Record.Append("00000001")						' QI step value numerico
-				' The percentage is scaled by 10000 and truncated: 12.5 becomes 125000,
-				' written as "00125000".
-				Record.Append((Math.Truncate(CDec(DettaglioOff("ValRicompensa")) * 10000)).ToString("00000000"))	' Promotion reduction value É la percentuale di sconto espressa in Centesimi
+				' The percentage is in hundredths and truncated: 12.5 becomes 1250,
+				' written as "00001250".
+				Record.Append((Math.Truncate(CDec(DettaglioOff("ValRicompensa")) * 100)).ToString("00000000"))	' Promotion reduction value É la percentuale di sconto espressa in Centesimi
 
 			Case Enumerati.OffertaDettaglio_Tipo.SconoValore				' Bunddle Fixed price
 				Record.Append("BQ")											' Promotion Identifier

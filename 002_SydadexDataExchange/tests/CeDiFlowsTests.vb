@@ -56,6 +56,25 @@ Public Class CeDiFlowsTests
         Assert.Equal({"", "", "ST"}, {SenzaPrezzo(15), SenzaPrezzo(21), SenzaPrezzo(22)})
     End Sub
 
+    ' Magento: il prezzo è quello della riga del cluster del negozio (l'articolo di viewArticolo non ha PrezzoVendIvato).
+    <Fact>
+    Public Sub ECommMagento_PrezzoDallaRigaDelCluster()
+        Dim Art = Tabella("Articolo", "IDArt,Codice,EComm_DataUltimoUpdMov,EComm_FLAttivo,QtaGiacenza,QtaImpegnata,EComm_QtaSaleRemove",
+            {"IDArt", 1, "Codice", "A1", "EComm_DataUltimoUpdMov", "2026-12-01"})
+        Dim Prz = Tabella("Prezzi", "IDArt,IDClusterPrezzi,PrezzoVendIvato", {"IDArt", 1, "IDClusterPrezzi", 8, "PrezzoVendIvato", 5}, {"IDArt", 1, "IDClusterPrezzi", 7, "PrezzoVendIvato", 2.99})
+        Dim DS As New DataSet
+        DS.Tables.Add(Art) : DS.Tables.Add(Prz)
+        DS.Relations.Add("Articoli_PrezziVendita", Art.Columns("IDArt"), Prz.Columns("IDArt"), False)
+        Dim PV As New PuntiVendita.PuntoVendita
+        PV.SetDefault() : PV.IDClusterPrezzi = 7
+        Dim Dir = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())
+        Dim Exp As New ExportTPVariazioni(Nothing) With {.PuntoVendita = PV, .PathExport = Dir}
+        Exp.ExportInfoECommerce("7", "S1", DS, Nothing, ExportTPVariazioni.TipoECommerce.MagentoCMD, #12/1/2026#)
+        Dim Xml = XDocument.Load(Directory.GetFiles(Path.Combine(Dir, "00000007"), "*.XML").Single())
+        Directory.Delete(Dir, True)
+        Assert.Equal("2.99", Xml.Descendants("price").Single().Value)
+    End Sub
+
     <Fact>
     Public Sub TPListini_TracciatiAeC_ComeLiLeggeIlFlussoCeDi()
         Dim TPL As New TPListini(Nothing)

@@ -156,6 +156,10 @@ Public Class ReceiptImportsTests
         NetPos.Normalizza(FileDC, -1, False)
         Dim Quota = NetPos.dsScontrini.ScontrinoDettaglio.Single(Function(R) R.CodTipo = ScontrinoDettaglio_Tipo.eSconto)
         Assert.Equal({"8001", "-0.50"}, {Quota.Codice, Quota.Importo.ToString(Globalization.CultureInfo.InvariantCulture)})
+        ' Un modificatore 13 negativo è uno sconto (SD), come il 2 e il 4.
+        File.WriteAllLines(FileDC, {Inizio, Vendita("8001", "2.00", "0"), Riga("002", "V", "", "SCONTO", "13", "", "22", "-0.30"), Riga("200", "V", "15", "12", "26", "09", "31", "10", "1.70", "", "0", "1")})
+        NetPos.Normalizza(FileDC, -1, False)
+        Assert.Equal({CShort(OffertaDettaglio_Tipo.SD)}, NetPos.dsScontrini.ScontrinoDettaglio.Where(Function(R) R.Descrizione = "SCONTO").Select(Function(R) R.CodTipoOfferta))
 
         File.WriteAllLines(FileDC, {Inizio, Riga("004", "V", "8004", "RESO", "120", "1", "10", "0"), Vendita("8001", "200", "0")})
         Dim Procas As New ImportBelteNix

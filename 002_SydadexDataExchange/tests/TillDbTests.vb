@@ -65,6 +65,9 @@ Public Class TillDbTests
         Dim Dir = NuovaCartella()
         Dim Art = VarArt(), Off = Offerte(OffertaTestata_Stato.UsoAutomatico, OffertaDettaglio_Tipo.SconValSubtot, OffertaDettaglio_CodTipoEntitaAnag.PuntoVendita, 5D)
         Off.Tables("OffertaDettaglio").Rows(0)("ValAtt") = 30D
+        ' Un codice offerta a prezzo negativo dà l'offerta fidelity 40, valida fino alla fine della raccolta.
+        Riga(Art.Tables("Articolo_CodiciCassa"), "IDArt", 1, "IDArtCodCassa", 12, "Codice", "2900001", "CodTipo", ArtCodiceCassa_Tipo.CodCassaOfferta, "Prezzo", -5D,
+             "CodOffertaCassa", 40S, "RaccoltaFidelity_DataFine", #12/31/2026#, "RaccoltaFidelity_DataFineRitiroPremi", #1/31/2027#)
         Dim Export As New SysEVO With {.PuntoVendita = Negozio(), .VarArt = Art, .Offerte = Off, .PathExport = Dir}
         Export.ApplicaVarArt()
 
@@ -72,6 +75,7 @@ Public Class TillDbTests
         Dim Cod = CStr(Sql(Db, "SELECT CodiceArticolo FROM CodiceEAN WHERE EAN = '8001234567890'"))
         Assert.Equal("MELE", CStr(Sql(Db, $"SELECT Descrizione FROM Articoli WHERE Codice = '{Cod}'")))
         Assert.Equal(2.5, CDbl(Sql(Db, $"SELECT Valore FROM PrezziDiVendita WHERE CodiceArticolo = '{Cod}' AND NumeroPrezzo = 1")))
+        Assert.StartsWith("2026-12-31", CStr(Sql(Db, "SELECT DataFine FROM LegacyPromo WHERE CodiceOfferta = 40")))
         ' Lo sconto sul subtotale va nel file EvoPromo: 5.00 oltre 30.00, lunedì e mercoledì.
         Dim Promo = XDocument.Load(Directory.GetFiles(Dir, "EvoPromo*.XML").Single()).Descendants("Promozione").Single()
         Assert.Equal({"12", "true", "1010000", "30"}, {Promo.Element("CodicePromo").Value, Promo.Element("Controlli").Element("PromoAttiva").Value,

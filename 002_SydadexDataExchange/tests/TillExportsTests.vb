@@ -144,6 +144,11 @@ Public Class TillExportsTests
         Assert.StartsWith("000100012302" & "200123".PadLeft(13) & "00+0000349+", R(1))
         Assert.Equal("000100012311FARINA", R(4).TrimEnd())
         Assert.Equal(CStr(CInt(Articolo_CodStato.DaEliminare)), CStr(Art.Tables("Articolo").Rows(1)("CodStato")))
+        ' Prezzo 0 (né in bilancia né a listino, nessuna offerta): "+" come gli altri campi a zero.
+        Art = VarArt() : Art.Tables("Articolo_CodiciBilancia").Rows(0)("Prezzo") = 0D : Art.Tables("Articolo_PrezzoVendCluster").Rows(1)("PrezzoVendIvato") = 0D
+        M = New Mettler_WinShop(Art, OffertaBilancia(OffertaTestata_Stato.Creato), 1)
+        M.SetPathExport(Dir) : M.ApplicaVarArticolo()
+        Assert.StartsWith("000100012302" & "200123".PadLeft(13) & "00+0000000+", File.ReadAllLines(Path.Combine(Dir, Mettler_WinShop.VarArtFileName))(7))
         Directory.Delete(Dir, True)
     End Sub
 
@@ -219,6 +224,10 @@ Public Class TillExportsTests
         Assert.Contains("1010000" & "BQ" & "00000002" & "99999999" & "00000000" & "00000050", O(2))
         Assert.Equal(CShort(OffertaTestata_Stato.Variata), Off.Tables("OffertaTestata").Rows(0)("CodStato"))
         Assert.Equal(CShort(Articolo_CodStato.DaEscludereDaVarianti), Art.Tables("Articolo").Rows(1)("CodStato"))
+        ' Sconto percentuale in centesimi: 12.5 % va come 1250.
+        W.Offerte = Offerte(OffertaTestata_Stato.Nuova, OffertaDettaglio_Tipo.SconPerc, OffertaDettaglio_CodTipoEntitaAnag.Articoli, 12.5D)
+        W.ApplicaVarArt()
+        Assert.Contains("LQ" & "00000000" & "99999999" & "00000001" & "00001250", File.ReadAllLines(Path.Combine(Dir, Wincor_Ugalaxy.OfferteFileName)).Last())
         Directory.Delete(Dir, True)
     End Sub
 
