@@ -477,12 +477,12 @@ Partial Public Class ImportDocAcqForn
                     drDocAcqRiga("AliquotaIVA") = AliquotaIVA
                     drDocAcqRiga("FLOrdinabile") = True
                     drDocAcqRiga("CodTipoListino") = DocAcqRiga_TipoPrezzo.BASE.ToString("D")
-                    drDocAcqRiga("CostoNettoSconti") = CostoListino
+                    drDocAcqRiga("CostoNettoSconti") = CostoNetto
                     drDocAcqRiga("CostoAggVal") = Decimal.Zero
                     drDocAcqRiga("CostoAggPerc") = Decimal.Zero
                     drDocAcqRiga("ScontoVal") = Decimal.Zero
                     drDocAcqRiga("ScontoPerc") = Sc1
-                    drDocAcqRiga("Costo") = CostoNetto
+                    drDocAcqRiga("Costo") = CostoListino
                     drDocAcqRiga("IDUnitaMisuraAcq") = 1
                     ' The quantity is in hundredths, so "1250" is 12.50.
                     drDocAcqRiga("Quantita") = Decimal.Divide(Decimal.Parse(Campi(10)), 100)

@@ -147,9 +147,9 @@ Partial Public Class ImportDocAcqForn
                             Dim Qta As Decimal = Decimal.Parse(sLine.Substring(30, 9), Globalization.NumberStyles.Any, Globalization.CultureInfo.InvariantCulture)
 
                             ' Builds the discount text in "0.00+0.00" form with invariant dots.
-                            ' Each part is the four-digit field at 65 with two implied decimals,
-                            ' so "1000" gives "10.00+10.00".
-                            Dim Sconti As String = (Decimal.Divide(Decimal.Parse(sLine.Substring(65, 4)), 100).ToString("##0.00", Globalization.CultureInfo.InvariantCulture) &
+                            ' The parts are the four-digit fields at 61 and 65 with two implied
+                            ' decimals, so "1000" and "0000" give "10.00+0.00".
+                            Dim Sconti As String = (Decimal.Divide(Decimal.Parse(sLine.Substring(61, 4)), 100).ToString("##0.00", Globalization.CultureInfo.InvariantCulture) &
                                                     "+" &
                                                     Decimal.Divide(Decimal.Parse(sLine.Substring(65, 4)), 100).ToString("##0.00", Globalization.CultureInfo.InvariantCulture))
 
@@ -421,7 +421,7 @@ Partial Public Class ImportDocAcqForn
                                 Case "02"
                                     If CurrDataRowTestata IsNot Nothing Then
                                         'Dati riga
-                                        Dim CodArt As String = sLine.Substring(7, 16).Trim
+                                        Dim CodArt As String = sLine.Substring(7, 15).Trim
                                         Dim CodEan As String = sLine.Substring(137, 13).Trim
                                         Dim Descrizione As String = sLine.Substring(22, 30).Trim
 

@@ -145,10 +145,10 @@ Partial Public Class ImportDocAcqForn
                             Dim vum = UMacq.GetItem(IDUMacq)
 
                             CodVendita_ar = New String() {}
-                            ' The fourteen 13-character barcode slots start at offset 152 (139
-                            ' + 1 × 13), not 139, and the last ends at offset 334, so any line
-                            ' shorter than 334 characters makes Substring throw.
-                            For fxt = 1 To 14
+                            ' The fourteen 13-character barcode slots start at offset 139, right
+                            ' after the quantity, and the last ends at offset 321, so any line
+                            ' shorter than 321 characters makes Substring throw.
+                            For fxt = 0 To 13
                                 CodVendita = strLine.Substring(139 + (fxt * 13), 13).Trim.TrimStart("0"c)
 
                                 ' After leading zeros are stripped, an 11-digit code gets one
@@ -378,9 +378,9 @@ Partial Public Class ImportDocAcqForn
                         Sconti_ar(3) = strLine.Substring(112, 4).TrimStart("0"c).Trim
                         Sconti_ar(4) = strLine.Substring(116, 4).TrimStart("0"c).Trim
 
-                        ' Only the first three discounts are used. They are joined with "+",
-                        ' so "1000", "0550", "0000" give "10+5.5".
-                        For fxt = 0 To 2
+                        ' All five discounts are used. They are joined with "+", so "1000",
+                        ' "0550", "0000" give "10+5.5".
+                        For fxt = 0 To 4
                             If Not String.IsNullOrEmpty(Sconti_ar(fxt)) Then
                                 If Not String.IsNullOrEmpty(ScontoPerc_Str) Then ScontoPerc_Str &= "+"
                                 ScontoPerc_Str &= (Decimal.Parse(Sconti_ar(fxt)) / 100).ToString(CultureInfo.InvariantCulture)

@@ -59,7 +59,7 @@ Partial Public Class ImportDocAcqForn
       ' timestamp is taken as the cash-code transcoding file.
       For Each fileT As String In fileTrovati
         fileTObj = FileIO.FileSystem.GetFileInfo(fileT)
-        If fileTObj.CreationTime > fileTObj_MaxDateTime Then
+        If fileTObj.LastWriteTime > fileTObj_MaxDateTime Then
           FullFileName_DDMOV = fileT
           fileTObj_MaxDateTime = fileTObj.LastWriteTime
         End If
@@ -532,12 +532,11 @@ Partial Public Class ImportDocAcqForn
 
           If _Articolo.CodTipoVendArt = Enumerati.Articolo_TipoVend.ACollo Then
             ' Per-piece quantities are truncated to whole units: "000001250" gives 12.5, which
-            ' becomes 12. Other sale types keep the full amount in QtaMisura and set Quantita to
-            ' 0, not 1.
+            ' becomes 12. Other sale types keep the full amount in QtaMisura.
             drI.Item("Quantita") = Math.Truncate(Decimal.Divide(Decimal.Parse(sLine.Substring(47, 9)), 100))
             drI.Item("QtaMisura") = 0D
           Else
-            drI.Item("Quantita") = 0D
+            drI.Item("Quantita") = 1D
             drI.Item("QtaMisura") = Decimal.Divide(Decimal.Parse(sLine.Substring(47, 9)), 100)
           End If
           drI.Item("FLEsportato") = False

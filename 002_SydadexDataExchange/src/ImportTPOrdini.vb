@@ -430,8 +430,8 @@ Public Class ImportTPOrdini
 
                 If oDocVendRiga.CodTipo = Sydadex.Base.Enumerati.DocVendRiga_Tipo.Articolo Then
 
-                  ' Store layout: the article code is field 2, with no till-code fallback.
-                  oDocVendRiga.IDArt = _Articoli.GetItemID(sCampi(2))
+                  ' Store layout: the article code is field 3, with no till-code fallback.
+                  oDocVendRiga.IDArt = _Articoli.GetItemID(sCampi(3))
 
                   If oDocVendRiga.IDArt = -1 Then
                     WriteLog(LevelType.Warning, LoggerType.File, $"Record Riga Ordine Scartata 'Articolo NON identificato': '{sLine}'", Nothing, Nothing)

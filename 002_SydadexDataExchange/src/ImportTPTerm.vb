@@ -963,9 +963,9 @@ Public Class ImportTPTerm
 									Prezzo = Decimal.Divide(Decimal.Parse(strValues(7 + 1 + 1).Trim), 100) 'Divido euro per 100  
 									QtaVend = Decimal.Divide(Decimal.Parse(strValues(7).Trim), 1000)            'Quantita espressa * 1000
 
-									' At least 12 fields are required; the description is then
+									' At least 11 fields are required; the description is then
 									' read from index 10.
-									If strValues.GetUpperBound(0) >= 11 Then
+									If strValues.GetUpperBound(0) >= 10 Then
 										DescrArtNotFound = strValues(7 + 1 + 1 + 1).Trim
 									Else
 										DescrArtNotFound = String.Empty

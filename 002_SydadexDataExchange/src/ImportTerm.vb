@@ -894,7 +894,7 @@ Public Class ImportTerm
                                     Articolo = Articoli.GetItem(ArtCodiceCassa.IDArt)
                                     DocAcqRiga.CodVendita = DocAcqInfoTerm.CodiceCassa
                                     LastCodLetturaTerm = DocAcqInfoTerm.CodiceCassa
-                                ElseIf DocAcqInfoTerm.TipoCodArtLetto <> TipoCodArtLetto.CodiceArtForn Then
+                                ElseIf DocAcqInfoTerm.TipoCodArtLetto = TipoCodArtLetto.CodiceArtForn Then
                                     ' Non c'è nessuna informazione su cui puntare
                                     DocAcqRiga.CodVendita = String.Empty
                                     LastCodLetturaTerm = String.Empty

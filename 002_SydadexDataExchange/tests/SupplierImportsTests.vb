@@ -64,4 +64,23 @@ Public Class SupplierImportsTests
         Assert.Equal(0, CType(GetType(ImportDocAcqForn).GetMethod("Renvivo_GetDataTableCodiciCassa", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(Imp, {T}), DataTable).Rows.Count)
     End Sub
 
+    <Fact>
+    Public Sub DocMaiorana_SceglieIlFileTScrittoPerUltimo()
+        ' ReadDocMaiorana sceglie il T????????.TXT scritto per ultimo, poi si ferma alla connessione SQL Server.
+        ' Date future: su Mono CreationTime è il minore tra scrittura e cambio di stato, cioè adesso.
+        Dim Priv = BindingFlags.NonPublic Or BindingFlags.Instance
+        Dim Scelto = Function(Anni As Integer()) As Object
+                         Dim Dir = Cartella(), Imp = FormatterServices.GetUninitializedObject(GetType(ImportDocAcqForn))
+                         For i = 0 To 1
+                             File.WriteAllText(Path.Combine(Dir, $"T2024010{i}.TXT"), $"00000000{i} 8001234567897")
+                             File.SetLastWriteTime(Path.Combine(Dir, $"T2024010{i}.TXT"), New Date(Anni(i), 1, 1))
+                         Next
+                         Assert.ThrowsAny(Of Exception)(Sub() GetType(ImportDocAcqForn).GetMethod("ReadDocMaiorana", Priv).Invoke(Imp, {Path.Combine(Dir, "dtmov44v.dat")}))
+                         Directory.Delete(Dir, True)
+                         Return CType(GetType(ImportDocAcqForn).GetField("_dtCodiciCassa", Priv).GetValue(Imp), DataTable).Rows(0)("CodArtForn")
+                     End Function
+        ' Nell'ordine in cui la cartella li elenca, in uno dei due casi il più recente viene dopo.
+        Assert.Equal({"000000000", "000000001"}, {Scelto({2091, 2090}), Scelto({2090, 2091})})
+    End Sub
+
 End Class
