@@ -253,8 +253,8 @@ namespace ConsolidatoreLightFMW2
         }
 
         /// <summary>
-        /// This spreads percentage offers (effects 10, 20, 12, no delayed trigger) across
-        /// valid receipt items, in proportion to their share of TotaleArticoli(). Here the offer value is
+        /// This spreads percentage offers (effects 10, 20, 12, no delayed trigger) across valid
+        /// receipt items, in proportion to their share of TotaleArticoli(). Here the offer value is
         /// made positive up front, so shares are subtracted from prices.
         /// </summary>
         private int SpalmaOffertPercEmergenza2()

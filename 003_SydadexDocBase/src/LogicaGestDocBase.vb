@@ -266,7 +266,8 @@ Public Class LogicaGestDocBase
         End If
 
         Dim strCodTipoRighe() As String = New String() {DocVendRiga_Tipo.Merce.ToString("D"), _
-                                                        DocVendRiga_Tipo.FreccGiuInizio.ToString("D"), DocVendRiga_Tipo.FreccGiuFine.ToString("D")}
+                                                        DocVendRiga_Tipo.FreccGiuInizio.ToString("D"), _
+                                                        DocVendRiga_Tipo.FreccGiuFine.ToString("D")}
         Dim strFiltroRighe As String = String.Format("{0} IN ({1}) AND {2} <> 0", _
                                             "CodTipo", String.Join(",", strCodTipoRighe), _
                                             "Totale")
