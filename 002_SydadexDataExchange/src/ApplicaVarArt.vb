@@ -1118,9 +1118,9 @@ Public Class ApplicaVarArt
 
             Select Case PV.CodModelloEtichette
                 Case Enumerati.PuntoVendita_CodModelloEtichette.TeldarioProfimax
-                    ApplicaVarTeldarioProfimax(PV.ID, PV.IDClusterPrezzi, _VarArt, dsVariazioniOffEti)
+                    ApplicaVarTeldarioProfimax(PV.ID, PV.IDClusterPrezzi, dsVariazioniArtEti, dsVariazioniOffEti)
                 Case Enumerati.PuntoVendita_CodModelloEtichette.TeldarioProfimaxParam1
-                    ApplicaVarTeldarioProfimaxPers1(PV.ID, PV.IDClusterPrezzi, _VarArt, dsVariazioniOffEti)
+                    ApplicaVarTeldarioProfimaxPers1(PV.ID, PV.IDClusterPrezzi, dsVariazioniArtEti, dsVariazioniOffEti)
             End Select
 
         Catch ex As Exception
@@ -1152,8 +1152,16 @@ Public Class ApplicaVarArt
         Dim blnSuccess As Boolean = True
         Using PuntiVendita As New Anag.PuntiVendita(_DBParams)
 
-            ' _IDsPV is set only by FillDSVarArt. If a caller supplies VarArt and VarOff through
-            ' the properties without calling FillDSVarArt, this loop has no store list.
+            ' _IDsPV is normally set by FillDSVarArt. If a caller supplies VarArt and VarOff through
+            ' the properties without calling FillDSVarArt, the store list is loaded here with the same filter.
+            If _IDsPV Is Nothing Then
+                Dim strWhereCond As String = "Codice <> 0 AND FLMagEsterno = 0"
+                If _SelIDsPV IsNot Nothing AndAlso _SelIDsPV.Count <> 0 Then
+                    strWhereCond &= $" AND IDPV IN ({String.Join(",", _SelIDsPV)})"
+                End If
+                _IDsPV = PuntiVendita.GetItemIDs(strWhereCond, Nothing, 0)
+                _blnOnlyOnePV = _IDsPV.Count.Equals(1)
+            End If
             For i As Integer = 0 To _IDsPV.Count - 1
                 ' VB's And does not short-circuit, so every store is still processed after an
                 ' earlier one failed. The flag only stays True if all stores succeed.
