@@ -189,13 +189,15 @@ Partial Public Class BelteNix
 		'Importato
 		sb.Append("1!")
 
-		' Only Peso and QtaACollo add a field here. Other sale types add none.
+		' Peso and QtaACollo have their own codes here. Other sale types write 0.
 		Dim CodTipoVendArt As Articolo_TipoVend = CType(drArt.Item("CodTipoVendArt"), Articolo_TipoVend)
 		Select Case CodTipoVendArt
 			Case Articolo_TipoVend.Peso
 				sb.Append("3!")
 			Case Articolo_TipoVend.QtaACollo
 				sb.Append("6!")
+			Case Else
+				sb.Append("0!")
 		End Select
 
 		'Unita misura minima  acquisto qta
