@@ -504,11 +504,12 @@ Partial Public Class Ditron_NetPos
         'Prezzo o di sconto da applicare
         Select Case CodTipoOfferta
             ' Regalo, BuonoFedelta and PuntoFedelta write the reward as a whole number with no
-            ' scaling; only TipoPrima is in cents. A reward of 5 gives "000000005", or
-            ' "000000500" for TipoPrima.
+            ' scaling; only TipoPrima and PromozioneInValuta are in cents. A reward of 5 gives
+            ' "000000005", or "000000500" for those two.
             Case OffertaDettaglio_Tipo.Regalo
                 str.Append(ValRicompensa.ToString("000000000") & "!")
-            Case OffertaDettaglio_Tipo.TipoPrima
+            Case OffertaDettaglio_Tipo.TipoPrima,
+                OffertaDettaglio_Tipo.PromozioneInValuta
                 str.Append((Math.Truncate(ValRicompensa * 100)).ToString("000000000") & "!")
             Case OffertaDettaglio_Tipo.BuonoFedelta
                 str.Append(ValRicompensa.ToString("000000000") & "!")
