@@ -15,9 +15,9 @@ Public Class Mettler_WinShop
     End Sub
 
     ''' <summary>
-    ''' Record type 1 is 128 characters when CodTipo is one of the two weight types: counter 4,
-    ''' code 6, type 2, description 100, counter again 4, then 1+2+1+7+1. For any other CodTipo
-    ''' the weight character is left out.
+    ''' Record type 1 is 128 characters: counter 4, code 6, type 2, description 100, counter
+    ''' again 4, then 1+2+1+7+1. For any other CodTipo than the two weight types the weight
+    ''' character is a space.
     ''' </summary>
     Private Function GetRecordTipo1(ByRef drArt As DataRow, ByRef drArtPLUBilancia As DataRow) As String
         Dim sb As New Text.StringBuilder
@@ -37,6 +37,9 @@ Public Class Mettler_WinShop
 
             Case ArtCodiceBilancia_Tipo.Peso_LORDOP
                 sb.Append("1")
+
+            Case Else
+                sb.Append(Space(1))
 
         End Select
 
