@@ -131,16 +131,25 @@ Public Class ExportDocVendClienteFatt
         ' Each document is flagged right after its lines are handed to the writer. If a document
         ' throws, it stays unflagged and is picked up again on the next run, while the documents
         ' before it stay flagged.
-        For Each IDDocVendTestata As Long In Me._DocVendTestate.GetItemIDs(wh, ord)
-            Me.ExportTPDocCliente(IDDocVendTestata)
-            Me._DocVendTestate.SetFlagEsportato(IDDocVendTestata)
-        Next
-
-        ' _SW is shared across customers, so it must be closed and cleared before the next
-        ' customer opens its own file.
-        Me._SW.Close()
-        Me._SW.Dispose()
-        Me._SW = Nothing
+        Dim FineUltimoDoc As Long = Me._SW.BaseStream.Position
+        Try
+            For Each IDDocVendTestata As Long In Me._DocVendTestate.GetItemIDs(wh, ord)
+                Me.ExportTPDocCliente(IDDocVendTestata)
+                Me._DocVendTestate.SetFlagEsportato(IDDocVendTestata)
+                Me._SW.Flush()
+                FineUltimoDoc = Me._SW.BaseStream.Position
+            Next
+        Catch
+            Me._SW.Flush()
+            Me._SW.BaseStream.SetLength(FineUltimoDoc)
+            Throw
+        Finally
+            ' _SW is shared across customers, so it must be closed and cleared before the next
+            ' customer opens its own file.
+            Me._SW.Close()
+            Me._SW.Dispose()
+            Me._SW = Nothing
+        End Try
     End Sub
 
     Private Sub Export_PAM_Euritmo(ByVal IDDocVendTestata As Long)
@@ -333,6 +342,12 @@ Public Class ExportDocVendClienteFatt
                     End If
                     If CType(dr(Doc.DocVendRighe.Columns.DocRifCodTipo), Short) = 2 Then 'DDT
                         If CType(dr(Doc.DocVendRighe.Columns.DocRifIDClienteFattDest), Integer) = -1 Then 'Stesso cliente
+                            rs = dvt.Cliente_Nominativo
+                            ind = dvt.Cliente_Indirizzo
+                            loc = dvt.Cliente_Citta
+                            prov = dvt.Cliente_Provincia
+                            cap = dvt.Cliente_CAP
+                            naz = dvt.Cliente_SiglaNazione
                             EU_rif_Destinatario = dr(Doc.DocVendRighe.Columns.DocRifClienteFattInfoExport).ToString.Trim
                         Else
                             rs = dr(Doc.DocVendRighe.Columns.DocRifClienteFattDestNominativo).ToString.Trim
@@ -405,24 +420,35 @@ Public Class ExportDocVendClienteFatt
                            String.Format("{0} = {1:D}", Doc.DocVendTestate.Columns.FatturaPA_CodStatoTrasm, Base.Enumerati.FatturaPA_StatoTrasm.AttesaEsportazione) 'stato 998
         Dim ord As String = String.Format("{0}, {1}, {2}, {3}", Doc.DocVendTestate.Columns.CodPV, Doc.DocVendTestate.Columns.Data, Doc.DocVendTestate.Columns.CodTipo, Doc.DocVendTestate.Columns.Numero)
 
-        For Each IDDocVendTestata As Long In Me._DocVendTestate.GetItemIDs(wh, ord)
-            Me.Export_PAM_Euritmo(IDDocVendTestata)
-            Me._DocVendTestate.SetFlagExpClienteFatt(IDDocVendTestata)
-        Next
+        Dim FineUltimaFatt As Long = 0
+        Try
+            For Each IDDocVendTestata As Long In Me._DocVendTestate.GetItemIDs(wh, ord)
+                Me.Export_PAM_Euritmo(IDDocVendTestata)
+                Me._DocVendTestate.SetFlagExpClienteFatt(IDDocVendTestata)
+                Me._SW.Flush()
+                FineUltimaFatt = Me._SW.BaseStream.Position
+            Next
+        Catch
+            Me._SW.Flush()
+            Me._SW.BaseStream.SetLength(FineUltimaFatt)
+            Throw
+        Finally
+            Me._SW.Close()
+            Me._SW.Dispose()
+            Me._SW = Nothing
 
-        Me._SW.Close()
-        Me._SW.Dispose()
-        Me._SW = Nothing
+            If FileIO.FileSystem.GetFileInfo(Py_PathDest).Length > 0 Then
+                Dim PathDest As String = Me._ClienteFatt.DocVendExport_Path
+                If Not IO.Directory.Exists(PathDest) Then
+                    IO.Directory.CreateDirectory(PathDest)
+                End If
 
-        If FileIO.FileSystem.GetFileInfo(Py_PathDest).Length > 0 Then
-            Dim PathDest As String = Me._ClienteFatt.DocVendExport_Path
-            If Not IO.Directory.Exists(PathDest) Then
-                IO.Directory.CreateDirectory(PathDest)
+                PathDest = IO.Path.Combine(PathDest, String.Format("Invoice_{0:yyyyMMddHHmmss}.txt", Now))
+                FileIO.FileSystem.MoveFile(Py_PathDest, PathDest, True)
+            Else
+                IO.File.Delete(Py_PathDest)
             End If
-
-            PathDest = IO.Path.Combine(PathDest, String.Format("Invoice_{0:yyyyMMddHHmmss}.txt", Now))
-            FileIO.FileSystem.MoveFile(Py_PathDest, PathDest, True)
-        End If
+        End Try
     End Sub
 
     Private Sub Execute(ByVal IDClienteFatt As Integer)
