@@ -28,20 +28,29 @@ Public Class ExportInfoFatturePACentralizzazione : Inherits ExportTracciatiBase 
                 If String.IsNullOrEmpty(CodPV) Then
                     For Each dr As DataRow In _dtPuntiVendita.Rows
                         ' The name suffix is the current time yyMMddHHmmssfff read as a Long
-                        ' and written in base 36. An existing file with the same name is
-                        ' overwritten.
-                        Dim DestFileName As String = IO.Path.Combine(_PathRoot, String.Format("TPDocSede_{0}_{1}.txt", dr("Codice").ToString(), Stringhe.Base36Encode(Long.Parse(DateAndTime.Now.ToString("yyMMddHHmmssfff")))))
+                        ' and written in base 36. A name already present in the folder is not
+                        ' reused.
+                        Dim DestFileName As String = GetDestFileName(dr("Codice").ToString())
                         FileIO.FileSystem.CopyFile(TmpFullFileName, DestFileName, True)
                     Next
 
                 Else
-                    Dim DestFileName As String = IO.Path.Combine(_PathRoot, String.Format("TPDocSede_{0}_{1}.txt", CodPV, Stringhe.Base36Encode(Long.Parse(DateAndTime.Now.ToString("yyMMddHHmmssfff")))))
+                    Dim DestFileName As String = GetDestFileName(CodPV)
                     FileIO.FileSystem.CopyFile(TmpFullFileName, DestFileName, True)
                 End If
             End If
             FileIO.FileSystem.DeleteFile(TmpFullFileName)
         End If
     End Sub
+
+    Private Function GetDestFileName(ByVal CodPV As String) As String
+        Dim DestFileName As String
+        Do
+            DestFileName = IO.Path.Combine(_PathRoot, String.Format("TPDocSede_{0}_{1}.txt", CodPV, Stringhe.Base36Encode(Long.Parse(DateAndTime.Now.ToString("yyMMddHHmmssfff")))))
+            If Not FileIO.FileSystem.FileExists(DestFileName) Then Return DestFileName
+            System.Threading.Thread.Sleep(1)
+        Loop
+    End Function
 
     Private Sub ExportClientiFatt()
 
