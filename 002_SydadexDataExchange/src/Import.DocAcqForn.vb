@@ -101,7 +101,7 @@ Partial Public Class ImportDocAcqForn
                                 strDescArt = strRiga.Substring(162, 40).Trim
                                 decAliquota = Decimal.Parse(strRiga.Substring(120, 2), NumberStyles.Any, CultureInfo.InvariantCulture)
                                 ' Eleven digits with three implied decimals: "00000012500" is
-                                ' 12.5. The row keeps only the whole part (see Quantita).
+                                ' 12.5. The row keeps the full value (see Quantita).
                                 decQta = Decimal.Parse(strRiga.Substring(97, 11), NumberStyles.Any) / 1000
                                 ' Thirteen digits with four implied decimals: "0000000012345"
                                 ' is 1.2345.
@@ -182,8 +182,8 @@ Partial Public Class ImportDocAcqForn
                                     intIDUnitaMisura = oUnitaMisura.GetItemIDBySigla("PZ")
                                 End If
                                 rowRiga.Item("IDUnitaMisuraAcq") = intIDUnitaMisura
-                                ' The fraction is dropped: 12.750 becomes 12.
-                                rowRiga.Item("Quantita") = Math.Truncate(decQta)
+                                ' The fraction is kept: 12.750 stays 12.750.
+                                rowRiga.Item("Quantita") = decQta
                                 rowRiga.Item("QtaMisura") = 0D
 
                                 ' "S" at offset 202 sets CodOmaggio to 1, anything else 0.
@@ -371,9 +371,9 @@ Partial Public Class ImportDocAcqForn
                 rowRiga.Item("ScontoPerc") = String.Empty
                 rowRiga.Item("Costo") = decPrezzoSconti
                 rowRiga.Item("IDUnitaMisuraAcq") = 1
-                ' Parsed with the thread's current culture, not the it-IT culture used for the
+                ' Parsed with the same it-IT culture used for the
                 ' price.
-                rowRiga.Item("Quantita") = Decimal.Parse(aCampi(3).Trim)
+                rowRiga.Item("Quantita") = Decimal.Parse(aCampi(3).Trim, culture)
                 rowRiga.Item("QtaMisura") = 0D
                 rowRiga.Item("FLEsportato") = False
                 rowRiga.Item("Nota") = String.Empty
