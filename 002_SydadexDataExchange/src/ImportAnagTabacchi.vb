@@ -323,19 +323,19 @@ Public Class ImportAnagTabacchi
                     ImportZucchetti()
             End Select
 
-            _Configurazioni.Dispose()
-            _Categorie.Dispose()
-            _HoReCaReparti.Dispose()
-            _Articoli.Dispose()
-            _ArticoloCodiciCassa.Dispose()
-            _ArtPrezziVendCluster.Dispose()
-            _ArticoloStoricoPrezziVend.Dispose()
-            _ArtPVHoReCa.Dispose()
-            _ArticoliForn.Dispose()
         Catch ex As Exception
             Log.WriteLog(Log.LevelType.DBG_FATAL, Log.LoggerType.Sydadex, ex.Message, Nothing, Nothing)
             Log.WriteLog(Log.LevelType.DBG_FATAL, Log.LoggerType.ErrorException, Nothing, ex, Nothing)
         Finally
+            _Configurazioni?.Dispose()
+            _Categorie?.Dispose()
+            _HoReCaReparti?.Dispose()
+            _Articoli?.Dispose()
+            _ArticoloCodiciCassa?.Dispose()
+            _ArtPrezziVendCluster?.Dispose()
+            _ArticoloStoricoPrezziVend?.Dispose()
+            _ArtPVHoReCa?.Dispose()
+            _ArticoliForn?.Dispose()
             Log.WriteLog(Log.LevelType.DBG_INFO, Log.LoggerType.Sydadex, "Fine Importazione Anagrafica Tabacchi", Nothing, Nothing)
         End Try
     End Sub
