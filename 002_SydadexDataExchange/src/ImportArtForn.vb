@@ -2436,7 +2436,7 @@ Public Class ImportArtForn
 
                     ' Gestione Articolo ArtForn, riga nuova o aggiornamento
                     '=================================================================
-                    CreateSupplierArt(CodArtForn, CInt(Row("010")))
+                    CreateSupplierArt(CodArtForn, If(String.IsNullOrEmpty(Row("010").ToString), 1, CInt(Row("010"))))
 
                     ' Moves the barcode of the row onto the resolved article when it belongs
                     ' to another one.
