@@ -50,6 +50,7 @@ Partial Public Class ImportDocAcqForn
         Dim UMMan As New UnitaMisura(_DBParams)
         ' Resolved once before the loop. Every line of this format is bought in pieces.
         IDMisuraAcq = UMMan.GetItemIDBySigla("PZ")
+        CType(UMMan, IDisposable).Dispose()
         Dim sr As StreamReader = New StreamReader(FullFileName)
         Try
             Do
