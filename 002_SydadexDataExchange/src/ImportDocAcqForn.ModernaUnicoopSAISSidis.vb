@@ -330,9 +330,9 @@ Partial Public Class ImportDocAcqForn
                             DocAcqRiga("Quantita") = Decimal.Parse(vSplitted(5), Globalization.NumberStyles.Any, CultureIT)
                             DocAcqRiga("QtaMisura") = 0D
                         Else
-                            ' For sale types other than AZeroPerMille, Quantita is 0 and the
+                            ' For sale types other than AZeroPerMille, Quantita is 1 and the
                             ' amount goes into QtaMisura.
-                            DocAcqRiga("Quantita") = 0D
+                            DocAcqRiga("Quantita") = 1D
                             DocAcqRiga("QtaMisura") = Decimal.Parse(vSplitted(5), Globalization.NumberStyles.Any, CultureIT)
                         End If
                         DocAcqRiga("FLEsportato") = False
