@@ -175,9 +175,9 @@ Partial Public Class ImportDocAcqForn
                                 DocAcqRiga("CostoNettoSconti") = _Costo
                                 DocAcqRiga("Costo") = _Costo
                                 DocAcqRiga("IDUnitaMisuraAcq") = IDUMAcq1
-                                ' Quantity keeps only its integer part. A field of 00012750 gives
-                                ' 12.75 and is stored as 12.
-                                DocAcqRiga("Quantita") = Math.Truncate(_Qta)
+                                ' Quantity keeps its three decimals. A field of 00012750 gives
+                                ' 12.75 and is stored as 12.75.
+                                DocAcqRiga("Quantita") = _Qta
                                 DocAcqRiga("QtaMisura") = 0D
                                 ' Only N marks a paid line. Any other character, a blank included,
                                 ' sets CodOmaggio to 1.
@@ -359,7 +359,10 @@ Partial Public Class ImportDocAcqForn
         End Using
         ' The PZ unit is resolved once. Every line is bought in pieces, and new articles are
         ' created with this unit.
-        Dim IDUMPezzi As Integer = New Anag.UnitaMisura(_DBParams).GetItemIDBySigla("PZ")
+        Dim IDUMPezzi As Integer
+        Using oUMPezzi As New Anag.UnitaMisura(_DBParams)
+            IDUMPezzi = oUMPezzi.GetItemIDBySigla("PZ")
+        End Using
         Using sr As New StreamReader(FullFileName)
             While True
                 Dim currentLineText As String = sr.ReadLine()
