@@ -34,7 +34,10 @@ Partial Public Class ImportDocAcqForn
         End Using
 
         ' Looked up once per file. Every line of this format is bought in pieces.
-        Dim UMStandard As Integer = (New Sydadex.Anag.UnitaMisura(_DBParams)).GetItemIDBySigla("PZ")
+        Dim UMStandard As Integer
+        Using objUMStandard As New Sydadex.Anag.UnitaMisura(_DBParams)
+            UMStandard = objUMStandard.GetItemIDBySigla("PZ")
+        End Using
 
         Using sr As New StreamReader(FullFileName)
             Do
