@@ -555,7 +555,7 @@ Partial Public Class ImportFlussiCeDi
 
 									Case "04"  ' SCONTO PERCENTUALE
 
-										MyDettaglio.CodTipo = Sydadex.Base.Enumerati.OffertaDettaglio_Tipo.Omaggio
+										MyDettaglio.CodTipo = Sydadex.Base.Enumerati.OffertaDettaglio_Tipo.Sconto_Perc
 										MyDettaglio.CodTipoValAtt = Sydadex.Base.Enumerati.OffertaDettaglio_CodTipoValoreAttivazione.Fisso
 										MyDettaglio.ValAtt = 1
 										MyDettaglio.ValAttStep = 1
