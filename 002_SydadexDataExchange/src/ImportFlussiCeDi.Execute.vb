@@ -62,6 +62,7 @@ Partial Public Class ImportFlussiCeDi
 
 		' With None or any unlisted value no import runs, but the folder is still created and the
 		' collections are still disposed.
+		Try
 		Select Case _CeDi
 			Case TipoCeDi.UniCoop
 				Elrilin()
@@ -85,8 +86,9 @@ Partial Public Class ImportFlussiCeDi
             Case TipoCeDi.OBLEREXCentroSud
                 OBLEREXCentroSudNew()
         End Select
-
-        DisposeCollectionClasses()
+        Finally
+            DisposeCollectionClasses()
+        End Try
 	End Sub
 
 	Public Sub New(ByVal DBParams As MSSqlServer.DBParams)
