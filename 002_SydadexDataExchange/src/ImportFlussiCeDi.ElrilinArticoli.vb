@@ -446,7 +446,7 @@ Partial Public Class ImportFlussiCeDi
 
 					Catch ex As Exception
 
-						Log.WriteLog(Log.LevelType.Info, Log.LoggerType.Sistema, String.Format("Errore unione articoli ID Sorg '{0}' ID Dest '{1}'", intIDArt, NuovoArtCodCass), Nothing, Nothing)
+						Log.WriteLog(Log.LevelType.Info, Log.LoggerType.Sistema, String.Format("Errore unione articoli ID Sorg '{0}' ID Dest '{1}'", intIDArt, NuovoArtCodCass.IDArt), Nothing, Nothing)
 						Log.WriteLog(Log.LevelType.Debug, Log.LoggerType.Exception, Nothing, ex, Nothing)
 
 					End Try
