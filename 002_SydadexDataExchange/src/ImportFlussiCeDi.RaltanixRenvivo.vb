@@ -141,11 +141,14 @@ Partial Public Class ImportFlussiCeDi
         ' The helper methods read _RaltanixDBConn, so it is usable only between this open and
         ' the Close below. The ACE OLEDB 12.0 provider must be installed.
         _RaltanixDBConn = OleDBArc.OpenDBConn(ConnStr)
-        ' OleDB
-        Raltanix_OfferteTestata()
-        _RaltanixDBConn.Close()
-        _RaltanixDBConn.Dispose()
-        _RaltanixDBConn = Nothing
+        Try
+            ' OleDB
+            Raltanix_OfferteTestata()
+        Finally
+            _RaltanixDBConn.Close()
+            _RaltanixDBConn.Dispose()
+            _RaltanixDBConn = Nothing
+        End Try
     End Sub
 
 #End Region
