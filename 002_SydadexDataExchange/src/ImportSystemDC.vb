@@ -351,7 +351,9 @@ Partial Friend Class ImportSystemDC
         ' This retypes whichever sale or return row was added last for this receipt; none of the
         ' withdrawal record's own fields are read. _drLastVend is reset to Nothing at each new
         ' header.
-        _drLastVend.CodTipo = Int16.Parse(Enumerati.ScontrinoDettaglio_Tipo.RitiroPremio.ToString("D"))
+        If _drLastVend IsNot Nothing Then
+            _drLastVend.CodTipo = Int16.Parse(Enumerati.ScontrinoDettaglio_Tipo.RitiroPremio.ToString("D"))
+        End If
     End Sub
 
     ''' <summary>
@@ -491,6 +493,7 @@ Partial Friend Class ImportSystemDC
                     ' list. For example: [IDScontrino] = 57 AND [CodTipo] = n AND [CodStato] = n
                     ' AND [Codice] IN ('800','801'). The enum values are written as numbers via
                     ' {1:D}.
+                    If Not String.IsNullOrEmpty(sFilterArticoliConLegameMIX) Then
                     sFilterArticoliConLegameMIX = String.Format("[{0}] = {1} AND ", _
                                                                NameOf(dsScontrini.ScontrinoDettaglioRow.IDScontrino), _
                                                                _drTestata.IDScontrino) & _
@@ -513,6 +516,7 @@ Partial Friend Class ImportSystemDC
                         ' is the CodiceMIX column.
                         drArt("CodiceMix") = String.Format("|{0}|", drDettaglio.CodiceMIX)
                     Next
+                    End If
                 Case 13, 15
                     drDettaglio.CodTipo = Int16.Parse(Enumerati.ScontrinoDettaglio_Tipo.Senza.ToString("D"))
                     drDettaglio.Codice = String.Empty
