@@ -293,18 +293,20 @@ Public Class ImportTPOrdini
     _ArticoloCodiciCassa = New Anag.Articoli.ArtCodiciCassa(_DBParams)
     _ArticoloPrezziVendCluster = New Anag.Articoli.ArtPrezziVendCluster(_DBParams)
 
-    For Each sFile In FileIO.FileSystem.GetFiles(sClienteImportPath, FileIO.SearchOption.SearchTopLevelOnly, "TPOrdini*.txt")
-      Execute(ClienteFatt, sFile)
-    Next
-
-    _ClienteFattDestinazioni.Dispose() : _ClienteFattDestinazioni = Nothing
-    _DocVendTestate.Dispose() : _DocVendTestate = Nothing
-    _DocVendRighe.Dispose() : _DocVendRighe = Nothing
-    _AliquoteIVA.Dispose() : _AliquoteIVA = Nothing
-    _UnitaMisura.Dispose() : _UnitaMisura = Nothing
-    _Articoli.Dispose() : _Articoli = Nothing
-    _ArticoloCodiciCassa.Dispose() : _ArticoloCodiciCassa = Nothing
-    _ArticoloPrezziVendCluster.Dispose() : _ArticoloPrezziVendCluster = Nothing
+    Try
+      For Each sFile In FileIO.FileSystem.GetFiles(sClienteImportPath, FileIO.SearchOption.SearchTopLevelOnly, "TPOrdini*.txt")
+        Execute(ClienteFatt, sFile)
+      Next
+    Finally
+      _ClienteFattDestinazioni.Dispose() : _ClienteFattDestinazioni = Nothing
+      _DocVendTestate.Dispose() : _DocVendTestate = Nothing
+      _DocVendRighe.Dispose() : _DocVendRighe = Nothing
+      _AliquoteIVA.Dispose() : _AliquoteIVA = Nothing
+      _UnitaMisura.Dispose() : _UnitaMisura = Nothing
+      _Articoli.Dispose() : _Articoli = Nothing
+      _ArticoloCodiciCassa.Dispose() : _ArticoloCodiciCassa = Nothing
+      _ArticoloPrezziVendCluster.Dispose() : _ArticoloPrezziVendCluster = Nothing
+    End Try
 
   End Sub
 
@@ -542,20 +544,22 @@ Public Class ImportTPOrdini
     _ArticoloCodiciCassa = New Anag.Articoli.ArtCodiciCassa(_DBParams)
     _ArticoloPrezziVendCluster = New Anag.Articoli.ArtPrezziVendCluster(_DBParams)
 
-    For Each sFile In FileIO.FileSystem.GetFiles(sPuntoVenditaImportPath, FileIO.SearchOption.SearchTopLevelOnly, "TPOrdini*.txt")
-      Execute(PuntoVendita, sFile)
-    Next
-
-    _PuntiVendita.Dispose() : _PuntiVendita = Nothing
-    _ClientiFatt.Dispose() : _ClientiFatt = Nothing
-    _ClienteFattDestinazioni.Dispose() : _ClienteFattDestinazioni = Nothing
-    _DocVendTestate.Dispose() : _DocVendTestate = Nothing
-    _DocVendRighe.Dispose() : _DocVendRighe = Nothing
-    _AliquoteIVA.Dispose() : _AliquoteIVA = Nothing
-    _UnitaMisura.Dispose() : _UnitaMisura = Nothing
-    _Articoli.Dispose() : _Articoli = Nothing
-    _ArticoloCodiciCassa.Dispose() : _ArticoloCodiciCassa = Nothing
-    _ArticoloPrezziVendCluster.Dispose() : _ArticoloPrezziVendCluster = Nothing
+    Try
+      For Each sFile In FileIO.FileSystem.GetFiles(sPuntoVenditaImportPath, FileIO.SearchOption.SearchTopLevelOnly, "TPOrdini*.txt")
+        Execute(PuntoVendita, sFile)
+      Next
+    Finally
+      _PuntiVendita.Dispose() : _PuntiVendita = Nothing
+      _ClientiFatt.Dispose() : _ClientiFatt = Nothing
+      _ClienteFattDestinazioni.Dispose() : _ClienteFattDestinazioni = Nothing
+      _DocVendTestate.Dispose() : _DocVendTestate = Nothing
+      _DocVendRighe.Dispose() : _DocVendRighe = Nothing
+      _AliquoteIVA.Dispose() : _AliquoteIVA = Nothing
+      _UnitaMisura.Dispose() : _UnitaMisura = Nothing
+      _Articoli.Dispose() : _Articoli = Nothing
+      _ArticoloCodiciCassa.Dispose() : _ArticoloCodiciCassa = Nothing
+      _ArticoloPrezziVendCluster.Dispose() : _ArticoloPrezziVendCluster = Nothing
+    End Try
 
   End Sub
 
