@@ -621,6 +621,7 @@ Public Class InterfacciamentoIlConto
             _DBConnDocSospesi = OleDBArc.OpenDBConn(DBFullFileName, _
                                                     "Microsoft.ACE.OLEDB.12.0", _
                                                     "Jet OLEDB:Database Password=" & DBPwd & ";")
+            Try
             Sql = "SELECT * FROM DocumentiTesta WHERE TipoDocumento = 4 "
             'Condizione
             If _dtUltimaDataImportDocVend <> #1/1/1900# Then
@@ -639,9 +640,11 @@ Public Class InterfacciamentoIlConto
                                  CType(dr("SaldoContante"), Decimal), _
                                  0)
             Next
+            Finally
             _DBConnDocSospesi.Close()
             _DBConnDocSospesi.Dispose()
             _DBConnDocSospesi = Nothing
+            End Try
         End If
     End Sub
 
@@ -691,7 +694,7 @@ Public Class InterfacciamentoIlConto
                                   dr("Telefono").ToString.ToUpper.Trim, _
                                   dr("CodiceDestinatario").ToString.ToUpper.Trim, _
                                   dr("EMailPEC").ToString.ToUpper.Trim, _
-                                  CType(dr("ApplicazioneIVA"), Integer))
+                                  If(IsDBNull(dr("ApplicazioneIVA")), 0, CType(dr("ApplicazioneIVA"), Integer)))
                 Case 10  'Scontrino non fiscale
                     ImportScontrino(CType(dr("IDChiusura"), Integer), _
                                     CType(dr("NumeroDocumento"), Integer), _
