@@ -221,6 +221,7 @@ Friend Class MemorizzaScontrini
       If disposing Then
         If Me._RegistratoriCassa IsNot Nothing Then Me._RegistratoriCassa.Dispose() : Me._RegistratoriCassa = Nothing
         If Me._OperatoriRegistratoreCassa IsNot Nothing Then Me._OperatoriRegistratoreCassa.Dispose() : Me._OperatoriRegistratoreCassa = Nothing
+        If Me._TendersRegistratoreCassa IsNot Nothing Then Me._TendersRegistratoreCassa.Dispose() : Me._TendersRegistratoreCassa = Nothing
         If Me._RepartiCassa IsNot Nothing Then Me._RepartiCassa.Dispose() : Me._RepartiCassa = Nothing
         If Me._RaccolteFidelity IsNot Nothing Then Me._RaccolteFidelity.Dispose() : Me._RaccolteFidelity = Nothing
       End If
