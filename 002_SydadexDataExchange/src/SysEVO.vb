@@ -1337,6 +1337,7 @@ Partial Public Class SysEVO
                     .QuoteChar = """"c
                 }
 
+                Try
                 _xtw.WriteStartDocument()
                 _xtw.WriteStartElement("EvoPromoDb")
 
@@ -2023,6 +2024,13 @@ Partial Public Class SysEVO
                 _xtw.Close()
                 _xtw.Dispose()
                 _xtw = Nothing
+                Finally
+                    If _xtw IsNot Nothing Then
+                        _xtw.Close()
+                        _xtw = Nothing
+                        FileIO.FileSystem.DeleteFile(PathSaveFile)
+                    End If
+                End Try
 
                 ' The file name carries a timestamp down to five fractional second digits, so
                 ' repeated exports do not overwrite each other.
@@ -2284,6 +2292,7 @@ Partial Public Class SysEVO
             .QuoteChar = """"c
         }
 
+        Try
         _xtw.WriteStartDocument()
         _xtw.WriteStartElement("EvoPromoDb")
 
@@ -2347,6 +2356,13 @@ Partial Public Class SysEVO
         _xtw.Close()
         _xtw.Dispose()
         _xtw = Nothing
+        Finally
+            If _xtw IsNot Nothing Then
+                _xtw.Close()
+                _xtw = Nothing
+                FileIO.FileSystem.DeleteFile(PathSaveFile)
+            End If
+        End Try
 
         ' The promo XML is kept only when at least one subtotal detail was processed.
         ' Otherwise the temporary file is deleted, so no empty promo file reaches the export
