@@ -443,6 +443,7 @@ Public Class SysEVOSQLite
                    BaseID = MinID + 1
                End If
            Loop
+           Rd.Close()
 
            ' No rows were read, so the table is empty and numbering starts at 1.
            If BaseID = -1 Then
@@ -561,6 +562,7 @@ Public Class SysEVOSQLite
                        BaseID = MinID + 1
                    End If
                Loop
+               Rd.Close()
 
                If BaseID = -1 Then
                    BaseID = 1
@@ -676,6 +678,7 @@ Public Class SysEVOSQLite
                    BaseID = MinID + 1
                End If
            Loop
+           Rd.Close()
 
            If BaseID = -1 Then
                BaseID = 1
@@ -1437,6 +1440,7 @@ Public Class SysEVOSQLite
            ' Every public method opens this connection and sets it back to Nothing at the end.
            ' The private helpers read _SqlLiteDBConn, so they only work in between.
            _SqlLiteDBConn = _SQLiteDB.OpenDBConn(_strSqlLiteDBFullFileName)
+           Try
 
            ' This is a DataTable.Select filter, not a sort. Only headers whose CodStato is one of
            ' these three states are processed, and the states are written as numbers through
@@ -1522,9 +1526,17 @@ Public Class SysEVOSQLite
            'Rimuovo articoli senza collegamento a codice cassa
            EliminaArtEVOSenzaCodiciCassa()
 
+           Catch
+               Try
+                   _SQLiteDB.ExecuteNonQuery("rollback", _SqlLiteDBConn)
+               Catch
+               End Try
+               Throw
+           Finally
            _SqlLiteDBConn.Close()
            _SqlLiteDBConn.Dispose()
            _SqlLiteDBConn = Nothing
+           End Try
        End Sub
 
        ''' <summary>
@@ -1679,6 +1691,15 @@ Public Class SysEVOSQLite
            Catch ex As Exception
                Log.WriteLog(Log.LevelType.Error, Log.LoggerType.File, ex.Message)
                Log.WriteLog(Log.LevelType.Error, Log.LoggerType.Event, , ex)
+               If _SqlLiteDBConn IsNot Nothing Then
+                   Try
+                       _SQLiteDB.ExecuteNonQuery("rollback", _SqlLiteDBConn)
+                   Catch
+                   End Try
+                   _SqlLiteDBConn.Close()
+                   _SqlLiteDBConn.Dispose()
+                   _SqlLiteDBConn = Nothing
+               End If
            End Try
            Log.WriteLog(Log.LevelType.Status, Log.LoggerType.File, "Fine scrittura informazioni Fidelity su DB System (SQLite).")
        End Sub
