@@ -543,13 +543,14 @@ Partial Public Class TPDocPV_Export
 
         ' For the head-office file, the first pass takes transfers addressed to this store whose
         ' number is outside the prefix block. The second pass below takes those inside the block
-        ' that this store sent or received. The store file takes only numbers inside the block. In
-        ' every case only transfers in state Inviata are selected.
+        ' that this store sent or received. The store file takes only numbers inside the block that
+        ' this store sent or received. In every case only transfers in state Inviata are selected.
         If SedePV Then
             Where &= String.Format(" AND NOT {0} BETWEEN {1} AND {2} AND {3} = {4} AND ", "Numero", MinNum, MaxNum, "IDPVDest", PuntoVendita.ID) &
                      String.Format("{0} = {1:D}", "CodStato", DocTrasfMerciTestate_Stato.Inviata)
         Else
-            Where &= String.Format(" AND {0} BETWEEN {1} AND {2} AND {3} = {4:D}", "Numero", MinNum, MaxNum, "CodStato", DocTrasfMerciTestate_Stato.Inviata)
+            Where &= String.Format(" AND {0} BETWEEN {1} AND {2} AND {3} = {4:D} AND ", "Numero", MinNum, MaxNum, "CodStato", DocTrasfMerciTestate_Stato.Inviata) &
+                     String.Format("({0} = {1} OR {2} = {3})", "IDPVSorg", PuntoVendita.ID, "IDPVDest", PuntoVendita.ID)
         End If
 
         ' Ordinamento
