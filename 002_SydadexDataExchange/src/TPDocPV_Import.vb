@@ -56,6 +56,9 @@ Public Class TPDocPV_Import
                             Select Case CType(Short.Parse(rec.Substring(0, 2)), TipoRecord)
 
                                 Case TipoRecord.Articolo
+                                    ' Cleared first: a record that throws leaves no earlier
+                                    ' article for the till codes that follow it.
+                                    TmpIDArt = -1
                                     TmpIDArt = ImportArt(rec, PuntoVendita.IDClusterPrezzi, True)
 
                                 Case TipoRecord.CodiceCassa
@@ -166,10 +169,10 @@ Public Class TPDocPV_Import
 
                 Dim arrIDs As String() = strImportEsegui.Split("|"c)
 
-                TmpIDArt = Integer.Parse(arrIDs(0))
+                Dim IDArtUnione As Integer = Integer.Parse(arrIDs(0))
                 IDArt = Integer.Parse(arrIDs(1))
-                If _Articoli.ItemExist(TmpIDArt) AndAlso _Articoli.ItemExist(IDArt) Then
-                    _Articoli.UnisciArticolo(TmpIDArt, IDArt, False, False)
+                If _Articoli.ItemExist(IDArtUnione) AndAlso _Articoli.ItemExist(IDArt) Then
+                    _Articoli.UnisciArticolo(IDArtUnione, IDArt, False, False)
                 End If
 
             Next
