@@ -171,6 +171,7 @@ Public Class TPListini
             ArtCodistinteFileName = Path.Combine(FilePath, "TPListinoC.txt")
 
             _swFileArticoli = New StreamWriter(ArtFileName, False, New UTF8Encoding(False))
+            Try
             _swFileCodiciCassa = New StreamWriter(ArtCodistinteFileName, False, New UTF8Encoding(False))
 
             For Each drPrezziVend As DataRow In listini
@@ -224,10 +225,12 @@ Public Class TPListini
                 End If
 
             Next
+            Finally
             _swFileArticoli.Close()
             _swFileArticoli.Dispose()
             _swFileCodiciCassa.Close()
             _swFileCodiciCassa.Dispose()
+            End Try
 
         Next
 
