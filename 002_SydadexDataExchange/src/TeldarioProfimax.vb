@@ -2205,6 +2205,7 @@ Public Class TeldarioProfimax
 
         ' UTF-8 Senza BOM
         _sw = New StreamWriter(strFilePath, False, New System.Text.UTF8Encoding(False))
+        Try
 
         ' A new collection on each call, so IDs from an earlier Execute do not carry over.
         IDArtVarOff = New Collection(Of Integer)
@@ -2295,6 +2296,13 @@ Public Class TeldarioProfimax
             End If
 
         Next
+
+        Catch
+            _sw.Dispose()
+            _sw = Nothing
+            FileIO.FileSystem.DeleteFile(strFilePath)
+            Throw
+        End Try
 
         ' The writer is disposed before the size check and the move. This flushes buffered lines
         ' to disk and releases the file handle, which the move needs.
