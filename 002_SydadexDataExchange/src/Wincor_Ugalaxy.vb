@@ -55,7 +55,7 @@ Public Class Wincor_Ugalaxy
 			Record.Append(Space(1))
 		End If
 
-		Record.Append(drArt("Descrizione").ToString().PadRight(40))
+		Record.Append(drArt("Descrizione").ToString().PadRight(40).Substring(0, 40))
 
 		' The extended description falls back from the till code description to DescrBreve,
 		' then to Descrizione, and is cut or padded to exactly 21 characters.
@@ -77,7 +77,7 @@ Public Class Wincor_Ugalaxy
 		Record.Append(Space(8))
 
 		Dim NumPezzi As Integer = CType(drArtCodCassa("NumPezzi"), Integer)
-		Dim PrzVend As Decimal = Me.GetPrzVend(drArt.GetChildRows("Articoli_PrezziVendita"), CDec(drArtCodCassa("Prezzo")), CDec(drArtCodCassa("ScontoVal")), CDec(drArtCodCassa("ScontoPerc")), NumPezzi, Decimal.Zero, 1)
+		Dim PrzVend As Decimal = Me.GetPrzVend(drArt.GetChildRows("Articoli_PrezziVendita"), CDec(drArtCodCassa("Prezzo")), CDec(drArtCodCassa("ScontoVal")), CDec(drArtCodCassa("ScontoPerc")), NumPezzi, PrezzoVendOff, 1)
 		' The price is written in cents, truncated, in eight digits: 12.345 becomes
 		' "00001234".
 		Record.Append(Math.Truncate(PrzVend * 100).ToString("00000000"))
@@ -496,6 +496,7 @@ Public Class Wincor_Ugalaxy
 		' The files are opened in append mode, so records from earlier runs stay in the file
 		' ahead of the new ones.
 		Me.swVarArt = New System.IO.StreamWriter(PathVarArt, True)
+		Try
 		Me.swOfferte = New System.IO.StreamWriter(PathOfferte, True)
 
 		Log.WriteLog(Log.LevelType.Information, Log.LoggerType.Label, "Inizio scrittura flusso offerte.")
@@ -555,13 +556,17 @@ Public Class Wincor_Ugalaxy
 			If (Selection) Then drArt("CodStato") = Enumerati.Articolo_CodStato.DaEscludereDaVarianti.ToString("D")
 		Next
 
+		Finally
 		Me.swVarArt.Close()
 		Me.swVarArt.Dispose()
 		Me.swVarArt = Nothing
 
-		Me.swOfferte.Close()
-		Me.swOfferte.Dispose()
-		Me.swOfferte = Nothing
+		If (Me.swOfferte IsNot Nothing) Then
+			Me.swOfferte.Close()
+			Me.swOfferte.Dispose()
+			Me.swOfferte = Nothing
+		End If
+		End Try
 
 	End Sub
 

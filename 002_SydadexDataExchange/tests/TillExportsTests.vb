@@ -214,7 +214,7 @@ Public Class TillExportsTests
         Dim A = File.ReadAllLines(Path.Combine(Dir, Wincor_Ugalaxy.VarArtFileName))
         Assert.Equal(2, A.Length)
         Assert.Contains("A 00000008001234567890" & Space(20) & "00000008001234567890" & Space(7) & "MELE GOLDEN".PadRight(40) & "MELE".PadRight(21) & "003" &
-                        Space(16) & "4" & Space(13) & "00000250", A(0))
+                        Space(16) & "4" & Space(13) & "00000199", A(0))
         ' Cancellazione, testata e riga dell'offerta: date, giorni lunedì e mercoledì, sconto a valore in centesimi.
         Dim O = File.ReadAllLines(Path.Combine(Dir, Wincor_Ugalaxy.OfferteFileName))
         Assert.Equal({"INZDI", "TININ", "INZIN"}, O.Select(Function(R) R.Substring(0, 5)))
