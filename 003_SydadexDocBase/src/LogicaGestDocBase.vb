@@ -268,9 +268,9 @@ Public Class LogicaGestDocBase
         Dim strCodTipoRighe() As String = New String() {DocVendRiga_Tipo.Merce.ToString("D"), _
                                                         DocVendRiga_Tipo.FreccGiuInizio.ToString("D"), _
                                                         DocVendRiga_Tipo.FreccGiuFine.ToString("D")}
-        Dim strFiltroRighe As String = String.Format("{0} IN ({1}) AND {2} <> 0", _
+        Dim strFiltroRighe As String = String.Format("{0} IN ({1}) AND {2} <> 0 AND {3} = {4:D}", _
                                             "CodTipo", String.Join(",", strCodTipoRighe), _
-                                            "Totale")
+                                            "Totale", "CodOmaggio", DocVendRiga_TipoOmaggio.NonOmaggio)
 
         Dim decValTotRighe As Decimal = 0
         Dim decPercVentilazione, decValVentilazione As Decimal

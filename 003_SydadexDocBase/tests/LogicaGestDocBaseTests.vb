@@ -128,6 +128,19 @@ Public Class LogicaGestDocBaseTests
     End Sub
 
     <Fact>
+    Public Sub Ventilazione_EscludeGliOmaggiNonContatiNelTotaleMerce()
+        Dim Righe = NuoveRighe()
+        AddMerce(Righe, 100D, 22D, 1D, CodOmaggio:=1)
+        AddMerce(Righe, 100D, 22D, 1D)
+        Logica.DocVend_ComputeTotali(Righe, 0D, 0D, 0D, 20D, 0D, 0D, 22D, True)
+        Assert.Equal({0D, -20D}, Righe.Rows.Cast(Of DataRow).Select(Function(r) CDec(r("ValVentilazione"))))
+        ' Con soli omaggi il totale merce è zero: nessuna quota e nessuna divisione per zero.
+        Righe.Rows(1).Delete()
+        Logica.DocVend_ComputeTotali(Righe, 0D, 0D, 0D, 20D, 0D, 0D, 22D, True)
+        Assert.Equal(0D, CDec(Righe.Rows(0)("ValVentilazione")))
+    End Sub
+
+    <Fact>
     Public Sub ComputeNumRiga_MassimoPiuUno()
         Dim Righe = NuoveRighe()
         Assert.Equal(1, Logica.DocVend_ComputeNumRiga(Righe))
