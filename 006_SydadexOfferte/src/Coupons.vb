@@ -61,6 +61,7 @@ Public Class Coupons
         GetItem = New Coupon
         GetItem.SetDefault()
 
+        Try
         If reader.Read Then
             GetItem.ID = reader.Item("IDCoupon")
             ' ToString turns a NULL column into an empty string. The columns assigned without
@@ -115,8 +116,10 @@ Public Class Coupons
             ' and DelItem.
             GetItem.TimeStamp = reader.Item("TimeStampCol")
         End If
+        Finally
         ' The reader is closed whether or not a row was found.
         reader.Close()
+        End Try
     End Function
 
     ' <Summary> Aggiunta valore
