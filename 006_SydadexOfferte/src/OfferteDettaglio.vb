@@ -172,7 +172,7 @@ Public Class OfferteDettaglio
         objMSSQLDB.ExecStoredProcedure(cmdSPDesc, Me._DBConn, MSSqlServer.ReturnValueType.None, 360)
         ' ID and TimeStamp come from the procedure's output parameters and are written back
         ' through ByRef.
-        Item.ID = CInt(cmdSPDesc.IDFieldValue)
+        Item.ID = CLng(cmdSPDesc.IDFieldValue)
         Item.TimeStamp = cmdSPDesc.TimeStampFieldValue
         Log.WriteSPLog(Log.LevelType.Info, Log.LoggerType.Database, "OfferteDettaglio AddItem",
                        cmdSPDesc.ParamNames, cmdSPDesc.ParamValues, Nothing)
