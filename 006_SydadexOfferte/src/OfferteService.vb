@@ -69,7 +69,7 @@ Public Class OfferteTestata
 
         _MSSqlServer.ExecStoredProcedure(tmpStoredProc, _DBConn, MSSqlServer.ReturnValueType.NoReturnValue, 360)
 
-        Item.ID = CInt(tmpStoredProc.IDFieldValue)
+        Item.ID = CLng(tmpStoredProc.IDFieldValue)
         Item.TimeStamp = tmpStoredProc.TimeStampFieldValue
 
         Log.WriteSPLog(Log.LevelType.Info, Log.LoggerType.Database, "OfferteTestata AddItem", tmpStoredProc.ParamNames, tmpStoredProc.ParamValues, Nothing)
