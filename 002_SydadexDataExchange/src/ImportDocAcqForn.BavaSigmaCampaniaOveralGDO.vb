@@ -235,8 +235,8 @@ Partial Public Class ImportDocAcqForn
                                     drRiga("Costo") = CostoListino
 
                                     drRiga("IDUnitaMisuraAcq") = IDUnitaMisuraAcq
-                                    ' Only whole units are kept, so 12.500 is stored as 12.
-                                    drRiga("Quantita") = Math.Truncate(Qta)
+                                    ' The fraction is kept: 12.500 stays 12.500.
+                                    drRiga("Quantita") = Qta
                                     drRiga("QtaMisura") = Decimal.Zero
 
                                     ' "S" in this column marks the line as free goods.
