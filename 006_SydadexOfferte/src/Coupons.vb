@@ -141,7 +141,7 @@ Public Class Coupons
         Call New Sydadex.DB.SqlServer.MSSqlServer().ExecStoredProcedure(storedProc, _DBConn, , 360)
 
         ' Recupero valori impostati
-        Item.ID = CInt(storedProc.IDFieldValue)
+        Item.ID = CLng(storedProc.IDFieldValue)
         ' Item is passed ByRef because Coupon is a structure; only that way do the new ID and
         ' row version reach the caller. Later updates and deletes send this row version back.
         Item.TimeStamp = storedProc.TimeStampFieldValue
