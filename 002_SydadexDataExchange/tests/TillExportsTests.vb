@@ -124,6 +124,12 @@ Public Class TillExportsTests
         ' Stati riscritti nelle righe passate.
         Assert.Equal(CShort(OffertaTestata_Stato.InCorso), Off.Tables("OffertaTestata").Rows(0)("CodStato"))
         Assert.Equal(CShort(Articolo_CodStato.Cancellazione), Art.Tables("Articolo").Rows(1)("CodStato"))
+        ' Un codice raccolta a prezzo negativo diventa un'offerta in valuta: la ricompensa è il prezzo in centesimi.
+        Art = VarArt()
+        Riga(Art.Tables("Articolo_CodiciCassa"), "IDArt", 2, "IDArtCodCassa", 22, "Codice", "990001", "CodTipo", ArtCodiceCassa_Tipo.RaccoltaFid, "Prezzo", -0.5D, "CodOffertaCassa", 13S, "CodRaccoltaFid", "4")
+        Export = New Ditron_NetPos With {.PuntoVendita = Negozio(), .VarArt = Art, .Offerte = Offerte(OffertaTestata_Stato.DaImportare, OffertaDettaglio_Tipo.TipoPrima), .PathExport = Dir}
+        Export.ApplicaVarArt()
+        Assert.Equal({"", "", "1", "000000050"}, File.ReadAllLines(Export.OfferteFullFileName).Select(Function(R) Campi(R)).Single(Function(C) C(1) = "13").Skip(28).Take(4))
         Directory.Delete(Dir, True)
     End Sub
 
@@ -149,6 +155,10 @@ Public Class TillExportsTests
         M = New Mettler_WinShop(Art, OffertaBilancia(OffertaTestata_Stato.Creato), 1)
         M.SetPathExport(Dir) : M.ApplicaVarArticolo()
         Assert.StartsWith("000100012302" & "200123".PadLeft(13) & "00+0000000+", File.ReadAllLines(Path.Combine(Dir, Mettler_WinShop.VarArtFileName))(7))
+        Art.Tables("Articolo_CodiciBilancia").Rows(0)("CodTipo") = ArtCodiceBilancia_Tipo.Fisso
+        M = New Mettler_WinShop(Art, OffertaBilancia(OffertaTestata_Stato.Creato), 1)
+        M.SetPathExport(Dir) : M.ApplicaVarArticolo()
+        Assert.Equal(128, File.ReadAllLines(Path.Combine(Dir, Mettler_WinShop.VarArtFileName)).Last(Function(X) X.Substring(10, 2) = "01").Length)
         Directory.Delete(Dir, True)
     End Sub
 
@@ -198,6 +208,7 @@ Public Class TillExportsTests
         ' Solo l'offerta Documentale passa un prezzo: l'articolo resta a listino, legato all'offerta 12.
         Assert.Equal({"I", "8001234567890", "1", "MELE".PadRight(20), "000000250", "04.00000000", "999999999", "0", "12"}, A(0).Take(9))
         Assert.Equal({"200123", "000000120"}, {A(1)(1), A(1)(4)})
+        Assert.Equal(A(1).Length, A(0).Length) ' il tipo vendita ha il suo campo anche per l'articolo a pezzo
         Dim O = Campi(File.ReadAllLines(Path.Combine(Dir, BelteNix.OfferteFileName)).Single())
         Assert.Equal({"I", "12", "1", "Offerta", "30", "08", "01", "12", "26", "00", "00", "31", "12", "26", "5"}, O.Take(15))
         Assert.Equal({"11", "", "1", "000000199"}, O.Skip(28).Take(4))
