@@ -49,6 +49,10 @@ Friend Module Dc
                            End Sub)
     End Function
 
+    Friend Function Ritiro(Codice As String) As Byte()
+        Return Rec(54, 41, Sub(b) At(b, 3).Write(Codice.ToCharArray()))
+    End Function
+
     Friend Function Chiusura(NumAzzeramento As Integer, Corrispettivo As Double) As Byte()
         Return Rec(132, 46, Sub(b)
                                 At(b, 10).Write(Corrispettivo) : At(b, 42).Write(2.0) : At(b, 90).Write(CDbl(NumAzzeramento))
@@ -138,6 +142,14 @@ Public Class ReceiptImportsTests
 
         VerificaVendita(New ImportSystemDC().NormalizzaScontrino(Json))
         Assert.Null(New ImportSystemDC().NormalizzaScontrino("{non json"))
+    End Sub
+
+    <Fact>
+    Public Sub SystemDC_RitiroPremioSenzaVendite()
+        Dim Cons As New ConsolidatoreLightFMW2.ElaboratoreDataDC
+        Cons.ConsDC({Testata(103), Ritiro("PREMIO1"), Chiude(0, 0)}.SelectMany(Function(R) R).ToArray())
+        Dim Json = Newtonsoft.Json.JsonConvert.SerializeObject(Cons.ElencoScontrini.Single(), New Newtonsoft.Json.JsonSerializerSettings With {.EqualityComparer = New StessoOggetto})
+        Assert.Equal(103, New ImportSystemDC().NormalizzaScontrino(Json).Scontrino.Single().NumTransazione)
     End Sub
 
     Private Shared Function Riga(ParamArray Campi As String()) As String
