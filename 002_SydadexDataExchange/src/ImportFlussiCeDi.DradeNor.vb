@@ -235,16 +235,16 @@ Partial Public Class ImportFlussiCeDi
                If _UsaPrzVendCons = True AndAlso structPrezziVendCluster.PrezzoVendIvato <> decPrzVendConsigliato Then
 
                   ' Because the prices differ here, exactly one of these two flags is true:
-                  ' blnAum when the stored price is above the suggested one, blnRid when below.
-                  Dim blnAum As Boolean = structPrezziVendCluster.PrezzoVendIvato > decPrzVendConsigliato
-                  Dim blnRid As Boolean = structPrezziVendCluster.PrezzoVendIvato < decPrzVendConsigliato
+                  ' blnRid when the stored price is above the suggested one, blnAum when below.
+                  Dim blnRid As Boolean = structPrezziVendCluster.PrezzoVendIvato > decPrzVendConsigliato
+                  Dim blnAum As Boolean = structPrezziVendCluster.PrezzoVendIvato < decPrzVendConsigliato
 
                   structPrezziVendCluster.PrezzoVendIvato = decPrzVendConsigliato
                   structPrezziVendCluster.PrezzoVend = MathFunctions.MenoIVA(decPrzVendConsigliato, structPrezziVendCluster.AliquotaIVA, 2)
                   structPrezziVendCluster.PrezzoVendConsigliato = decPrzVendConsigliato
                   structPrezziVendCluster.PrezzoVendConsigliatoData = Now.Date
                   structPrezziVendCluster.PrezzoVendConsigliatoCodApplicazione = Anag.Articoli.ArtPrezziVendCluster.PrezzoVendConsigliatoCodApplicazione.ImportaFlussi
-                  _ArtEtichetteCodaStampa.SetFlagEtichettaScaffale(structPrezziVendCluster.IDArt, 0, False, False, False, False, blnAum, blnRid, False, Nothing, False)
+                  _ArtEtichetteCodaStampa.SetFlagEtichettaScaffale(structPrezziVendCluster.IDArt, 0, False, False, False, False, blnRid, blnAum, False, Nothing, False)
 
                   Call _ArtPrezziVendCluster.AddItem(structPrezziVendCluster)
                Else

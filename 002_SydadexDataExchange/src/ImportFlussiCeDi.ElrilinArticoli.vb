@@ -528,8 +528,8 @@ Partial Public Class ImportFlussiCeDi
 		Dim strRecord, arrRecord() As String
 		Dim NuovoStPrezzoVend As Anag.Articoli.ArtStoricoPrezziVend.ArtStoricoPrezzoVend
 		Dim NuovoPrezzoVend As Anag.Articoli.ArtPrezziVendCluster.ArtPrezzoVendCluster
-		Dim ModificatoPrezzoVend As Boolean
 		Dim RiduttoPrezzoVend As Boolean
+		Dim AumentatoPrezzoVend As Boolean
 		Dim culIT As New CultureInfo("it-IT")
 
 		NuovoStPrezzoVend = Nothing
@@ -576,11 +576,11 @@ Partial Public Class ImportFlussiCeDi
 					' only serve as lookup keys.
 					NuovoPrezzoVend = _ArtPrezziVendCluster.GetItem(NuovoPrezzoVend.IDArt, NuovoPrezzoVend.IDClusterPrezzi)
 
-					ModificatoPrezzoVend = NuovoPrezzoVend.PrezzoVendIvato > NuovoStPrezzoVend.PrezzoVendIvato
-					RiduttoPrezzoVend = NuovoPrezzoVend.PrezzoVendIvato < NuovoStPrezzoVend.PrezzoVendIvato
+					RiduttoPrezzoVend = NuovoPrezzoVend.PrezzoVendIvato > NuovoStPrezzoVend.PrezzoVendIvato
+					AumentatoPrezzoVend = NuovoPrezzoVend.PrezzoVendIvato < NuovoStPrezzoVend.PrezzoVendIvato
 
 					' An unchanged price does not flag the article or queue a label.
-					If Not ModificatoPrezzoVend AndAlso Not RiduttoPrezzoVend Then
+					If Not RiduttoPrezzoVend AndAlso Not AumentatoPrezzoVend Then
 
 						Continue Do
 
@@ -598,7 +598,7 @@ Partial Public Class ImportFlussiCeDi
 					If _Articoli.GetDataUltimaVenditaCasse(NuovoStPrezzoVend.IDArt) >= _dtaSbarramentoEtichette Then
 
 						'Aggiorno il flag StampaEtichetta
-						_ArtEtichetteCodaStampa.SetFlagEtichettaScaffale(NuovoPrezzoVend.IDArt, 0, False, False, False, False, ModificatoPrezzoVend, RiduttoPrezzoVend, False, Nothing, False)
+						_ArtEtichetteCodaStampa.SetFlagEtichettaScaffale(NuovoPrezzoVend.IDArt, 0, False, False, False, False, RiduttoPrezzoVend, AumentatoPrezzoVend, False, Nothing, False)
 
 					End If
 

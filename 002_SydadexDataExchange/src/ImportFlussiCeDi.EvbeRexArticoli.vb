@@ -282,8 +282,8 @@ Partial Public Class ImportFlussiCeDi
                                 ' _UsaPrzVendCons is set and the file's price differs from it.
                                 If Me._UsaPrzVendCons AndAlso objArtPrezzoVendCluster.PrezzoVendIvato <> decPrezzo Then
 
-                                    Dim blnPrezzoVendAumentato As Boolean = (objArtPrezzoVendCluster.PrezzoVendIvato > decPrezzo)
-                                    Dim blnPrezzoVendDiminuito As Boolean = (objArtPrezzoVendCluster.PrezzoVendIvato < decPrezzo)
+                                    Dim blnPrezzoVendDiminuito As Boolean = (objArtPrezzoVendCluster.PrezzoVendIvato > decPrezzo)
+                                    Dim blnPrezzoVendAumentato As Boolean = (objArtPrezzoVendCluster.PrezzoVendIvato < decPrezzo)
 
                                     objArtPrezzoVendCluster.PrezzoVendIvato = decPrezzo
                                     objArtPrezzoVendCluster.PrezzoVend = [Shared].MathFunctions.MenoIVA(decPrezzo, objArtPrezzoVendCluster.AliquotaIVA, 2)
@@ -292,7 +292,7 @@ Partial Public Class ImportFlussiCeDi
                                     objArtPrezzoVendCluster.PrezzoVendConsigliatoCodApplicazione = Anag.Articoli.ArtPrezziVendCluster.PrezzoVendConsigliatoCodApplicazione.DefinizioneArticolo
 
                                     'setto il flag in coda per la stampa
-                                    Me._ArtEtichetteCodaStampa.SetFlagEtichettaScaffale(objArtPrezzoVendCluster.IDArt, 0, False, False, False, False, blnPrezzoVendAumentato, blnPrezzoVendDiminuito, False, Nothing, False)
+                                    Me._ArtEtichetteCodaStampa.SetFlagEtichettaScaffale(objArtPrezzoVendCluster.IDArt, 0, False, False, False, False, blnPrezzoVendDiminuito, blnPrezzoVendAumentato, False, Nothing, False)
 
                                     Me._ArtPrezziVendCluster.AddItem(objArtPrezzoVendCluster)
 
@@ -591,8 +591,8 @@ Partial Public Class ImportFlussiCeDi
                             Else
                                 If Me._UsaPrzVendCons AndAlso objArtPrezzoVendCluster.PrezzoVendIvato <> decPrezzo Then
 
-                                    Dim blnPrezzoVendAumentato As Boolean = (objArtPrezzoVendCluster.PrezzoVendIvato > decPrezzo)
-                                    Dim blnPrezzoVendDiminuito As Boolean = (objArtPrezzoVendCluster.PrezzoVendIvato < decPrezzo)
+                                    Dim blnPrezzoVendDiminuito As Boolean = (objArtPrezzoVendCluster.PrezzoVendIvato > decPrezzo)
+                                    Dim blnPrezzoVendAumentato As Boolean = (objArtPrezzoVendCluster.PrezzoVendIvato < decPrezzo)
 
                                     objArtPrezzoVendCluster.PrezzoVendIvato = decPrezzo
                                     objArtPrezzoVendCluster.PrezzoVend = [Shared].MathFunctions.MenoIVA(decPrezzo, objArtPrezzoVendCluster.AliquotaIVA, 2)
@@ -601,7 +601,7 @@ Partial Public Class ImportFlussiCeDi
                                     objArtPrezzoVendCluster.PrezzoVendConsigliatoCodApplicazione = Anag.Articoli.ArtPrezziVendCluster.PrezzoVendConsigliatoCodApplicazione.DefinizioneArticolo
 
                                     'setto il flag in coda per la stampa
-                                    Me._ArtEtichetteCodaStampa.SetFlagEtichettaScaffale(objArtPrezzoVendCluster.IDArt, 0, False, False, False, False, blnPrezzoVendAumentato, blnPrezzoVendDiminuito, False, Nothing, False)
+                                    Me._ArtEtichetteCodaStampa.SetFlagEtichettaScaffale(objArtPrezzoVendCluster.IDArt, 0, False, False, False, False, blnPrezzoVendDiminuito, blnPrezzoVendAumentato, False, Nothing, False)
 
                                     Me._ArtPrezziVendCluster.AddItem(objArtPrezzoVendCluster)
 

@@ -283,8 +283,8 @@ Partial Public Class ImportFlussiCeDi
                                                                      Nothing,
                                                                      False)
                 ElseIf _UsaPrzVendCons AndAlso objArtPV.PrezzoVendIvato <> PrezzoListino Then
-                    Dim Aumento As Boolean = objArtPV.PrezzoVendIvato > PrezzoListino
-                    Dim Ribasso As Boolean = objArtPV.PrezzoVendIvato < PrezzoListino
+                    Dim Ribasso As Boolean = objArtPV.PrezzoVendIvato > PrezzoListino
+                    Dim Aumento As Boolean = objArtPV.PrezzoVendIvato < PrezzoListino
 
                     objArtPV.PrezzoVendIvato = PrezzoListino
                     objArtPV.PrezzoVend = MathFunctions.MenoIVA(PrezzoListino, objArtPV.AliquotaIVA, 2)
@@ -297,8 +297,8 @@ Partial Public Class ImportFlussiCeDi
                                                                      False,
                                                                      False,
                                                                      False,
-                                                                     Aumento,
                                                                      Ribasso,
+                                                                     Aumento,
                                                                      False,
                                                                      Nothing,
                                                                      False)

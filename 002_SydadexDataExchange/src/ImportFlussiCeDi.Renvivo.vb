@@ -567,8 +567,8 @@ Partial Public Class ImportFlussiCeDi
 								' Both flags compare against the old price, so they must be
 								' computed before it is overwritten. Only with _UsaPrzVendCons
 								' does the selling price follow the SRP.
-								Dim boolAumentato As Boolean = curArtPrzVendCluster.PrezzoVendIvato > curPrezzoSRP
-								Dim boolRidotto As Boolean = curArtPrzVendCluster.PrezzoVendIvato < curPrezzoSRP
+								Dim boolRidotto As Boolean = curArtPrzVendCluster.PrezzoVendIvato > curPrezzoSRP
+								Dim boolAumentato As Boolean = curArtPrzVendCluster.PrezzoVendIvato < curPrezzoSRP
 
 								curArtPrzVendCluster.PrezzoVendIvato = curPrezzoSRP
 								curArtPrzVendCluster.PrezzoVend = MathFunctions.MenoIVA(curPrezzoSRP, curArtPrzVendCluster.AliquotaIVA, 2)
@@ -577,7 +577,7 @@ Partial Public Class ImportFlussiCeDi
 								curArtPrzVendCluster.PrezzoVendConsigliatoCodApplicazione = ArtPrezziVendCluster.PrezzoVendConsigliatoCodApplicazione.ApplicatoAutomaticamenteAiPV
 
 								'Aggiorno l'etichetta in coda di stampa
-								Me._ArtEtichetteCodaStampa.SetFlagEtichettaScaffale(curArtPrzVendCluster.IDArt, 0, False, False, False, False, boolAumentato, boolRidotto, False, Nothing, False)
+								Me._ArtEtichetteCodaStampa.SetFlagEtichettaScaffale(curArtPrzVendCluster.IDArt, 0, False, False, False, False, boolRidotto, boolAumentato, False, Nothing, False)
 
 								'Lo inserisco subito perchè nel metodo UpdPrezziVendRecord c'è LoadItems col filtro di questa tabella
 								Me._ArtPrezziVendCluster.AddItem(curArtPrzVendCluster)
