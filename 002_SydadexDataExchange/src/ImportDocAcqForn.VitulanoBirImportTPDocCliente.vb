@@ -50,7 +50,7 @@ Partial Public Class ImportDocAcqForn
         Dim UMMan As New UnitaMisura(_DBParams)
         ' Resolved once before the loop. Every line of this format is bought in pieces.
         IDMisuraAcq = UMMan.GetItemIDBySigla("PZ")
-        CType(UMMan, IDisposable).Dispose()
+        UMMan.Dispose()
         Dim sr As StreamReader = New StreamReader(FullFileName)
         Try
             Do
@@ -195,7 +195,7 @@ Partial Public Class ImportDocAcqForn
         Finally
             If sr IsNot Nothing Then
                 ' Runs even when a parse throws, so the file handle is always released.
-                CType(sr, IDisposable).Dispose()
+                sr.Dispose()
             End If
         End Try
     End Sub
@@ -364,7 +364,7 @@ Partial Public Class ImportDocAcqForn
         Finally
             If UMMan IsNot Nothing Then
                 ' Disposed in Finally so it is released even when a line fails to parse.
-                CType(UMMan, IDisposable).Dispose()
+                UMMan.Dispose()
             End If
         End Try
     End Sub
@@ -602,7 +602,7 @@ Partial Public Class ImportDocAcqForn
         Finally
             If UMMan IsNot Nothing Then
                 ' Disposed in Finally so it is released even when a record fails to parse.
-                CType(UMMan, IDisposable).Dispose()
+                UMMan.Dispose()
             End If
         End Try
     End Sub
