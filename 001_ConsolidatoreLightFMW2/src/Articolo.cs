@@ -193,18 +193,16 @@ namespace ConsolidatoreLightFMW2
             else
                 _BolliniSpesi = 0;
             this._LegameOfferteInAmmontare = new List<int>();
-            // Zero codes are skipped. Positions in these lists therefore shift relative to the
-            // source arrays whenever a zero precedes a nonzero code.
+            // Every code is copied, zeros included, so these lists keep the same positions as
+            // the source arrays and as PezziPaniere below.
             foreach (int legameOffAmm in dati.asCodOffAmt)
             {
-                if (legameOffAmm != 0)
-                    this._LegameOfferteInAmmontare.Add(legameOffAmm);
+                this._LegameOfferteInAmmontare.Add(legameOffAmm);
             }
             this._LegameOfferteInQuantita = new List<int>();
             foreach (int legameOffNum in dati.asCodOffNum)
             {
-                if (legameOffNum != 0)
-                    this._LegameOfferteInQuantita.Add(legameOffNum);
+                this._LegameOfferteInQuantita.Add(legameOffNum);
             }
             this._PezziPaniere = new List<double>();
             // Every basket quantity is copied, zeros included, so this list keeps the same

@@ -414,11 +414,11 @@ namespace ConsolidatoreLightFMW2
             }
             catch (Exception E)
             {
-                E.ToString();
+                _ElencoErrori.Add(E.ToString());
             }
 
-            // On any exception, the list is returned as built so far, and it may be partial or
-            // empty.
+            // On any exception, the error is added to ElencoErrori and the list is returned as
+            // built so far, and it may be partial or empty.
             return elencoIvaCalcolato;
         }
 

@@ -643,7 +643,6 @@ namespace ConsolidatoreLightFMW2
                                 if (sumToDiscount < 0.001M) sumToDiscount = 0;
 
                                 itemsDiscounted++;
-                                itemsDiscountedPezzi += (decimal)art.Quantita;
 
                                 if ((decimal)Math.Round(art.PrezzoNettoDiVendita, 2) - valueOfMax > 0)
                                 {
@@ -686,6 +685,7 @@ namespace ConsolidatoreLightFMW2
                                     }
 
                                 }
+                                itemsDiscountedPezzi += (decimal)art.Quantita;
 
                                 // Puts the changed item back into the receipt at the entry with
                                 // the same PLU and position in the receipt.

@@ -132,6 +132,16 @@ public class ConsolidatoreTests
     }
 
     [Fact]
+    public void An_amount_offer_that_falls_back_counts_every_eligible_piece_as_discounted()
+    {
+        // Offer 7 of 0.90 reaches only the first line, which it would take below zero, so the fallback spreads it over both lines of 3 pieces.
+        var s = One(Header(101), Plu("8001", 0.2, 22, offAmt: 7, qty: 3), Plu("8002", 2.0, 22, offAmt: 7, qty: 3), Offer(7, 11, -0.9),
+            Tender(5.7), Trailer(5.7, 6));
+        Assert.Equal(new[] { 0.52, 5.18 }, Nets(s));
+        Assert.Equal(new[] { 3.0, 3.0 }, s.ElencoArticoli.Select(a => a.QuantitaScontata));
+    }
+
+    [Fact]
     public void A_manual_modifier_goes_to_the_article_it_is_linked_to()
     {
         // The first PLU points at the modifier that follows it (offset 96 + 152 from the header).
@@ -202,6 +212,23 @@ public class ConsolidatoreTests
         Assert.Equal(new[] { Tuple.Create(4.0, 2.5), Tuple.Create(22.0, 10.98) }, s.ElencoAliquoteRicalcolate.Select(v => Tuple.Create(v.vdAliquota, Math.Round(v.vdImponibile, 2))));
         Assert.Equal(12.2, s.ElencoAliquote[1].vdImponibile);
         Assert.Equal(new[] { 10.98 }, dc.ElencoAliquoteMovimentateRicalcolate.Where(a => a.Aliquota == 22).Select(a => Math.Round(a.Lordo, 2)));
+    }
+
+    [Fact]
+    public void A_VAT_recalculation_that_fails_is_reported()
+    {
+        var s = One(Header(101), Plu("8001", 2.5, 4), EvoPromo("P1", 1, 1111, 0, "VAT_quattro!"), Tender(2.5), Vat(4, 2.5), Trailer(2.5, 1));
+        Assert.Contains(s.ElencoErrori, e => e.Contains("RicalcolaIVA"));
+    }
+
+    [Fact]
+    public void The_basket_quantity_is_read_at_the_position_of_the_offer_code()
+    {
+        // Quantity offer 5 in slot 0 and amount offer 9 in slot 1 share the basket quantities.
+        var plu = new PLU_SCT { acCode = "8001".ToCharArray(), acDesc = new char[0], acReparto = new char[0] };
+        plu.asCodOffNum[0] = 5; plu.asCodOffAmt[1] = 9; plu.adPezziPaniere[0] = 2; plu.adPezziPaniere[1] = 3;
+        var a = new Articolo(plu, 1);
+        Assert.Equal(new[] { 2.0, 3.0 }, new[] { a.QtaNelPaniere(5), a.QtaNelPaniere(9) });
     }
 
     [Fact]

@@ -19,8 +19,8 @@ static class Dc
 
     public static byte[] Header(int nr, byte transtag = 1, char valid = 'V', byte min = 5) => Rec(96, 100, valid, b => {
         b.Write(transtag); b.At(39).Write(new byte[] { 15, 11, 26, 9, min, 0 }); b.Text(54, "000012000034"); b.Write(nr); b.Write(nr); });
-    public static byte[] Plu(string code, double price, double vat, uint link = 0, int tag = 0, string rep = "10", short offAmt = 0) => Rec(152, tag, 'V', b => {
-        b.Text(3, code); b.At(20).Write(price); b.Write(vat); b.Write(price); b.Write(1.0); b.At(80).Write(offAmt);
+    public static byte[] Plu(string code, double price, double vat, uint link = 0, int tag = 0, string rep = "10", short offAmt = 0, double qty = 1) => Rec(152, tag, 'V', b => {
+        b.Text(3, code); b.At(20).Write(price); b.Write(vat); b.Write(price); b.Write(qty); b.At(80).Write(offAmt);
         b.At(100).Write(link); b.At(114).Write((byte)'1'); b.Text(116, "ART " + code); b.Text(137, rep); });
     public static byte[] Tender(double amount, string desc = "CONTANTI") => Rec(88, 1, 'V', b => {
         b.Text(3, "1"); b.At(20).Write(amount); b.Write(1.0); b.At(51).Write(new byte[] { 15, 11, 26, 9, 6, 0 }); b.At(58).Write(1.0); b.Text(66, desc); });

@@ -2016,7 +2016,12 @@ Public Class ExportTPVariazioni
                                 'Codice RepCassa
                                 .Append(RowArt("CodRepartoCassa").ToString.Trim & ";")
                                 ' Descrizione RepCass
-                                .Append(AnagArtSecondarie.Tables("RepartiCassa").Rows.Find(RowArt("IDRepartoCassa")).Item("Descrizione").ToString.Replace(";", Space(1)).Trim & ";")
+                                RowCat = AnagArtSecondarie.Tables("RepartiCassa").Rows.Find(RowArt("IDRepartoCassa"))
+                                If RowCat Is Nothing Then
+                                    .Append(";")
+                                Else
+                                    .Append(RowCat.Item("Descrizione").ToString.Replace(";", Space(1)).Trim & ";")
+                                End If
                                 '  Prezzi Vendita
                                 For Each RowPrezzoVendita In RowArt.GetChildRows("Articoli_PrezziVendita")
                                     ' Five price columns are written for the first price row of

@@ -320,6 +320,10 @@ Public Class FatturaPA_Note_Import
 				Using oDocR As New Doc.DocRifatTestate(_DBParams)
 					For Each fileInput As String In files
 						flOK = True
+						identificativoSdi = Nothing
+						dataRicezione = Nothing
+						dataConsegna = Nothing
+						mailBody = String.Empty
 						Try
 							numNCFile = Path.GetFileNameWithoutExtension(fileInput).Substring(Path.GetFileNameWithoutExtension(fileInput).IndexOf("_") + 1, 5).TrimStart("0"c)
 
@@ -430,6 +434,11 @@ Public Class FatturaPA_Note_Import
 				Using oDocR As New Doc.DocRifatTestate(_DBParams)
 					For Each fileInput As String In files
 						flOK = True
+						identificativoSdi = Nothing
+						dataRicezione = Nothing
+						dataMADisp = Nothing
+						descrErrore = Nothing
+						mailBody = String.Empty
 						Try
 							numNCFile = Path.GetFileNameWithoutExtension(fileInput).Substring(Path.GetFileNameWithoutExtension(fileInput).IndexOf("_") + 1, 5).TrimStart("0"c)
 

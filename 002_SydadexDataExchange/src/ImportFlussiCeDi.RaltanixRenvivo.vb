@@ -422,7 +422,7 @@ Partial Public Class ImportFlussiCeDi
                     If ThisLine Is Nothing Then
                         Exit Do
                     Else
-                        If ThisLine.Trim.Length >= 126 Then
+                        If ThisLine.Trim.Length >= 124 Then
                             ' Log record
                             Log.WriteLog(Log.LevelType.Debug, Log.LoggerType.AppLog, "Record: " & ThisLine, Nothing, Nothing)
                             ' Decodifica codice articolo fe ed eans
@@ -616,7 +616,7 @@ Partial Public Class ImportFlussiCeDi
                                 intIDFrn = uStrutArticoloForn.ID
                             End If
                             ' Aggiorna stato
-                            If ThisLine.Substring(125, 1).ToUpper.Trim.Equals("S") Then
+                            If ThisLine.PadRight(126).Substring(125, 1).ToUpper.Trim.Equals("S") Then
                                 ' attivare su tutti i PV
                                 For i As Integer = 0 To _IDsPVClusterPrezzi.Count - 1
                                     ' The flag at position 125 is "S": the article becomes

@@ -238,6 +238,7 @@ Public Class InterfacciamentoIlConto
         If Scontrino.ID = -1 Then
             _Scontrini.AddItem(Scontrino)
         Else
+            _ScontriniDettaglio.ClearAllRows(Scontrino.ID)
             _Scontrini.UpdItem(Scontrino)
         End If
 
@@ -581,6 +582,7 @@ Public Class InterfacciamentoIlConto
         If Scontrino.ID = -1 Then
             _Scontrini.AddItem(Scontrino)
         Else
+            _ScontriniDettaglio.ClearAllRows(Scontrino.ID)
             _Scontrini.UpdItem(Scontrino)
         End If
 
