@@ -1867,6 +1867,9 @@ Public MustInherit Class ImportTracciatiBase
         If _Scontrino.ID = -1 Then
             _Scontrini.AddItem(_Scontrino)
         Else
+            ' As for documents, the rows of an existing receipt are cleared and the
+            ' DettaglioScontrino records that follow rebuild them.
+            _ScontriniDettaglio.ClearAllRows(_Scontrino.ID)
             _Scontrini.UpdItem(_Scontrino)
         End If
 

@@ -91,6 +91,7 @@ Friend Class MemorizzaScontrini
                     If sc.ID = -1 Then
                       sct.AddItem(sc)
                     Else
+                      sctd.ClearAllRows(sc.ID)
                       sct.UpdItem(sc)
                     End If
 
