@@ -155,13 +155,13 @@ Partial Public Class ImportDocAcqForn
             Dim CodiceArticoloFornitore = sLine.Substring(67, 9).Trim
             Dim listCodiciGenerici() As String = New String() {}
             If _dtCodiciCassa IsNot Nothing Then
-            For Each ElemCodice As DataRow In _dtCodiciCassa.Select("CodArtForn = " & CodiceArticoloFornitore)
-              ' The array starts empty (upper bound -1), so each match grows it by one. The
-              ' first match gives one element. With no match, or no transcoding file, an empty
-              ' list is passed on.
-              ReDim Preserve listCodiciGenerici(listCodiciGenerici.GetUpperBound(0) + 1)
-              listCodiciGenerici(listCodiciGenerici.GetUpperBound(0)) = ElemCodice("CodiceCassa").ToString
-            Next
+              For Each ElemCodice As DataRow In _dtCodiciCassa.Select("CodArtForn = " & CodiceArticoloFornitore)
+                ' The array starts empty (upper bound -1), so each match grows it by one. The
+                ' first match gives one element. With no match, or no transcoding file, an empty
+                ' list is passed on.
+                ReDim Preserve listCodiciGenerici(listCodiciGenerici.GetUpperBound(0) + 1)
+                listCodiciGenerici(listCodiciGenerici.GetUpperBound(0)) = ElemCodice("CodiceCassa").ToString
+              Next
             End If
             CodiceArticoloFornitore = CodiceArticoloFornitore.TrimStart("0"c)
             ''*** inserimento dell'articolo se non esiste
