@@ -787,8 +787,9 @@ Partial Public Class ExportContabilita
         If CShort(ScontrinoDett("CodTipoInput")) = 2 Then
             sb.Append("|002|V|")
 
-            Dim Codice As String = Nothing
-            Dim Descr As String = Nothing
+            ' Offer types other than the three below leave code and description empty.
+            Dim Codice As String = String.Empty
+            Dim Descr As String = String.Empty
             CodTipoOfferta = CShort(ScontrinoDett("CodTipoOfferta"))
             Select Case CodTipoOfferta
                 Case OffertaDettaglio_Tipo.Fid_Sconto_percentuale

@@ -87,11 +87,11 @@ Public Class FatturaPA_Import
                 FatturaPA.Numero = _FatturaPA_Body.DatiGenerali.DatiGeneraliDocumento.Numero
                 FatturaPA.Data = _FatturaPA_Body.DatiGenerali.DatiGeneraliDocumento.Data
 
-                ' An invoice is identified by type, number and date alone. When a match
-                ' exists, the stored record is reloaded so the fields below overwrite it and
+                ' An invoice is identified by type, number, date and the supplier's VAT code. When
+                ' a match exists, the stored record is reloaded so the fields below overwrite it and
                 ' it is updated instead of inserted. When there is no match, ID stays -1,
                 ' which selects AddItem when saving.
-                FatturaPA.ID = _FatturePA.GetItemID(FatturaPA.CodTipo, FatturaPA.Numero, FatturaPA.Data)
+                FatturaPA.ID = _FatturePA.GetItemID(FatturaPA.CodTipo, FatturaPA.Numero, FatturaPA.Data, CType(_FatturaPA.FatturaElettronicaHeader.CedentePrestatore.DatiAnagrafici, FatturaElettronica.Common.DatiAnagrafici).IdFiscaleIVA.IdCodice)
 
                 If FatturaPA.ID <> -1 Then
                     FatturaPA = _FatturePA.GetItem(FatturaPA.ID)

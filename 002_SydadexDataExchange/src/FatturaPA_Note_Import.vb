@@ -72,79 +72,84 @@ Public Class FatturaPA_Note_Import
 					For Each fileInput As String In files
 						Dim flOK As Boolean = True
 
-						' Only names with exactly one underscore are treated as invoices
-						' (IT..._00001). Notification names such as IT..._00001_NS_001 have
-						' more parts and are skipped.
-						If Path.GetFileNameWithoutExtension(fileInput).Split("_"c).Length.Equals(2) Then
-							Select Case Path.GetExtension(fileInput).ToUpper
-								Case ".XML"
-									fout.ReadXml(fileInput)
+						Try
+							' Only names with exactly one underscore are treated as invoices
+							' (IT..._00001). Notification names such as IT..._00001_NS_001 have
+							' more parts and are skipped.
+							If Path.GetFileNameWithoutExtension(fileInput).Split("_"c).Length.Equals(2) Then
+								Select Case Path.GetExtension(fileInput).ToUpper
+									Case ".XML"
+										fout.ReadXml(fileInput)
 
-								Case ".P7M"
-									' For ".xml.p7m" files GetExtension returns ".P7M", so
-									' signed files go this way.
-									fout.ReadXmlSigned(fileInput, False)
-							End Select
+									Case ".P7M"
+										' For ".xml.p7m" files GetExtension returns ".P7M", so
+										' signed files go this way.
+										fout.ReadXmlSigned(fileInput, False)
+								End Select
 
-							'Partita IVA
-							IDFiscaleIVA = CType(fout.FatturaElettronicaHeader.CedentePrestatore.DatiAnagrafici, DatiAnagrafici).IdFiscaleIVA.IdCodice
-							' CodiceFiscale is optional, so an empty string is passed to the
-							' lookup in place of Nothing.
-							If CType(fout.FatturaElettronicaHeader.CedentePrestatore.DatiAnagrafici, DatiAnagrafici).CodiceFiscale Is Nothing Then
-								CodiceFiscale = String.Empty
-							Else
-								CodiceFiscale = CType(fout.FatturaElettronicaHeader.CedentePrestatore.DatiAnagrafici, DatiAnagrafici).CodiceFiscale
-							End If
-
-							'---------------------------------------------------------------------------
-							'CICLO SULLE SINGOLE FATTURE
-							'---------------------------------------------------------------------------
-							For Each oFattura As FatturaElettronica.Ordinaria.FatturaElettronicaBody.FatturaElettronicaBody In fout.FatturaElettronicaBody
-								'FATTURA N. 
-								If oFattura.DatiGenerali.DatiGeneraliDocumento.Numero.IndexOf("/") = -1 Then
-									' "123" gives 123 with no suffix, and "123/A" gives 123
-									' and "A". Only the first two parts are used, so "12/A/B"
-									' gives suffix "A". A non-numeric number throws, and
-									' nothing in this method catches it.
-									numFatt = Long.Parse(oFattura.DatiGenerali.DatiGeneraliDocumento.Numero)
-									alpFatt = String.Empty
+								'Partita IVA
+								IDFiscaleIVA = CType(fout.FatturaElettronicaHeader.CedentePrestatore.DatiAnagrafici, DatiAnagrafici).IdFiscaleIVA.IdCodice
+								' CodiceFiscale is optional, so an empty string is passed to the
+								' lookup in place of Nothing.
+								If CType(fout.FatturaElettronicaHeader.CedentePrestatore.DatiAnagrafici, DatiAnagrafici).CodiceFiscale Is Nothing Then
+									CodiceFiscale = String.Empty
 								Else
-									Dim ss() As String = oFattura.DatiGenerali.DatiGeneraliDocumento.Numero.Split("/"c)
-
-									numFatt = Long.Parse(ss(0))
-									alpFatt = ss(1)
+									CodiceFiscale = CType(fout.FatturaElettronicaHeader.CedentePrestatore.DatiAnagrafici, DatiAnagrafici).CodiceFiscale
 								End If
 
-								'FATTURA DEL..
-								dataFatt = oFattura.DatiGenerali.DatiGeneraliDocumento.Data
-
-								' ProgressivoInvio comes from the header, so every body in the
-								' file gets the same value.
-								progInvio = fout.FatturaElettronicaHeader.DatiTrasmissione.ProgressivoInvio
-
-								' The sign of the ID picks the table. A positive ID is a sales
-								' invoice. A negative ID is a re-invoice, looked up by its
-								' absolute value. Zero means no match.
-								idFatt = oDocV.GetItemID(IDFiscaleIVA, CodiceFiscale, numFatt, alpFatt, dataFatt)
-								If idFatt > 0 Then
-									oDocV.FatturaPA_SetInfoPortale(idFatt, progInvio)
-								Else
-									If idFatt < 0 Then
-										oDocR.FatturaPA_SetInfoPortale(Math.Abs(idFatt), progInvio)
+								'---------------------------------------------------------------------------
+								'CICLO SULLE SINGOLE FATTURE
+								'---------------------------------------------------------------------------
+								For Each oFattura As FatturaElettronica.Ordinaria.FatturaElettronicaBody.FatturaElettronicaBody In fout.FatturaElettronicaBody
+									'FATTURA N. 
+									If oFattura.DatiGenerali.DatiGeneraliDocumento.Numero.IndexOf("/") = -1 Then
+										' "123" gives 123 with no suffix, and "123/A" gives 123
+										' and "A". Only the first two parts are used, so "12/A/B"
+										' gives suffix "A". A non-numeric number throws, and
+										' the file is logged and left in the folder.
+										numFatt = Long.Parse(oFattura.DatiGenerali.DatiGeneraliDocumento.Numero)
+										alpFatt = String.Empty
 									Else
-										If idFatt = 0 Then
-											' A single unmatched body keeps the whole file in
-											' the folder for the next run. Bodies that did match
-											' are then written again on that run.
-											If flOK Then flOK = False
+										Dim ss() As String = oFattura.DatiGenerali.DatiGeneraliDocumento.Numero.Split("/"c)
+
+										numFatt = Long.Parse(ss(0))
+										alpFatt = ss(1)
+									End If
+
+									'FATTURA DEL..
+									dataFatt = oFattura.DatiGenerali.DatiGeneraliDocumento.Data
+
+									' ProgressivoInvio comes from the header, so every body in the
+									' file gets the same value.
+									progInvio = fout.FatturaElettronicaHeader.DatiTrasmissione.ProgressivoInvio
+
+									' The sign of the ID picks the table. A positive ID is a sales
+									' invoice. A negative ID is a re-invoice, looked up by its
+									' absolute value. Zero means no match.
+									idFatt = oDocV.GetItemID(IDFiscaleIVA, CodiceFiscale, numFatt, alpFatt, dataFatt)
+									If idFatt > 0 Then
+										oDocV.FatturaPA_SetInfoPortale(idFatt, progInvio)
+									Else
+										If idFatt < 0 Then
+											oDocR.FatturaPA_SetInfoPortale(Math.Abs(idFatt), progInvio)
+										Else
+											If idFatt = 0 Then
+												' A single unmatched body keeps the whole file in
+												' the folder for the next run. Bodies that did match
+												' are then written again on that run.
+												If flOK Then flOK = False
+											End If
 										End If
 									End If
-								End If
-							Next
+								Next
 
-							'---------------------------------------------------------------------------
-							If flOK Then FileIO.FileSystem.MoveFile(fileInput, Path.Combine(strArchivioXml, Path.GetFileName(fileInput)), True)
-						End If
+								'---------------------------------------------------------------------------
+								If flOK Then FileIO.FileSystem.MoveFile(fileInput, Path.Combine(strArchivioXml, Path.GetFileName(fileInput)), True)
+							End If
+						Catch ex As Exception
+							Log.WriteLog(Log.LevelType.Error, Log.LoggerType.File, "Errore importazione file: " & fileInput)
+							Log.WriteLog(Log.LevelType.Error, Log.LoggerType.ErrLogFile, Nothing, ex)
+						End Try
 					Next
 				End Using
 			End Using

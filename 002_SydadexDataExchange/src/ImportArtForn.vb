@@ -1594,6 +1594,8 @@ Public Class ImportArtForn
                             End If
                         Case "H"
                             ' IN caso di valore pari a H, per indicare la Fascia Promozionale dal valore a scalare NON vuole rilevare i Prezzi Validi Potenzialmente Prossimi
+                            ' The price of an H record is therefore not saved.
+                            Continue Do
                         Case Else
                             dtDtInizioValidita = Date.ParseExact(Record.Substring(3, 8), "yyyyMMdd", Globalization.CultureInfo.InvariantCulture)
                             dtDtFineValidita = New Date(599266080000000000L)

@@ -368,11 +368,6 @@ Partial Public Class ImportFlussiCeDi
 
             End Using
 
-            'faccio il backup del file flusso
-            Dim cSevenZipCompress As New [Shared].SevenZipCompress
-            ' The backup runs after the whole file is read, even if some rows failed.
-            cSevenZipCompress.BackupFile(strPathFileFlussoArticoli, True)
-
             Log.WriteLog([Shared].Log.LevelType.Info, [Shared].Log.LoggerType.Log, "Fine importazione listino articoli completo.", Nothing, Nothing)
 
         End If
@@ -695,11 +690,6 @@ Partial Public Class ImportFlussiCeDi
                 End While
 
             End Using
-
-            'faccio il backup del file flusso
-            Dim cSevenZipCompress As New [Shared].SevenZipCompress
-            ' The backup runs after the whole file is read, even if some rows failed.
-            cSevenZipCompress.BackupFile(strPathFileFlussoArticoli, True)
 
             Log.WriteLog([Shared].Log.LevelType.Info, [Shared].Log.LoggerType.Log, "Fine importazione listino articoli rifatturazione completo.", Nothing, Nothing)
 

@@ -214,12 +214,6 @@ Partial Public Class ImportFlussiCeDi
 
             End Using
 
-            Dim SevenZipCompress_Rec As New SevenZipCompress
-
-            ' The file is archived after the whole read, even if some records failed and were only
-            ' logged.
-            SevenZipCompress_Rec.BackupFile(strFileName, True)
-
         Next
 
         Log.WriteLog(Log.LevelType.Info, Log.LoggerType.Default, "Fine importazione promo.")
@@ -253,8 +247,12 @@ Partial Public Class ImportFlussiCeDi
 
         Dim SevenZipCompress_Rec As New SevenZipCompress
 
-        ' This file is archived once, after every point of sale has been processed.
+        ' These files are archived once, after every point of sale has been processed, even if
+        ' some records failed and were only logged.
         SevenZipCompress_Rec.BackupFile(Path.Combine(_PathFileFlussi, "Articoli.dat"), True)
+        For Each strFileName As String In Directory.GetFiles(_PathFileFlussi, "E_*_PROMORIG.txt").Concat({Path.Combine(_PathFileFlussi, "Cedi.TXT"), Path.Combine(_PathFileFlussi, "Rifa.TXT")})
+            If File.Exists(strFileName) Then SevenZipCompress_Rec.BackupFile(strFileName, True)
+        Next
 
         Log.WriteLog(Log.LevelType.Info, Log.LoggerType.Default, "Fine importazione flussi Distributore Sud")
 
@@ -636,10 +634,6 @@ Partial Public Class ImportFlussiCeDi
 
             End Using
 
-            Dim SevenZipCompress_Rec As New SevenZipCompress
-
-            SevenZipCompress_Rec.BackupFile(strFileName, True)
-
             Log.WriteLog(Log.LevelType.Info, Log.LoggerType.Default, "Fine importazione listino articoli.")
 
         End If
@@ -664,6 +658,10 @@ Partial Public Class ImportFlussiCeDi
             TPListini_Articoli()
 
         Next
+
+        ' The price list is archived once, after every point of sale has read it.
+        Dim strFileName As String = Path.Combine(_PathFileFlussi, "TPListinoA.txt")
+        If File.Exists(strFileName) Then Call New SevenZipCompress().BackupFile(strFileName, True)
 
         Log.WriteLog(Log.LevelType.Info, Log.LoggerType.Default, "Fine importazione flussi Ce.Di. TPListiniFranchising")
 

@@ -895,11 +895,11 @@ Public Class SysEVOSQLite
 
                    Select Case TipoVendArt
                        Case Articolo_TipoVend.TipoLiquido
-                           artEvo.Tipo = "KG"
-                       Case Articolo_TipoVend.TipoPesoCassa
-                           artEvo.Tipo = "MT"
-                       Case Articolo_TipoVend.TipoPesoFisso
                            artEvo.Tipo = "LT"
+                       Case Articolo_TipoVend.TipoPesoCassa
+                           artEvo.Tipo = "KG"
+                       Case Articolo_TipoVend.TipoPesoFisso
+                           artEvo.Tipo = "KG"
                        Case Else
                            artEvo.Tipo = "PZ"
                    End Select

@@ -356,7 +356,7 @@ Public Class Wincor_Ugalaxy
 				Record.Append(CInt(DettaglioOff("ValAtt")).ToString("00000000"))	' QI max value numerico
 				Record.Append("99999999")	' QI min value numerico
 				Record.Append(CInt(DettaglioOff("ValAttStep")).ToString("00000000"))	' QI step value numerico
-				Record.Append(CDec(DettaglioOff("ValRicompensa")).ToString("00000000"))	' Promotion reduction value
+				Record.Append((Math.Truncate(CDec(DettaglioOff("ValRicompensa")) * 100)).ToString("00000000"))	' Promotion reduction value
 
 			Case Enumerati.OffertaDettaglio_Tipo.SommaPerc				' Bunddle Percent off
 				Record.Append("AQ")		' Promotion Identifier

@@ -94,12 +94,15 @@ Public Class AccountingTests
         Dim Scontrino = Tabella({"CodRegCassa", "2", "Inizio", #12/15/2026 10:30:00 AM#, "Fine", #12/15/2026 10:31:00 AM#, "NumFiscale", 42, "Totale", 2.5D}).Rows(0)
         Dim Righe = Tabella({"Codice", "8001234567890", "Descrizione", "Latte intero", "CodRepartoCassa", 3, "Importo", 3D, "Quantita", 2, "Peso", 0D,
             "AliquotaIVA", 4D, "CodTipoInput", 1S, "CodTipoOfferta", CShort(OffertaDettaglio_Tipo.Off_Prezzo_a_valore), "InfoDC", "", "Punti", 0},
-            {"999", "Peso variabile", 5, -0.5D, 0, 0.75D, 4D, 1S, 0S, "", 0})
+            {"999", "Peso variabile", 5, -0.5D, 0, 0.75D, 4D, 1S, 0S, "", 0},
+            {"", "Offerta", 3, -1D, 1, 0D, 4D, 2S, CShort(OffertaDettaglio_Tipo.Off_Prezzo_a_valore), "", 0})
 
         Assert.Equal("|100|V|001|" & Space(33) & "|0000000000000002|" & Space(8) & "|15|12|26|" & Space(34) & "|00042|", Chiama(EC, "GMF_GetRecTestata", Scontrino))
         Assert.Equal("|001|V|          123456|LATTE INTERO        |003|         1.50|04.00|         3.00|        2|", Chiama(EC, "GMF_GetRecRigaVend", Righe.Rows(0)))
         Assert.Equal("|001|V|             999|PESO VARIABILE      |005|         0.67|04.00|        -0.50|     0.75|", Chiama(EC, "GMF_GetRecRigaVend", Righe.Rows(1)))
         Assert.StartsWith("|005|V|00000|LATTE INTERO        |         3.00|04.00|0005|", CStr(Chiama(EC, "GMF_GetRecRigaOfferta", Righe.Rows(0))))
+        ' A function-key offer of a type without its own code still gives its record, with code and description empty.
+        Assert.Equal("|002|V|" & Space(16) & "|" & Space(20) & "|000|         1.00|04.00|        -1.00|        1|", Chiama(EC, "GMF_GetRecRigaOfferta", Righe.Rows(2)))
         Assert.Equal("|200|V|15|12|26|10|31|00|0000000002.50|", Chiama(EC, "GMF_GetRecFineScontrino", Scontrino))
     End Sub
 

@@ -55,6 +55,7 @@ Public Class TillDbTests
         Assert.Equal(1L, Sql(Db, "SELECT COUNT(*) FROM LegacyPromo WHERE CodiceOfferta = '12'"))
         Dim Cod2 = CStr(Sql(Db, "SELECT CodiceArticolo FROM CodiceEAN WHERE EAN = '200123'"))
         Assert.Equal(1.2, CDbl(Sql(Db, $"SELECT Valore FROM PrezziDiVendita WHERE CodiceArticolo = '{Cod2}' AND NumeroPrezzo = 1")))
+        Assert.Equal({"PZ", "KG"}, {CStr(Sql(Db, $"SELECT Tipo FROM Articoli WHERE Codice = '{Cod}'")), CStr(Sql(Db, $"SELECT Tipo FROM Articoli WHERE Codice = '{Cod2}'"))})
         Assert.Equal(CShort(OffertaTestata_Stato.Variato), Off.Tables("OffertaTestata").Rows(0)("CodStato"))
         Assert.Equal(CShort(ArtCodiceCassa_Stato.Variato), Art.Tables("Articolo_CodiciCassa").Rows(1)("CodStato"))
         Directory.Delete(Dir, True)

@@ -239,6 +239,10 @@ Public Class TillExportsTests
         W.Offerte = Offerte(OffertaTestata_Stato.Nuova, OffertaDettaglio_Tipo.SconPerc, OffertaDettaglio_CodTipoEntitaAnag.Articoli, 12.5D)
         W.ApplicaVarArt()
         Assert.Contains("LQ" & "00000000" & "99999999" & "00000001" & "00001250", File.ReadAllLines(Path.Combine(Dir, Wincor_Ugalaxy.OfferteFileName)).Last())
+        ' Sconto a valore sulla somma: 1.50 in centesimi come lo sconto a valore.
+        W.Offerte = Offerte(OffertaTestata_Stato.Nuova, OffertaDettaglio_Tipo.SommaValore, OffertaDettaglio_CodTipoEntitaAnag.Articoli, 1.5D)
+        W.ApplicaVarArt()
+        Assert.Contains("SQ" & "00000002" & "99999999" & "00000000" & "00000150", File.ReadAllLines(Path.Combine(Dir, Wincor_Ugalaxy.OfferteFileName)).Last())
         Directory.Delete(Dir, True)
     End Sub
 

@@ -15,7 +15,7 @@ Public Class Reader
     Public Function SheetExist(SheetName As String) As Boolean
         Dim Result As Boolean = False
         ' FileMode.Open throws if the file does not exist rather than creating it.
-        Using fs = New FileStream(_strFullFileName, FileMode.Open)
+        Using fs = New FileStream(_strFullFileName, FileMode.Open, FileAccess.Read)
             Using workbook = (New XlsxFormatProvider().Import(fs))
                 ' IndexOf gives -1 when no sheet has that name.
                 Result = workbook.Sheets.IndexOf(SheetName) <> -1
@@ -26,7 +26,7 @@ Public Class Reader
 
     Public Function GetSheetsName() As Collection(Of String)
         Dim Result As New Collection(Of String)
-        Using fs = New FileStream(_strFullFileName, FileMode.Open)
+        Using fs = New FileStream(_strFullFileName, FileMode.Open, FileAccess.Read)
             Using workbook = (New XlsxFormatProvider().Import(fs))
                 For wsIndex As Integer = 0 To workbook.Sheets.Count - 1
                     Result.Add(CType(workbook.Sheets(wsIndex), Worksheet).Name)
@@ -39,7 +39,7 @@ Public Class Reader
     Public Function Read(SheetName As String) As DataTable
         ' Stays Nothing when no sheet matches SheetName, so callers must check for it.
         Dim result As DataTable = Nothing
-        Using fs = New FileStream(_strFullFileName, FileMode.Open)
+        Using fs = New FileStream(_strFullFileName, FileMode.Open, FileAccess.Read)
             Using workbook = (New XlsxFormatProvider().Import(fs))
                 For wsIndex As Integer = 0 To workbook.Sheets.Count - 1
                     Using ws As Worksheet = CType(workbook.Sheets(wsIndex), Worksheet)

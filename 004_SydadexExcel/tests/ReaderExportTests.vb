@@ -48,7 +48,11 @@ Public Class ReaderExportTests
 
     <Fact>
     Public Sub Read_GivesDisplayTextsOfTheUsedRange()
-        Dim dt = WriteWorkbook().Read("Dati")
+        Dim rd = WriteWorkbook(), dt As DataTable
+        ' The workbook is held open read-only by another program, which lets others read it.
+        Using Held As New FileStream(_file, FileMode.Open, FileAccess.Read, FileShare.Read)
+            dt = rd.Read("Dati")
+        End Using
         Assert.Equal("Dati", dt.TableName)
         Assert.Equal({"F1", "F2", "F3"}, dt.Columns.Cast(Of DataColumn).Select(Function(c) c.ColumnName))
         Assert.Equal(2, dt.Rows.Count)

@@ -53,10 +53,13 @@ Public Class Client
             Path = Nothing
             Name = FullFileName
         End If
+        ' The working directory is restored afterwards, so later relative paths resolve as before.
+        Dim WorkingDirectory As String = _FtpClient.GetWorkingDirectory()
         If Not String.IsNullOrEmpty(Path) Then
             _FtpClient.SetWorkingDirectory(Path)
         End If
         Dim Ris As Boolean = _FtpClient.FileExists(Name)
+        _FtpClient.SetWorkingDirectory(WorkingDirectory)
         Log.WriteLog(Log.LevelType.Debug, Log.LoggerType.Standard, String.Format("FileExists su FTP {0} - {1}", FullFileName, Ris), Nothing, Nothing)
         Return Ris
     End Function
@@ -92,7 +95,7 @@ Public Class Client
             Dim ProgressDelegate As New System.Action(Of FtpProgress)(Sub(Progress)
                                                                           RaiseEvent ExecProgress("Download file", FileSorg, Filelen, Progress.TransferredBytes, Progress.Progress)
                                                                       End Sub)
-            _FtpClient.DownloadFile(FileDest, FileSorg, ExistMode, FtpVerify.Retry, ProgressDelegate)
+            If _FtpClient.DownloadFile(FileDest, FileSorg, ExistMode, FtpVerify.Retry, ProgressDelegate) = FtpStatus.Failed Then Return False
             If LocalFileData <> #1/1/1900# Then IO.File.SetLastWriteTime(FileDest, LocalFileData)
             Return True
         Catch Ex As FluentFTP.Exceptions.FtpMissingObjectException
@@ -111,7 +114,7 @@ Public Class Client
             Dim ProgressDelegate As New System.Action(Of FtpProgress)(Sub(Progress)
                                                                           RaiseEvent ExecProgress("Upload file", SorgFullFileName, Filelen, Progress.TransferredBytes, Progress.Progress)
                                                                       End Sub)
-            _FtpClient.UploadFile(SorgFullFileName, DestFullFileName, ExistMode, False, FtpVerify.Retry, ProgressDelegate)
+            If _FtpClient.UploadFile(SorgFullFileName, DestFullFileName, ExistMode, False, FtpVerify.Retry, ProgressDelegate) = FtpStatus.Failed Then Return False
             Return True
         Catch Ex As Exception
             Log.WriteLog(Log.LevelType.Errror, Log.LoggerType.Standard, String.Format("Upload su server FTP '{0}:{1}' del file '{2}' fallito.", _Params.Address, _Params.Port, SorgFullFileName), Nothing, Nothing)

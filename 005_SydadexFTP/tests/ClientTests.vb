@@ -44,6 +44,7 @@ Public Class ClientTests
         Using c = Server.NewClient()
             c.Connect()
             Assert.True(c.FileExists("sub/e1.txt"))
+            Assert.True(c.FileExists("sub/e1.txt"))
             Assert.False(c.FileExists("/sub/manca.txt"))
         End Using
     End Sub

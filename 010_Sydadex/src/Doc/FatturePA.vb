@@ -76,9 +76,9 @@ Namespace Doc
             MyBase.New(DBParams, "FatturaPA", "viewFatturaPA", "IDFatturaPA", {"IDFatturaPA"})
         End Sub
 
-        ''' <summary>Fattura con tipo, numero e data; -1 se non c'è.</summary>
-        Public Function GetItemID(CodTipo As FatturePA_Tipo, Numero As String, Data As Date) As Long
-            Return FindID("CodTipo = @p0 AND Numero = @p1 AND Data = @p2", CodTipo, Numero, Data.Date)
+        ''' <summary>Fattura con tipo, numero, data e partita IVA del cedente; -1 se non c'è.</summary>
+        Public Function GetItemID(CodTipo As FatturePA_Tipo, Numero As String, Data As Date, Cedente_IDCodice As String) As Long
+            Return FindID("CodTipo = @p0 AND Numero = @p1 AND Data = @p2 AND Cedente_IDCodice = @p3", CodTipo, Numero, Data.Date, Cedente_IDCodice)
         End Function
 
         Public Function GetItem(ID As Long) As FatturaPA
