@@ -659,9 +659,11 @@ Partial Public Class ImportFlussiCeDi
 
         Next
 
-        ' The price list is archived once, after every point of sale has read it.
+        Dim SevenZipCompress_Rec As New SevenZipCompress
         Dim strFileName As String = Path.Combine(_PathFileFlussi, "TPListinoA.txt")
-        If File.Exists(strFileName) Then Call New SevenZipCompress().BackupFile(strFileName, True)
+
+        ' The price list is archived once, after every point of sale has read it.
+        If File.Exists(strFileName) Then SevenZipCompress_Rec.BackupFile(strFileName, True)
 
         Log.WriteLog(Log.LevelType.Info, Log.LoggerType.Default, "Fine importazione flussi Ce.Di. TPListiniFranchising")
 
